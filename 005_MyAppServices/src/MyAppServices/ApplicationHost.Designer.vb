@@ -1,0 +1,6 @@
+Namespace MyAppServices
+
+    Partial Friend Class ApplicationHost
+        Inherits Global.Microsoft.VisualBasic.ApplicationServices.ApplicationBase
+    End Class
+End Namespace
