@@ -1,0 +1,32 @@
+Imports System.Configuration
+Imports System.Security.Cryptography
+Imports System.Text
+Namespace Utilities.Cryptography
+''' <summary>AES with a key derived from appSettings "EncryptionKey"; cipher text is base64 of IV + data.</summary>
+Public Class Encryption
+    Private ReadOnly _key As Byte()
+    Public Sub New()
+        Dim k = ConfigurationManager.AppSettings("EncryptionKey")
+        If String.IsNullOrEmpty(k) Then Throw New ConfigurationErrorsException("appSettings EncryptionKey is missing")
+        Using h = SHA256.Create()
+            _key = h.ComputeHash(Encoding.UTF8.GetBytes(k))
+        End Using
+    End Sub
+    Public Function Encrypt(text As String) As String
+        Using a = Aes.Create()
+            a.Key = _key
+            a.GenerateIV()
+            Dim data = Encoding.UTF8.GetBytes(text)
+            Return Convert.ToBase64String(a.IV.Concat(a.CreateEncryptor().TransformFinalBlock(data, 0, data.Length)).ToArray())
+        End Using
+    End Function
+    Public Function DeCrypt(text As String) As String
+        Dim data = Convert.FromBase64String(text)
+        Using a = Aes.Create()
+            a.Key = _key
+            a.IV = data.Take(16).ToArray()
+            Return Encoding.UTF8.GetString(a.CreateDecryptor().TransformFinalBlock(data, 16, data.Length - 16))
+        End Using
+    End Function
+End Class
+End Namespace
