@@ -64,7 +64,7 @@ Public Class AddDocuments
             New KeyValuePairs() With {.Key = "LastReadDate", .Value = DateTime.Now}
           }
         ' Failure shows up in Success; LastException is rethrown so the test's catch reports it.
-        Dim NewView1 As ProcessManager.ProcessHelper = processm.run(Me.initView.b, keysvaluesArticles)
+        Dim NewView1 As ProcessManager.ProcessHelper = processm.run(Me.initView.newView, keysvaluesArticles)
         If NewView1.Success = False Then
             Throw NewView1.LastException
         End If
@@ -76,7 +76,7 @@ Public Class AddDocuments
             New KeyValuePairs() With {.Key = "ArticleId", .Value = Me.Documents.DocumentArticle("ArticleId")},
             New KeyValuePairs() With {.Key = "EmployeeId", .Value = Me.NewEmployee.Employee("EmployeeId")}
         }
-        Dim Likea1 As ProcessManager.ProcessHelper = processm.run(Me.initView.b, keysvaluesArticles)
+        Dim Likea1 As ProcessManager.ProcessHelper = processm.run(Me.initView.newView, keysvaluesArticles)
         If Likea1.Success = False Then
             Throw Likea1.LastException
         End If
@@ -89,7 +89,7 @@ Public Class AddDocuments
             New KeyValuePairs() With {.Key = "ArticleId", .Value = Me.Documents.DocumentArticle("ArticleId")},
             New KeyValuePairs() With {.Key = "EmployeeId", .Value = Me.NewEmployee.Employee("EmployeeId")}
         }
-        Dim Dislikea1 As ProcessManager.ProcessHelper = processm.run(Me.initView.b, keysvaluesArticles)
+        Dim Dislikea1 As ProcessManager.ProcessHelper = processm.run(Me.initView.newView, keysvaluesArticles)
         If Dislikea1.Success = False Then
             Throw Dislikea1.LastException
         End If
