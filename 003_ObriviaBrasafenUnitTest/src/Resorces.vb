@@ -33,9 +33,10 @@ Public Class NewEmployee
 
 
     Sub DeleteEmployee()
-        ' The row is removed with a direct SQL delete keyed on the generated EmployeeId.
+        ' The row is removed with a direct SQL delete keyed on the generated EmployeeId; a failed
+        ' delete throws the data manager's LastException.
         Employee.DataManager.ExecuteSql("delete FROM Employees where EmployeeId =" & CLng(Employee("EmployeeId")))
-        If Not Employee("EmployeeId") Then Throw (Employee.LastException)
+        If Employee.DataManager.LastException IsNot Nothing Then Throw (Employee.DataManager.LastException)
     End Sub
 End Class
 
