@@ -2,8 +2,8 @@
 # The test command: installs and starts what is needed, builds the solution, runs the tests.
 set -euo pipefail
 cd "$(dirname "$0")/.."
-bash scripts/setup.sh
-dotnet build OBRIVIA.sln -nologo -v q
+# Setup, build, and the web application on http://127.0.0.1:8080 that the HTTP tests call.
+bash scripts/start.sh
 if dotnet sln OBRIVIA.sln list | grep -q UnitTest; then
-  dotnet test OBRIVIA.sln --no-build -nologo
+  dotnet test OBRIVIA.sln --no-build -nologo "$@"
 fi

@@ -138,16 +138,16 @@ Namespace Controlers.UI
 
         If objectName.ToLower.Equals("flxobjusers") OrElse objectName.ToLower.Equals("flxusers") Then
           Dim isOnFlexywork As String = Nothing
-          If CType(HttpContext.Current.ApplicationInstance, Global_asax).GetVarReplacer(Nothing).GlobalReplaceVar("[ONLYONFLEXYWORK]", isOnFlexywork) Then
+          If CType(System.Web.HttpContext.Current.ApplicationInstance, Global_asax).GetVarReplacer(Nothing).GlobalReplaceVar("[ONLYONFLEXYWORK]", isOnFlexywork) Then
             Dim isOnPrem As String = Nothing
-            If CType(HttpContext.Current.ApplicationInstance, Global_asax).GetVarReplacer(Nothing).GlobalReplaceVar("[ONPREMISE]", isOnPrem) Then
+            If CType(System.Web.HttpContext.Current.ApplicationInstance, Global_asax).GetVarReplacer(Nothing).GlobalReplaceVar("[ONPREMISE]", isOnPrem) Then
               Throw New InvalidOperationException("Can't create an user in this environment.")
             End If
           End If
           Dim validationHub As String = Nothing
-          If CType(HttpContext.Current.ApplicationInstance, Global_asax).GetVarReplacer(Nothing).GlobalReplaceVar("[ONLYONFLEXYWORK]", validationHub) Then
+          If CType(System.Web.HttpContext.Current.ApplicationInstance, Global_asax).GetVarReplacer(Nothing).GlobalReplaceVar("[ONLYONFLEXYWORK]", validationHub) Then
             Dim KW_IsMasterAdministeredEnvironment As String = Nothing
-            If CType(HttpContext.Current.ApplicationInstance, Global_asax).GetVarReplacer(Nothing).GlobalReplaceVar("[ISMASTERADMINISTEREDENV]", KW_IsMasterAdministeredEnvironment) Then
+            If CType(System.Web.HttpContext.Current.ApplicationInstance, Global_asax).GetVarReplacer(Nothing).GlobalReplaceVar("[ISMASTERADMINISTEREDENV]", KW_IsMasterAdministeredEnvironment) Then
               Throw New InvalidOperationException("Can't create an user in this environment.")
             End If
           End If

@@ -1,0 +1,50 @@
+Imports System.Configuration
+Imports System.Web
+Imports System.Web.Http
+Imports System.Web.Mvc
+Imports System.Web.Routing
+Imports OBRIVIA.Configuration.Tokens
+Imports OBRIVIA.Web
+
+''' <summary>The application: routes at start, and the signed-in user's configuration token on each request.</summary>
+Public Class Global_asax
+    Inherits HttpApplication
+
+    Protected Sub Application_Start(sender As Object, e As EventArgs)
+        GlobalConfiguration.Configure(Sub(c)
+                                          c.MapHttpAttributeRoutes() ' Web API: WHController's webhook routes
+                                          c.Filters.Add(New WebApiControllers.EndedResponseFilter())
+                                      End Sub)
+        RouteTable.Routes.IgnoreRoute("{resource}.axd/{*pathInfo}")
+        RouteTable.Routes.MapRoute("UI", "{controller}/{action}", Nothing, New String() {"OBRIVIA.Controlers.UI"})
+    End Sub
+
+    ''' <summary>A signed-in user without a token in its session (e.g. after a restart) gets a new one.</summary>
+    Protected Sub Application_PostAuthenticateRequest(sender As Object, e As EventArgs)
+        If Request.IsAuthenticated AndAlso GlobalVars.ConfToken Is Nothing Then GlobalVars.CreateConfToken(User.Identity.Name)
+    End Sub
+
+    ''' <summary>Answers [NAME] variables for token (Nothing: no user).</summary>
+    Public Function GetVarReplacer(token As ConfToken) As VarReplacer
+        Return New VarReplacer(token)
+    End Function
+
+    ''' <summary>Values of [NAME] variables: the app setting NAME, else the token user's variable NAME.</summary>
+    Public Class VarReplacer
+        Private ReadOnly _token As ConfToken
+
+        Public Sub New(token As ConfToken)
+            _token = token
+        End Sub
+
+        ''' <summary>True when the variable is defined; value receives it.</summary>
+        Public Function GlobalReplaceVar(name As String, ByRef value As String) As Boolean
+            Dim key = name.Trim("["c, "]"c)
+            Dim v As Object = ConfigurationManager.AppSettings(key)
+            If v Is Nothing AndAlso _token IsNot Nothing Then v = _token.UserSecurity.DefaultVars(key)
+            If v Is Nothing Then Return False
+            value = v.ToString()
+            Return True
+        End Function
+    End Class
+End Class
