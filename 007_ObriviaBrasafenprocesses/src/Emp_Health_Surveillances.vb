@@ -95,7 +95,7 @@ Public Class Emp_Health_Surveillances
                         Continue For
                     End If
                     ' No separator is added, so "report" and ".pdf" give "report.pdf".
-                    Dim content = doc("name") + doc("extension")
+                    Dim content As String = doc("name") + doc("extension")
                     Dim encodingno As Encoding = Encoding.GetEncoding("ISO-8859-8")
                     Dim contentBytes As Byte() = encodingno.GetBytes(content)
                     Dim utf8 As Encoding = Encoding.UTF8

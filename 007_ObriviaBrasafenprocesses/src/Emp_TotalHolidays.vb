@@ -174,9 +174,9 @@ Public Class Emp_TotalHolidays
                         holPerContract = Data.GetValue(String.Format("Select HolidaysNumber from Employees_ContractData where ContractId={0}", dt.Rows(dt.Rows.IndexOf(rowDr) - 1)("ContractId")))
 
                         If Not IsBlank(holPerContract) AndAlso holPerContract <> 0 Then
-                            total += holPerContract * (DateDiff(DateInterval.Day, CType(rowDr("StartDate"), Date), Convert.ToDateTime(aYear & "-01-01")) / 365)
+                            total += holPerContract * (DateDiff(DateInterval.Day, Convert.ToDateTime(aYear & "-01-01"), CType(rowDr("StartDate"), Date)) / 365)
                         Else
-                            total += adefaultHol * (DateDiff(DateInterval.Day, CType(rowDr("StartDate"), Date), Convert.ToDateTime(aYear & "-01-01")) / 365)
+                            total += adefaultHol * (DateDiff(DateInterval.Day, Convert.ToDateTime(aYear & "-01-01"), CType(rowDr("StartDate"), Date)) / 365)
                         End If
                     End If
 

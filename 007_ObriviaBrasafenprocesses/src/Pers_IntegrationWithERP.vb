@@ -458,8 +458,8 @@ Public Class Pers_IntegrationWithERP
                     EntityERP("SexoH") = True
 
                 End If
-                ' Blocked 1 becomes ERP state -1, and every other value becomes 0.
-                EntityERP("IdEstado") = IIf(Entity("Blocked") = 1, -1, 0)
+                ' A set Blocked (true or non-zero) becomes ERP state -1, otherwise 0.
+                EntityERP("IdEstado") = IIf(Entity("Blocked") <> 0, -1, 0)
 
 
             ElseIf Entity.Name = "emp_EmployeePersonalData" Then

@@ -151,7 +151,7 @@ Public Class Pers_IntegrationWithTribus
         Try
 
             'delete page modules
-            Dim ObjCol As New EntityCollection("sysPageModules", "PageName='emp_InitPage' and ModuleName like 'Pers_%'", Ret.ConfToken)
+            Dim ObjCol As New EntityCollection("sysPageModules", "ConnStringID='TribusConnectionString'", Ret.ConfToken)
             If ObjCol.Delete(False) Then
                 Ret.Success = True
                 Ret.Refresh = True

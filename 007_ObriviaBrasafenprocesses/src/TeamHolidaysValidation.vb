@@ -90,8 +90,8 @@ Public Class TeamHolidaysValidation
     Public Shared Function ChangeStatusPendingHolidays(RegId As Integer, Validation As Boolean, EmployeeId As Integer, DenyReason As String, fromTimeline As Boolean, Validationtype As Integer, ByRef Ret As ProcessHelper) As Boolean
 
         Try
-            Dim holiday As EntityObject = New EntityObject("emp_Employee_Holiday", "Employees_Holidays.RegId = " & RegId, Ret.ConfToken)
             ValidationHoliday(RegId, Validation, Validationtype, Ret, DenyReason)
+            Dim holiday As EntityObject = New EntityObject("emp_Employee_Holiday", "Employees_Holidays.RegId = " & RegId, Ret.ConfToken)
             Dim Status = holiday.Item("StatusId")
             If (fromTimeline) Then
                 If (Status = 3) Then
@@ -122,8 +122,8 @@ Public Class TeamHolidaysValidation
             Else
                 subject = "<a href='" & path & "'><b>" & trans.Translate("Please validate the requests", eTranslation_Areas.WebServer) & "</b></a>"
             End If
-            Dim responable = SendPendingHolidaysNotificationsToHHRR(data, Datat, trans, subject, Ret)
-            Dim hhrr = SendPendingHolidaysResponsable(data, Datat, trans, subject, Ret)
+            Dim responable = SendPendingHolidaysNotificationsToHHRR(Datat, data, trans, subject, Ret)
+            Dim hhrr = SendPendingHolidaysResponsable(Datat, data, trans, subject, Ret)
 
             If (responable AndAlso hhrr) Then
                 Ret.Success = True
