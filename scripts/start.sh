@@ -1,19 +1,28 @@
 #!/usr/bin/env bash
 # The start command: installs what is needed, starts PostgreSQL with fresh databases, builds the solution and
 # serves the web application (001_OBRIVIA/src) on http://127.0.0.1:8080: nginx in front of fastcgi-mono-server4.
-# A previous run is stopped first. Logs: /tmp/obrivia-fastcgi.log, /tmp/obrivia-nginx-*.log.
+# A previous run is stopped first. Logs: /tmp/obrivia-fastcgi.log, /tmp/obrivia-nginx-*.log, /tmp/obrivia-azuredirectory.log.
 set -euo pipefail
 cd "$(dirname "$0")/.."
+# What starts below (servers, build servers) must not hold a caller's lock file open: close inherited *.lock descriptors.
+for fd in /proc/$$/fd/*; do case "$(readlink "$fd" || true)" in *.lock) eval "exec ${fd##*/}>&-" ;; esac; done
 bash scripts/setup.sh
 dotnet build OBRIVIA.sln -nologo -v q
 
-for f in /tmp/obrivia-nginx.pid /tmp/obrivia-fastcgi.pid; do
+for f in /tmp/obrivia-nginx.pid /tmp/obrivia-fastcgi.pid /tmp/obrivia-azuredirectory.pid; do
   pid=$(cat "$f" 2>/dev/null || true)
   if [ -n "$pid" ] && kill "$pid" 2>/dev/null; then
     while kill -0 "$pid" 2>/dev/null; do sleep 0.2; done
   fi
   rm -f "$f"
 done
+# The daemons must not keep a caller's lock (flock FILE cmd hands its locked file down as fd 3).
+for fd in $(ls /proc/$$/fd); do if [ "$fd" -gt 2 ] && [ "$fd" -lt 10 ]; then eval "exec $fd>&-"; fi; done
+
+# The Azure directory stand-in (stubs/AzureDirectory) with the client registered in Web.config.
+setsid nohup mono stubs/AzureDirectory/bin/Debug/AzureDirectory.exe 8085 obrivia-portal obrivia-secret \
+  >/tmp/obrivia-azuredirectory.log 2>&1 </dev/null &
+echo $! >/tmp/obrivia-azuredirectory.pid
 
 mkdir -p /tmp/obrivia-nginx
 setsid nohup fastcgi-mono-server4 /applications=/:"$PWD/001_OBRIVIA/src" /socket=tcp:127.0.0.1:9001 \

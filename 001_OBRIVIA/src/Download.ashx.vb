@@ -115,10 +115,10 @@ Public Class Download : Implements System.Web.IHttpHandler
                     If Not Utilities.General.Util.IsBlank(miniature) Then
                         context.Response.BinaryWrite(miniature)
                     Else
-                        context.Response.TransmitFile(doc.Path)
+                        context.Response.WriteFile(doc.Path) ' not TransmitFile: on Mono it flushes, and the headers below then fail
                     End If
                 Else
-                    context.Response.TransmitFile(doc.Path)
+                    context.Response.WriteFile(doc.Path)
                 End If
                 ' The viewer gets the file inline with a MIME type taken from its name; a download
                 ' uses an attachment with the default type.

@@ -22,6 +22,9 @@ Public Class Global_asax
     ''' <summary>A signed-in user without a token in its session (e.g. after a restart) gets a new one.</summary>
     Protected Sub Application_PostAuthenticateRequest(sender As Object, e As EventArgs)
         If Request.IsAuthenticated AndAlso GlobalVars.ConfToken Is Nothing Then GlobalVars.CreateConfToken(User.Identity.Name)
+        ' Mono's GenericPrincipal lists no Identities (Download.ashx reads them): the user as a ClaimsPrincipal.
+        Dim cp = TryCast(User, Global.System.Security.Claims.ClaimsPrincipal)
+        If Request.IsAuthenticated AndAlso cp IsNot Nothing AndAlso Not cp.Identities.Any() Then Context.User = New Global.System.Security.Claims.ClaimsPrincipal(User.Identity)
     End Sub
 
     ''' <summary>Answers [NAME] variables for token (Nothing: no user).</summary>

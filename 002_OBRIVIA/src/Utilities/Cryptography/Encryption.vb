@@ -20,13 +20,18 @@ Public Class Encryption
             Return Convert.ToBase64String(a.IV.Concat(a.CreateEncryptor().TransformFinalBlock(data, 0, data.Length)).ToArray())
         End Using
     End Function
+    ''' <summary>The plain text; empty when text is no cipher text of this key (an unknown download token reads as no document).</summary>
     Public Function DeCrypt(text As String) As String
-        Dim data = Convert.FromBase64String(text)
-        Using a = Aes.Create()
-            a.Key = _key
-            a.IV = data.Take(16).ToArray()
-            Return Encoding.UTF8.GetString(a.CreateDecryptor().TransformFinalBlock(data, 16, data.Length - 16))
-        End Using
+        Try
+            Dim data = Convert.FromBase64String(text)
+            Using a = Aes.Create()
+                a.Key = _key
+                a.IV = data.Take(16).ToArray()
+                Return Encoding.UTF8.GetString(a.CreateDecryptor().TransformFinalBlock(data, 16, data.Length - 16))
+            End Using
+        Catch ex As Exception When TypeOf ex Is FormatException OrElse TypeOf ex Is ArgumentException OrElse TypeOf ex Is CryptographicException
+            Return ""
+        End Try
     End Function
 End Class
 End Namespace
