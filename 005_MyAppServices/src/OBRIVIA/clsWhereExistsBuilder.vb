@@ -19,8 +19,24 @@ Public Class WhereExistsBuilder
         _propertySelects = propertySelects
     End Sub
 
+    ''' <summary>EXISTS over the path tables and the search table, each joined by its keys (column → SQL of the table before),
+    ''' with each search property's condition text (e.g. "= @p0": the values stay the caller's parameters).</summary>
     Public Function GetExists() As String
-        Return ""
+        Dim tables As New List(Of String), conds As New List(Of String)
+        Dim add = Sub(table As String, keys As BaseCollection)
+                      tables.Add("[" & table.Replace(".", "].[") & "]")
+                      For Each k As String In keys.Keys
+                          conds.Add(tables.Last() & ".[" & k & "] = " & keys(k).ToString())
+                      Next
+                  End Sub
+        For Each p In If(_pathObjects, New Dictionary(Of String, PathObject)).Values
+            add(p.ObjectTable, p.TableKeys)
+        Next
+        add(_searchObjectTable, _objectKeys)
+        For Each k As String In _searchProps.Keys
+            conds.Add(tables.Last() & ".[" & k & "] " & _searchProps(k).ToString())
+        Next
+        Return "EXISTS (SELECT 1 FROM " & String.Join(", ", tables) & " WHERE " & String.Join(" AND ", conds) & ")"
     End Function
 End Class
 Public Class PathObject

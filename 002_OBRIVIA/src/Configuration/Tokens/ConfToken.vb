@@ -97,8 +97,8 @@ Namespace Configuration.Tokens
             Return Path.GetFullPath(Path.Combine(root, rel))
         End Function
 
+        ''' <summary>The app domain's base folder (a hosted web application's root) and app setting ApplicationPath; not HostingEnvironment, whose use on Mono switches a test process to the web configuration.</summary>
         Private Shared Function AppRoot() As String
-            If System.Web.Hosting.HostingEnvironment.IsHosted Then Return System.Web.HttpRuntime.AppDomainAppPath
             Return Path.GetFullPath(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, If(System.Configuration.ConfigurationManager.AppSettings("ApplicationPath"), "")))
         End Function
     End Class
