@@ -2,18 +2,20 @@ Imports System.Configuration
 Imports System.Data.Common
 Imports OBRIVIA.Utilities.General
 Namespace Data
-''' <summary>Runs SQL and procedures on one named connection, kept open until Close; failures go to LastException, not thrown.</summary>
+''' <summary>Runs SQL and procedures on one named connection, closed after each call unless keepOpen (then at Close); failures go to LastException, not thrown.</summary>
 Public Class DataManager
     Private _factory As DbProviderFactory
     Private _conn As DbConnection
+    Private ReadOnly _keepOpen As Boolean
     ''' <summary>Name of the connection string in the configuration file.</summary>
     Public ReadOnly Property ConnectionName As String
     ''' <summary>Error of the last call; Nothing when it succeeded.</summary>
     Public Property LastException As Exception
 
-    ''' <summary>The 2nd and 3rd arguments (every caller passes False / Nothing) are accepted and not used.</summary>
+    ''' <summary>keepOpen: keep the connection between calls (else it goes back to the pool after each call); options is not used.</summary>
     Public Sub New(connName As String, Optional keepOpen As Boolean = False, Optional options As Object = Nothing)
         ConnectionName = connName
+        _keepOpen = keepOpen
     End Sub
 
     ''' <summary>Rows of a query; params: Nothing, a list of DbParameter or a BaseCollection (key → @key).</summary>
@@ -94,6 +96,8 @@ Public Class DataManager
         Catch ex As Exception
             LastException = ex
             Return Nothing
+        Finally
+            If Not _keepOpen Then Close()
         End Try
     End Function
 

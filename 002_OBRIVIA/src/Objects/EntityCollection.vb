@@ -2,6 +2,8 @@ Imports OBRIVIA.Data
 Imports OBRIVIA.Objects.Settings
 Imports OBRIVIA.Configuration.Tokens
 Imports OBRIVIA.Utilities.General
+Imports OBRIVIA.User.Interface.UserNavigateNodes
+Imports NavNode = OBRIVIA.User.Interface.UserNavigateNodes.NavigationNode
 
 Namespace Objects
     ''' <summary>The rows of an object matching its fixed filter and a where text, as EntityObjects of its DefaultChild.</summary>
@@ -80,6 +82,57 @@ Namespace Objects
             Finally
                 DataManager.Close()
             End Try
+        End Function
+
+        ''' <summary>Settings of the collection's items (its DefaultChild).</summary>
+        Public ReadOnly Property ChildConfiguration As ObjectSettings
+            Get
+                Return _child
+            End Get
+        End Property
+
+        ''' <summary>A page of the rows matching filter too; withDescrips: with each described property's [Prop_Descrip]; keysOnly: only the key columns.</summary>
+        Public Function GetPageData(page As Integer, pageSize As Integer, filter As String, withDescrips As Boolean, orderBy As String, keysOnly As Boolean) As DataTable
+            Dim cols = If(keysOnly, String.Join(", ", _child.KeyFields.Select(Function(k) Table & "." & SqlName(k))), Table & ".*")
+            Return Paged(cols & If(withDescrips, Descrips(_child, _token), ""), page, pageSize, filter, orderBy)
+        End Function
+
+        ''' <summary>A page of the named view of the items' object (blank: all columns) over the rows matching filter too.</summary>
+        Public Function GetDataView(viewName As String, page As Integer, pageSize As Integer, filter As String, orderBy As String) As DataTable
+            Return Paged(ViewColumns(_child, _token, viewName, Table), page, pageSize, filter, orderBy)
+        End Function
+
+        Private Function Paged(cols As String, page As Integer, size As Integer, filter As String, orderBy As String) As DataTable
+            Try
+                Return Rows(Configuration, DataManager, cols, Table, {Configuration.Where, _where, filter}, orderBy, page, size)
+            Finally
+                DataManager.Close()
+            End Try
+        End Function
+
+        ''' <summary>Rows of the named view matching filter too.</summary>
+        Public Function GetDataViewCount(viewName As String, filter As String) As Integer
+            Try
+                Return EntityViews.Count(Configuration, DataManager, ViewColumns(_child, _token, viewName, Table), Table, {Configuration.Where, _where, filter})
+            Finally
+                DataManager.Close()
+            End Try
+        End Function
+
+        ''' <summary>The collection's templates of a type (blank: all) by id.</summary>
+        Public Function GetTemplateList(templateType As String) As Dictionary(Of String, Template)
+            Return Templates(Configuration, _token, templateType)
+        End Function
+
+        ''' <summary>The collection's template of that id; unknown id throws.</summary>
+        Public Function GetTemplate(templateId As String) As Template
+            Return Templates(Configuration, _token, Nothing, templateId).Values.First()
+        End Function
+
+        ''' <summary>Node of the new or edit form of an item, of the delete of the selection, or of the collection itself, enabled by the user's rights.</summary>
+        Public Function NavigationNode(nodeType As eNodeType) As NavNode Implements IEntity.NavigationNode
+            Return Node(nodeType, If(nodeType <= eNodeType.EditMaintForm, _child.ObjectName, Configuration.ObjectName), If(nodeType = eNodeType.NewMaintForm, "", _where),
+                        {_child.CanInsert, _child.CanUpdate, _child.CanDelete, Configuration.CanView}(nodeType))
         End Function
 
         Public Function GetEnumerator() As IEnumerator(Of EntityObject) Implements IEnumerable(Of EntityObject).GetEnumerator

@@ -5,11 +5,14 @@ Imports OBRIVIA.Objects.Settings
 Imports OBRIVIA.Configuration.Tokens
 Imports OBRIVIA.Processing
 Imports OBRIVIA.Utilities.General
+Imports OBRIVIA.User.Interface.UserNavigateNodes
+Imports NavNode = OBRIVIA.User.Interface.UserNavigateNodes.NavigationNode
 
 Namespace Objects
     ''' <summary>What entities and collections share.</summary>
     Public Interface IEntity
         ReadOnly Property Configuration As ObjectSettings
+        Function NavigationNode(nodeType As eNodeType) As NavNode
     End Interface
 
     ''' <summary>One row of an object's table: read by a where text, properties = the table's columns, saved by its key fields.</summary>
@@ -302,6 +305,77 @@ Namespace Objects
             Finally
                 Done()
             End Try
+        End Function
+        ''' <summary>Property settings by name: ClientReadOnly, CanEdit, CanView, DataType (.NET type name).</summary>
+        Public ReadOnly Property Properties As Dictionary(Of String, PropertySettings)
+            Get
+                Return Configuration.Fields
+            End Get
+        End Property
+
+        ''' <summary>Names and values (DBNull as Nothing) of the properties in fields (blank: all); viewableOnly: without those the user may not view.</summary>
+        Public Function BasicProperties(fields As String, viewableOnly As Boolean) As BasicPropertyCollection
+            Dim keep = If(fields, "").Split(","c).Select(Function(f) f.Trim()).Where(Function(f) f <> "").ToList()
+            Dim b As New BasicPropertyCollection
+            For Each p In Configuration.Fields.Values
+                If (keep.Count = 0 OrElse keep.Contains(p.PropertyName, StringComparer.OrdinalIgnoreCase)) AndAlso (p.CanView OrElse Not viewableOnly) Then
+                    Dim v = Me(p.PropertyName)
+                    b(p.PropertyName) = New BasicProperty With {.Value = If(IsDBNull(v), Nothing, v)}
+                End If
+            Next
+            Return b
+        End Function
+
+        ''' <summary>Where text of the stored row ("1 = 0" while new).</summary>
+        Private Function RowWhere() As String
+            Return If(_isNew, "1 = 0", KeyWhereString)
+        End Function
+
+        ''' <summary>A page of the named view (blank: all columns) over this entity's row and filter; fields: columns kept (blank: all); pars: values of @names in filter.</summary>
+        Public Function GetDataView(viewName As String, page As Integer, pageSize As Integer, filter As String, orderBy As String, fields As String, pars As List(Of DbParameter)) As DataTable
+            Try
+                Return Rows(Configuration, DataManager, ViewColumns(Configuration, ConfToken, viewName, SqlName(TableName)), SqlName(TableName), {RowWhere(), filter}, orderBy, page, pageSize, fields, pars)
+            Finally
+                Done()
+            End Try
+        End Function
+
+        ''' <summary>Rows of the named view over this entity's row and filter.</summary>
+        Public Function GetDataViewCount(viewName As String, filter As String) As Integer
+            Try
+                Return EntityViews.Count(Configuration, DataManager, ViewColumns(Configuration, ConfToken, viewName, SqlName(TableName)), SqlName(TableName), {RowWhere(), filter})
+            Finally
+                Done()
+            End Try
+        End Function
+
+        ''' <summary>Column names of the named view (blank: the table), only those in fields when given.</summary>
+        Public Function GetViewColumnsNames(viewName As String, fields As String) As List(Of String)
+            Try
+                Return ColumnNames(Configuration, ConfToken, DataManager, viewName, SqlName(TableName), fields)
+            Finally
+                Done()
+            End Try
+        End Function
+
+        ''' <summary>The object's templates of a type (blank: all) by id.</summary>
+        Public Function GetTemplateList(templateType As String) As Dictionary(Of String, Template)
+            Return Templates(Configuration, ConfToken, templateType)
+        End Function
+
+        ''' <summary>The object's template of that id; unknown id throws.</summary>
+        Public Function GetTemplate(templateId As String) As Template
+            Return Templates(Configuration, ConfToken, Nothing, templateId).Values.First()
+        End Function
+
+        ''' <summary>Records that the user viewed this entity.</summary>
+        Public Sub LogView()
+            EntityViews.LogView(Configuration, ConfToken, RowWhere())
+        End Sub
+
+        ''' <summary>Node of the new, edit or delete form of this entity or of the entity itself, enabled by the user's rights (all but new need a stored row).</summary>
+        Public Function NavigationNode(nodeType As eNodeType) As NavNode Implements IEntity.NavigationNode
+            Return Node(nodeType, Name, If(nodeType = eNodeType.NewMaintForm, "", RowWhere()), {CanInsert, Not _isNew AndAlso CanUpdate, Not _isNew AndAlso CanDelete, Not _isNew AndAlso CanView}(nodeType))
         End Function
     End Class
 End Namespace

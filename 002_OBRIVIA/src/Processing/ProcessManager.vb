@@ -19,6 +19,8 @@ Namespace Processing
             Public Property WarningMessage As String
             Public Property Refresh As Boolean
             Public Property CloseParamWindow As Boolean
+            ''' <summary>The user the process runs for; never sent to the client (MVC and Web API JSON).</summary>
+            <Global.System.Web.Script.Serialization.ScriptIgnore, Newtonsoft.Json.JsonIgnore>
             Public ReadOnly Property ConfToken As ConfToken
 
             Public Sub New(token As ConfToken)
@@ -119,7 +121,7 @@ Namespace Processing
                 ElseIf String.Equals(ps(i).Name, "Entity", StringComparison.OrdinalIgnoreCase) Then
                     args(i) = entity
                 ElseIf values.TryGetValue(ps(i).Name, v) Then
-                    args(i) = ToType(v, pt, If(pt.IsValueType, Activator.CreateInstance(pt), Nothing))
+                    args(i) = If(pt Is GetType(Object), v, ToType(v, pt, If(pt.IsValueType, Activator.CreateInstance(pt), Nothing))) ' an Object parameter gets the value as given (DBNull stays)
                 ElseIf ps(i).IsOptional Then
                     args(i) = ps(i).DefaultValue
                 Else

@@ -13,16 +13,19 @@ Public Class WebSession
     Public ReadOnly Cookies As New CookieContainer()
     Public LastStatus As Integer
     Public LastHeaders As WebHeaderCollection
+    ''' <summary>Headers sent with every request (e.g. Authorization).</summary>
+    Public ReadOnly Headers As New WebHeaderCollection()
 
-    ''' <summary>Posts the login form with the page's hidden fields; Nothing when the sign-in is refused.</summary>
-    Public Shared Function SignIn(Optional user As String = "admin", Optional password As String = "obrivia") As WebSession
+    ''' <summary>Posts the login form with the page's hidden fields (returnUrl: the page's ReturnUrl); Nothing when the sign-in is refused.</summary>
+    Public Shared Function SignIn(Optional user As String = "admin", Optional password As String = "obrivia", Optional returnUrl As String = Nothing) As WebSession
         Dim s As New WebSession()
-        Dim page = s.Send("GET", "login.aspx", Nothing, Nothing)
+        Dim path = "login.aspx" & If(returnUrl Is Nothing, "", "?ReturnUrl=" & Uri.EscapeDataString(returnUrl))
+        Dim page = s.Send("GET", path, Nothing, Nothing)
         Dim form As New StringBuilder("UserName=" & Uri.EscapeDataString(user) & "&Password=" & Uri.EscapeDataString(password) & "&LoginButton=Sign+in")
         For Each m As Match In Regex.Matches(page, "<input type=""hidden"" name=""([^""]+)"" id=""[^""]*"" value=""([^""]*)""")
             form.Append("&" & m.Groups(1).Value & "=" & Uri.EscapeDataString(WebUtility.HtmlDecode(m.Groups(2).Value)))
         Next
-        s.Send("POST", "login.aspx", form.ToString(), "application/x-www-form-urlencoded")
+        s.Send("POST", path, form.ToString(), "application/x-www-form-urlencoded")
         Return If(s.LastStatus = 302, s, Nothing)
     End Function
 
@@ -32,6 +35,7 @@ Public Class WebSession
         req.Method = method
         req.CookieContainer = Cookies
         req.AllowAutoRedirect = False
+        req.Headers.Add(Headers)
         If body IsNot Nothing Then
             req.ContentType = contentType
             Dim bytes = Encoding.UTF8.GetBytes(body)

@@ -10,8 +10,10 @@ Namespace Objects.Settings
         Container = 2
     End Enum
 
-    ''' <summary>A view template of an object.</summary>
+    ''' <summary>A view template of an object (table templates): its id, type and the named view giving its data (blank: the object's rows).</summary>
     Public Class Template
+        Public Property TemplateId As String
+        Public Property TypeId As String
         Public Property DataViewName As String
     End Class
 
