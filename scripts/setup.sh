@@ -4,7 +4,7 @@
 set -euo pipefail
 cd "$(dirname "$0")/.."
 
-packages="mono-devel mono-fastcgi-server4 nginx-light libmono-system-web-mvc3.0-cil postgresql libgdiplus"
+packages="mono-devel mono-fastcgi-server4 nginx-light libmono-system-web-mvc3.0-cil postgresql libgdiplus dovecot-imapd"
 missing=""
 for p in $packages; do dpkg -s "$p" >/dev/null 2>&1 || missing="$missing $p"; done
 if [ -n "$missing" ]; then
