@@ -9,7 +9,7 @@ for fd in /proc/$$/fd/*; do case "$(readlink "$fd" || true)" in *.lock) eval "ex
 bash scripts/setup.sh
 dotnet build OBRIVIA.sln -nologo -v q
 
-for f in /tmp/obrivia-nginx.pid /tmp/obrivia-fastcgi.pid /tmp/obrivia-azuredirectory.pid; do
+for f in /tmp/obrivia-nginx.pid /tmp/obrivia-fastcgi.pid /tmp/obrivia-azuredirectory.pid /tmp/obrivia-blobstorage.pid /tmp/obrivia-formrecognizer.pid; do
   pid=$(cat "$f" 2>/dev/null || true)
   if [ -n "$pid" ] && kill "$pid" 2>/dev/null; then
     while kill -0 "$pid" 2>/dev/null; do sleep 0.2; done
@@ -23,6 +23,16 @@ for fd in $(ls /proc/$$/fd); do if [ "$fd" -gt 2 ] && [ "$fd" -lt 10 ]; then eva
 setsid nohup mono stubs/AzureDirectory/bin/Debug/AzureDirectory.exe 8085 obrivia-portal obrivia-secret \
   >/tmp/obrivia-azuredirectory.log 2>&1 </dev/null &
 echo $! >/tmp/obrivia-azuredirectory.pid
+# Blob storage and form recognition stand-ins (stubs/BlobStorage, stubs/FormRecognizer) with the account, key and
+# container of the AZURE_* / AI_* settings; logs /tmp/obrivia-blobstorage.log, /tmp/obrivia-formrecognizer.log.
+setsid nohup mono stubs/BlobStorage/bin/Debug/BlobStorage.exe 10000 obrivia b2JyaXZpYS1zdG9yYWdlLWtleQ== documents \
+  >/tmp/obrivia-blobstorage.log 2>&1 </dev/null &
+echo $! >/tmp/obrivia-blobstorage.pid
+setsid nohup mono stubs/FormRecognizer/bin/Debug/FormRecognizer.exe 8086 obrivia-ai-key \
+  >/tmp/obrivia-formrecognizer.log 2>&1 </dev/null &
+echo $! >/tmp/obrivia-formrecognizer.pid
+# The mail module's IMAP server (Dovecot on 127.0.0.1:1143) with a fresh test mailbox.
+bash scripts/mailbox.sh
 
 mkdir -p /tmp/obrivia-nginx
 setsid nohup fastcgi-mono-server4 /applications=/:"$PWD/001_OBRIVIA/src" /socket=tcp:127.0.0.1:9001 \

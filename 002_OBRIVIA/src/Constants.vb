@@ -146,9 +146,9 @@ Public Module Constants
     Public Const cBlobSASTokenReturn As String = "st={0}&se={1}&sv={2}&sr=b&sp=r"
     Public Const cBlobPutResourceDateTimeFormat As String = "yyyy-MM-dd'T'HH:mm:ss'Z'"
     ''' <summary>Blob service address, {0} = account: setting AZURE_STORAGE_URL (this machine), else the cloud's; then the URLs of a blob, a blob with a SAS query ({3}), List Blobs, List Containers.</summary>
-    Private Function BlobService() As String : Return If(Config.AppSettings("AZURE_STORAGE_URL").Value, "https://{0}.blob.core.windows.net") : End Function
-    Public Function cBlobCreateCommand() As String : Return BlobService() & "/{1}/{2}" : End Function
-    Public Function cUrlSas() As String : Return BlobService() & "/{1}/{2}?{3}" : End Function
-    Public Function cBlobListCommand() As String : Return BlobService() & "/{1}?restype=container&comp=list" : End Function
-    Public Function cBlobContainerListCommand() As String : Return BlobService() & "/?comp=list" : End Function
+    Private ReadOnly BlobService As String = If(Config.AppSettings("AZURE_STORAGE_URL").Value, "https://{0}.blob.core.windows.net")
+    Public ReadOnly cBlobCreateCommand As String = BlobService & "/{1}/{2}"
+    Public ReadOnly cUrlSas As String = BlobService & "/{1}/{2}?{3}"
+    Public ReadOnly cBlobListCommand As String = BlobService & "/{1}?restype=container&comp=list"
+    Public ReadOnly cBlobContainerListCommand As String = BlobService & "/?comp=list"
 End Module

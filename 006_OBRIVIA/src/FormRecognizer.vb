@@ -503,7 +503,7 @@ Public Class FormRecognizer
             Dim DateX = cBlobWriteDateX
             ' Worked out once and reused for the header and the signed string, so both carry the
             ' same text.
-            Dim DateVersionHeader = Now.GetDateTimeFormats()(125)
+            Dim DateVersionHeader = Now.ToString("R")
             Dim VersionHeader = cBlobVersion
 
             ' The signed resource escapes quote marks the same way as the SAS body.
@@ -561,7 +561,7 @@ Public Class FormRecognizer
         Dim EscapedFileName As String = FileName
 
         Try
-            Dim DateVersionHeader = Now.GetDateTimeFormats()(125)
+            Dim DateVersionHeader = Now.ToString("R")
             Dim VersionHeader = cBlobVersion
 
             Dim UrlResource As String = String.Format(cBlobPutResourceURL, StorageName, ContainerName, Replace(EscapedFileName, cQuoteMark, cDoublePercentage))
@@ -608,7 +608,7 @@ Public Class FormRecognizer
         Dim Params As New List(Of ParamApi)
 
         Try
-            Dim DateVersionHeader = Now.GetDateTimeFormats()(125)
+            Dim DateVersionHeader = Now.ToString("R")
             Dim VersionHeader = cBlobVersion
 
             Dim UrlResource As String = String.Format(cBlobGetList, StorageName, ContainerName) + cSlashAndUrlContent
@@ -648,7 +648,7 @@ Public Class FormRecognizer
         Dim Params As New List(Of ParamApi)
 
         Try
-            Dim DateVersionHeader = Now.GetDateTimeFormats()(125)
+            Dim DateVersionHeader = Now.ToString("R")
             Dim VersionHeader = cBlobVersion
 
             Dim UrlResource As String = String.Format(cBlobGetContainers, StorageName) + cSlashAndUrlContainerList
@@ -691,7 +691,7 @@ Public Class FormRecognizer
 
         Try
             Dim DateX = cBlobWriteDateX
-            Dim DateVersionHeader = Now.GetDateTimeFormats()(125)
+            Dim DateVersionHeader = Now.ToString("R")
             Dim VersionHeader = cBlobVersion
 
             Dim UrlResource As String = String.Format(cBlobPutResourceURL, StorageName, ContainerName, Replace(BlobName, cQuoteMark, cDoublePercentage))
