@@ -191,8 +191,9 @@ Public Class AzureAuth
         Else
             'Get Access Code 
             Dim p2 = New Uri(azureendpoint)
-            ' AbsoluteUri gives the escaped form of the built authorize address.
-            Response.Redirect(p2.AbsoluteUri)
+            ' AbsoluteUri gives the escaped form of the built authorize address. The request is not
+            ' ended by aborting the thread: on Mono that abort can resurface in a later request.
+            Response.Redirect(p2.AbsoluteUri, False)
         End If
 
 
