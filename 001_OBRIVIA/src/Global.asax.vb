@@ -27,6 +27,11 @@ Public Class Global_asax
         If Request.IsAuthenticated AndAlso cp IsNot Nothing AndAlso Not cp.Identities.Any() Then Context.User = New Global.System.Security.Claims.ClaimsPrincipal(User.Identity)
     End Sub
 
+    ''' <summary>An abort still requested when the request ends (Response.End outside a page) is cancelled, so Mono can't deliver it in the next request of this thread.</summary>
+    Protected Sub Application_EndRequest(sender As Object, e As EventArgs)
+        If (Threading.Thread.CurrentThread.ThreadState And Threading.ThreadState.AbortRequested) <> 0 Then Threading.Thread.ResetAbort()
+    End Sub
+
     ''' <summary>Answers [NAME] variables for token (Nothing: no user).</summary>
     Public Function GetVarReplacer(token As ConfToken) As VarReplacer
         Return New VarReplacer(token)

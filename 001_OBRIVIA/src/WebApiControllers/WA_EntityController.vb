@@ -64,7 +64,11 @@ Namespace WebApiControllers
         Inherits ExceptionFilterAttribute
 
         Public Overrides Sub OnException(c As HttpActionExecutedContext)
-            If TypeOf c.Exception.GetBaseException() Is ThreadAbortException Then c.Response = c.Request.CreateResponse(CType(System.Web.HttpContext.Current.Response.StatusCode, HttpStatusCode))
+            If TypeOf c.Exception.GetBaseException() Is ThreadAbortException Then
+                c.Response = c.Request.CreateResponse(CType(System.Web.HttpContext.Current.Response.StatusCode, HttpStatusCode))
+                ' Web API swallowed the abort: cancel it, else Mono delivers it later in another request of this thread.
+                If (Thread.CurrentThread.ThreadState And ThreadState.AbortRequested) <> 0 Then Thread.ResetAbort()
+            End If
         End Sub
     End Class
 End Namespace
