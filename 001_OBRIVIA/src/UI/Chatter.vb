@@ -51,7 +51,7 @@ Namespace UI
         ''' <summary>New content; given attachments: those with a DocGuid stay, new ones are stored, the others are removed.</summary>
         Public Shared Function UpdateMessage(messageId As String, content As String, attachments As Attachment()) As Object
             Check(content, attachments)
-            Dim m = Find(Msg, "[MessageId] = " & Lit(If(messageId, "").ToUpper()))
+            Dim m = Find(Msg, "[MessageId] = " & SqlLiteral(If(messageId, "").ToUpper()))
             m("Content") = content
             m("Updated") = Now
             If Not m.Update() Then Throw m.LastException

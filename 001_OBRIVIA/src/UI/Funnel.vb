@@ -1,5 +1,6 @@
 Imports System.Text
 Imports System.Web
+Imports OBRIVIA.Objects
 Imports OBRIVIA.Utilities.General
 
 Namespace UI
@@ -8,12 +9,12 @@ Namespace UI
         ''' <summary>HTML: the stages in value order, each with its count, width by count, linked to pageName showing its rows.</summary>
         Public Shared Function GetHTML(objectName As String, objectWhere As String, additionalWhere As String, moduleName As String, pageName As String) As String
             Dim m = ModuleRow(moduleName, objectName)
-            Dim s = Settings(objectName), col = Br(m("groupproperty").ToString())
+            Dim s = Settings(objectName), col = SqlName(m("groupproperty").ToString())
             Dim t = Rows(s.ConnStringId, "SELECT " & col & " AS v, COUNT(*) AS n" & From(s, {objectWhere, additionalWhere}) & " GROUP BY " & col & " ORDER BY " & col).Rows.Cast(Of DataRow)()
             Dim max = t.Select(Function(r) CLng(r("n"))).DefaultIfEmpty(1).Max()
             Dim html As New StringBuilder("<div class=""flx-funnel"">")
             For Each r In t
-                Dim where = String.Join(" AND ", {objectWhere, additionalWhere, col & If(IsDBNull(r("v")), " IS NULL", " = " & Lit(r("v")))}.Where(Function(w) Not Util.IsBlank(w)).Select(Function(w) "(" & w & ")"))
+                Dim where = String.Join(" AND ", {objectWhere, additionalWhere, col & If(IsDBNull(r("v")), " IS NULL", " = " & SqlLiteral(r("v")))}.Where(Function(w) Not Util.IsBlank(w)).Select(Function(w) "(" & w & ")"))
                 html.AppendFormat("<a class=""flx-funnel-stage"" style=""width:{0}%"" href=""{1}"">{2} <span class=""badge"">{3}</span></a>", 100 * CLng(r("n")) \ max,
                                   HttpUtility.HtmlAttributeEncode(PageLink(pageName, URL.PageType.List, objectName, where)), HttpUtility.HtmlEncode(If(V(r("v")), "-")), r("n"))
             Next

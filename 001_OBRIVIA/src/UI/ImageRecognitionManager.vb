@@ -11,7 +11,7 @@ Namespace UI
         Private Shared Function Found(objectName As String, objectId As String, imageId As String, additionalWhere As String, imageClassId As String) As IEnumerable(Of DataRow)
             Settings(objectName)
             Dim vals As Object() = {objectName, objectId, imageId, imageClassId}, cols = {"ObjectName", "ObjectId", "ImageId", "ImageClassId"}
-            Dim w = Enumerable.Range(0, 4).Where(Function(i) Not Util.IsBlank(vals(i))).Select(Function(i) "[images]." & Br(cols(i)) & " = @p" & i).ToList()
+            Dim w = Enumerable.Range(0, 4).Where(Function(i) Not Util.IsBlank(vals(i))).Select(Function(i) "[images]." & SqlName(cols(i)) & " = @p" & i).ToList()
             If Not Util.IsBlank(additionalWhere) Then w.Add("(" & additionalWhere & ")")
             Return Rows(Conf, "SELECT [images].*, (SELECT [FilePath] FROM [documents_versions] WHERE [DocGuid] = [images].[DocGuid] AND [Revision] = 0) AS [FilePath] FROM [images] WHERE " &
                         String.Join(" AND ", w) & " ORDER BY [MainImage] DESC, [OrderNumber], [ImageId]", vals).Rows.Cast(Of DataRow)()
@@ -19,7 +19,7 @@ Namespace UI
 
         ''' <summary>The image imageId of objectName.</summary>
         Private Shared Function Image(imageId As String, objectName As String) As EntityObject
-            Return Find("sysImage", "[ImageId] = " & Lit(imageId) & " AND [ObjectName] = " & Lit(objectName))
+            Return Find("sysImage", "[ImageId] = " & SqlLiteral(imageId) & " AND [ObjectName] = " & SqlLiteral(objectName))
         End Function
 
         Private Shared Function Content(r As DataRow) As Byte()
@@ -37,7 +37,7 @@ Namespace UI
             Bytes(base64)
             If Util.IsBlank(name) Then Throw Fail("The image has no name.")
             Find(objectName, KeyWhere(objectName, objectId))
-            Dim img As New EntityObject("sysImage", "[ObjectName] = " & Lit(objectName) & " AND [ObjectId] = " & Lit(objectId) & " AND [ImageClassId] = " & Lit(If(imageClassId, "")) & " AND [Name] = " & Lit(name), token)
+            Dim img As New EntityObject("sysImage", "[ObjectName] = " & SqlLiteral(objectName) & " AND [ObjectId] = " & SqlLiteral(objectId) & " AND [ImageClassId] = " & SqlLiteral(If(imageClassId, "")) & " AND [Name] = " & SqlLiteral(name), token)
             If Not img.IsNew AndAlso ignoreIfExists Then Return New With {.ImageId = img("ImageId"), .Stored = False}
             Dim old = img("DocGuid")
             img("DocGuid") = DocumentManager.SetDocument(objectName, objectId, name, "image", base64, confToken:=token, subFolder:="Images/" & objectName).docGuid

@@ -1,5 +1,6 @@
 Imports OBRIVIA.Filtering
 Imports OBRIVIA.Objects.Settings
+Imports OBRIVIA.Objects
 Imports OBRIVIA.Utilities.General
 
 Namespace UI
@@ -42,7 +43,7 @@ Namespace UI
             If Not target.Fields.ContainsKey(If(f.ObjectProperty, "")) Then Throw Fail("'{0}' has no property '{1}'.", target.ObjectName, f.ObjectProperty)
             Dim cond = String.Format(op, "@p" & vals.Count)
             vals.Add(If(op.StartsWith("LIKE"), "%" & Convert.ToString(One(f.Value)) & "%", One(f.Value)))
-            If chain.Count = 1 Then Return Br(target.TableName) & "." & Br(f.ObjectProperty) & " " & cond
+            If chain.Count = 1 Then Return SqlName(target.TableName) & "." & SqlName(f.ObjectProperty) & " " & cond
             Dim path As New Dictionary(Of String, PathObject)
             For i = 1 To chain.Count - 2
                 path(chain(i).ObjectName) = New PathObject With {.ObjectName = chain(i).ObjectName, .ObjectTable = chain(i).TableName, .TableKeys = Link(chain(i - 1), chain(i))}
@@ -54,7 +55,7 @@ Namespace UI
         Private Shared Function Link(a As ObjectSettings, b As ObjectSettings) As BaseCollection
             Dim l As New BaseCollection
             For Each k In a.KeyFields.Concat(b.KeyFields).Where(Function(x) a.Fields.ContainsKey(x) AndAlso b.Fields.ContainsKey(x))
-                l(k) = Br(a.TableName) & "." & Br(k)
+                l(k) = SqlName(a.TableName) & "." & SqlName(k)
             Next
             If l.Count = 0 Then Throw Fail("'{0}' is not related to '{1}'.", b.ObjectName, a.ObjectName)
             Return l

@@ -52,7 +52,7 @@ Namespace UI
             Dim n = Find(Node, KeyWhere(Node, id)), pos As Integer, parent As Object = Nothing
             If Not Integer.TryParse(order, pos) Then Throw Fail("'{0}' is not a position.", order)
             If Not Util.IsBlank(parentId) Then
-                Dim p = Find(Node, KeyWhere(Node, parentId) & " AND [AppName] = " & Lit(n("AppName")))
+                Dim p = Find(Node, KeyWhere(Node, parentId) & " AND [AppName] = " & SqlLiteral(n("AppName")))
                 If Subtree(n).Contains(p("NodeId")) Then Throw Fail("A menu can't be moved under itself.")
                 parent = p("NodeId")
             End If

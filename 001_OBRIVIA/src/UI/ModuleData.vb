@@ -1,4 +1,3 @@
-Imports System.Globalization
 Imports OBRIVIA.Configuration.Tokens
 Imports OBRIVIA.Data
 Imports OBRIVIA.Exceptions
@@ -76,7 +75,7 @@ Namespace UI
         ''' <summary>Where text of objectName's row with key value id (single key).</summary>
         Function KeyWhere(objectName As String, id As Object) As String
             Dim s = Settings(objectName)
-            Return Br(s.TableName) & "." & Br(s.KeyFields(0)) & " = " & Lit(id)
+            Return SqlName(s.TableName) & "." & SqlName(s.KeyFields(0)) & " = " & SqlLiteral(id)
         End Function
 
         ''' <summary>A modules row; a blank objectName becomes the module's object.</summary>
@@ -91,7 +90,7 @@ Namespace UI
         Function From(s As ObjectSettings, wheres As IEnumerable(Of String)) As String
             Dim table = If(Util.IsBlank(s.TableName), Settings(s.DefaultChild).TableName, s.TableName)
             Dim w = {s.Where}.Concat(wheres).Where(Function(x) Not Util.IsBlank(x)).Select(Function(x) "(" & x & ")").ToList()
-            Return " FROM " & Br(table) & If(w.Count = 0, "", " WHERE " & String.Join(" AND ", w))
+            Return " FROM " & SqlName(table) & If(w.Count = 0, "", " WHERE " & String.Join(" AND ", w))
         End Function
 
         ''' <summary>Rows of the object's collection (values as @p0…) in its order, each with its ObjectWhere.</summary>
@@ -124,20 +123,6 @@ Namespace UI
 
         Function V(x As Object) As Object
             Return If(IsDBNull(x), Nothing, x)
-        End Function
-
-        ''' <summary>Bracketed name: dbo.T → [dbo].[T].</summary>
-        Function Br(name As String) As String
-            Return "[" & name.Replace(".", "].[") & "]"
-        End Function
-
-        ''' <summary>SQL literal of a value.</summary>
-        Function Lit(x As Object) As String
-            If x Is Nothing OrElse IsDBNull(x) Then Return "NULL"
-            If TypeOf x Is Boolean Then Return If(CBool(x), "1", "0")
-            If TypeOf x Is Date Then Return "'" & CDate(x).ToString("yyyy-MM-ddTHH:mm:ss.fff", CultureInfo.InvariantCulture) & "'"
-            If TypeOf x Is String OrElse TypeOf x Is Guid Then Return "'" & x.ToString().Replace("'", "''") & "'"
-            Return Convert.ToString(x, CultureInfo.InvariantCulture)
         End Function
     End Module
 End Namespace

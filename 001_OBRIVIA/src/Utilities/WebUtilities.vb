@@ -1,6 +1,6 @@
-Imports System.Globalization
 Imports System.Security.Principal
 Imports OBRIVIA.Configuration.Tokens
+Imports OBRIVIA.Objects
 Imports OBRIVIA.Utilities.General
 Imports OBRIVIA.Web
 
@@ -50,17 +50,10 @@ Namespace UI
                         b.Add(k, r(k))
                     Next
                 End If
-                b("ObjectWhere") = String.Join(" AND ", conf.KeyFields.Select(Function(k) table & ".[" & k & "]=" & Literal(r(k))))
+                b("ObjectWhere") = String.Join(" AND ", conf.KeyFields.Select(Function(k) table & ".[" & k & "]=" & SqlLiteral(r(k))))
                 result.Add(b)
             Next
             Return result
-        End Function
-
-        Private Shared Function Literal(v As Object) As String
-            If v Is Nothing Then Return "NULL"
-            If TypeOf v Is Date Then Return "'" & CDate(v).ToString("yyyy-MM-ddTHH:mm:ss.fff", CultureInfo.InvariantCulture) & "'"
-            If TypeOf v Is String OrElse TypeOf v Is Guid Then Return "'" & v.ToString().Replace("'", "''") & "'"
-            Return Convert.ToString(v, CultureInfo.InvariantCulture)
         End Function
     End Class
 End Namespace

@@ -4,8 +4,8 @@ Imports System.Globalization
 Imports OBRIVIA.Data
 
 Namespace Objects
-    ''' <summary>SQL and value helpers shared by entities, settings, tokens and processes.</summary>
-    Friend Module EntityDb
+    ''' <summary>SQL and value helpers shared by entities, settings, tokens and processes; SqlName and SqlLiteral also by the web modules.</summary>
+    Public Module EntityDb
         ''' <summary>Runs a SELECT; a failure of the DataManager is thrown.</summary>
         Friend Function Query(dm As DataManager, sql As String, Optional pars As List(Of DbParameter) = Nothing) As DataTable
             Dim dt As DataTable = If(pars Is Nothing, dm.DataTable(sql), dm.DataTable(sql, pars))
@@ -36,12 +36,12 @@ Namespace Objects
         End Function
 
         ''' <summary>Bracketed T-SQL name: dbo.T → [dbo].[T].</summary>
-        Friend Function SqlName(name As String) As String
+        Public Function SqlName(name As String) As String
             Return "[" & name.Replace("]", "]]").Replace(".", "].[") & "]"
         End Function
 
         ''' <summary>T-SQL literal of a value.</summary>
-        Friend Function SqlLiteral(v As Object) As String
+        Public Function SqlLiteral(v As Object) As String
             If v Is Nothing OrElse IsDBNull(v) Then Return "NULL"
             If TypeOf v Is Boolean Then Return If(CBool(v), "1", "0")
             If TypeOf v Is Date Then Return "'" & CDate(v).ToString("yyyy-MM-ddTHH:mm:ss.fff", CultureInfo.InvariantCulture) & "'"
