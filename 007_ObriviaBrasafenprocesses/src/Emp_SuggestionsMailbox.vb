@@ -208,7 +208,7 @@ Public Class Emp_SuggestionsMailbox
                 Dim employeeMail As String = DmData.GetValue(String.Format("Select Mail from Employees where EmployeeId={0}", employeeId), "Mail")
                 ' The portal user is found by matching AspNetUsers.Reference to the employee
                 ' id.
-                Dim userId As Integer = DmConf.GetValue(String.Format("Select Id from AspNetUsers where Reference={0}", employeeId), "Id")
+                Dim userId As String = DmConf.GetValue(String.Format("Select Id from AspNetUsers where Reference={0}", employeeId), "Id")
 
 
                 Dim _Link As String = General.URL.GeObjecttUrlByName("23A583D5-9CAE-49C2-94C8-675FAD631D80", "emp_Suggestion_Mailbox", "SuggestionId=" & Entity("SuggestionId"), "")

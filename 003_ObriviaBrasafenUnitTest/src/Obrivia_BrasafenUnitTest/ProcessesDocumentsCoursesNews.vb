@@ -5,7 +5,7 @@ Imports OBRIVIA.Processing
 Imports OBRIVIA.Utilities.General
 Imports OBRIVIA.Configuration.Tokens
 Namespace Obrivia_BrasafenUnitTest
-''' <summary>Payroll, course and news processes (jobs P1-P3, P7, P8) run by name.</summary>
+''' <summary>Payroll, course and news processes (jobs P1-P3, P7, P8), run by name or by the saves that the objects configuration hands them.</summary>
 <TestClass>
 Public Class ProcessesDocumentsCoursesNews
     Inherits Testing.UnitTest
@@ -89,10 +89,10 @@ Public Class ProcessesDocumentsCoursesNews
             Assert.IsFalse(pr.Success)
             StringAssert.Contains(pr.LastException.Message, "credentials to insert")
             Assert.AreEqual("3", Rows(Dat, "select count(*) from Courses where CourseId>=" & id))
-            ' Saves the edit, posts the all-users notice.
+            ' The portal's update runs UpdateCourses: the edit saved, the all-users notice posted.
             Dim e As New EntityObject("emp_Course", "CourseId=" & id, _conftoken)
             e("Title") = "Course renamed"
-            Assert.IsTrue(Run("Emp_CoursesNotices.UpdateCourses", e).Success)
+            Assert.IsTrue(e.Update(), e.LastException?.Message)
             Assert.AreEqual("Course renamed", Rows(Dat, "select Title from Courses where CourseId=" & id))
             Assert.AreEqual("A course has been modified|Course renamed|True|emp_Course", Rows(Conf, "select Title,Message,AllUsers,ObjectName from sysnotice where ObjectWhere='Courses.CourseId=" & id & "'"))
         Finally
@@ -115,12 +115,12 @@ Public Class ProcessesDocumentsCoursesNews
                 Dim notes = Function() Rows(Conf, "select Title,Message,AllUsers from sysnotice where ObjectWhere='" & w & "' order by NoticeId")
                 ws.Add(w)
                 a("Title") = "News " & ty : a("TypeId") = ty : a("CategoryId") = nw.NewsCategory("CategoryId")
-                Assert.IsTrue(Run("Emp_NewsNotices.InsertNews", a).Success)
+                Assert.IsTrue(a.Insert(), a.LastException?.Message) ' the portal's insert runs InsertNews
                 Assert.AreEqual("News " & ty, Rows(Dat, sql))
                 Assert.AreEqual(If(ty = 1, T & "News 1|True", ""), notes())
-                ' Only TypeId 1 posts a notice again.
+                ' The update runs UpdateNews: only TypeId 1 posts a notice again.
                 a("Title") = "Edited " & ty
-                Assert.IsTrue(Run("Emp_NewsNotices.UpdateNews", a).Success)
+                Assert.IsTrue(a.Update(), a.LastException?.Message)
                 Assert.AreEqual("Edited " & ty, Rows(Dat, sql))
                 Assert.AreEqual(If(ty = 1, T & "News 1|True;" & T & "Edited 1|True", ""), notes())
             Next

@@ -7,7 +7,7 @@ Imports OBRIVIA.UI
 Imports OBRIVIA.Utilities.General
 Imports PH = OBRIVIA.Processing.ProcessManager.ProcessHelper
 Namespace Obrivia_BrasafenUnitTest
-''' <summary>P4, P5, P11, P13 run by process name; checks the rows, notices and queued mails they leave.</summary>
+''' <summary>P4, P5, P11, P13 run by process name (a new suggestion by its insert); checks the rows, notices and queued mails they leave.</summary>
 <TestClass>
 Public Class ProcessesNotificationsTravels
     Inherits Testing.UnitTest
@@ -93,10 +93,13 @@ Public Class ProcessesNotificationsTravels
 
     <TestMethod> Public Sub SuggestionsMailbox()
         Dim S As New EntityObject("emp_Suggestions_Mailbox", _conftoken), T = "Idea " & Guid.NewGuid.ToString, W = " from Suggestions_Mailbox where Title='" & T & "'"
-        S("EmployeeId") = 1 : S("Title") = T : S("Descrip") = "<More light>" : S("StatusId") = "pending"
+        Dim A As New NewEmployee(_conftoken), U = "sg-" & Guid.NewGuid.ToString ' the author; his portal user id is text
+        A.Employee("Mail") = "author@localhost" : Assert.IsTrue(A.Employee.Update())
+        Conf.ExecuteSql("insert into AspNetUsers (Id, UserName, Email, Reference, RoleId) values ('" & U & "', '" & U & "', 'author@localhost', '" & A.Employee("EmployeeId") & "', 'employees')")
+        S("EmployeeId") = A.Employee("EmployeeId") : S("Title") = T : S("Descrip") = "<More light>" : S("StatusId") = "pending"
         Mark()
         Try
-            Ok(Run("Emp_SuggestionsMailbox.NewSuggestion", S)) : Assert.AreEqual(1, Num("select count(*)" & W & " and Descrip='<More light>'"))
+            Assert.IsTrue(S.Insert(), S.LastException?.Message) : Assert.AreEqual(1, Num("select count(*)" & W & " and Descrip='<More light>'")) ' the portal's insert runs NewSuggestion
             Dim ml = Mails() ' one mail and one notice per HR user
             CollectionAssert.AreEquivalent(HR("Email"), Col(ml, "To")) : CollectionAssert.AreEquivalent(HR("Id"), Col(ml, "UserId"))
             CollectionAssert.AreEquivalent(HR("Id"), Col(Notices, "UserId")) : StringAssert.Contains(ml.Rows(0)("Body"), "&lt;More light&gt;")
@@ -106,11 +109,11 @@ Public Class ProcessesNotificationsTravels
                 Ok(r) : Assert.AreEqual(c(2), r.SuccessMessage)
                 Assert.AreEqual(1, Num("select count(*)" & W & " and StatusId='" & c(0) & "' and Comments='why " & c(0) & "'"))
                 Dim m = Mails.Rows.Cast(Of DataRow).Last ' to the author
-                Assert.AreEqual("admin@localhost", m("To")) : Assert.AreEqual(c(1) IsNot Nothing, m("Body").Contains("<h4")) : StringAssert.Contains(m("Body"), If(c(1), "why"))
+                Assert.AreEqual("author@localhost", m("To")) : Assert.AreEqual(c(1) IsNot Nothing, m("Body").Contains("<h4")) : StringAssert.Contains(m("Body"), If(c(1), "why"))
             Next
-            CollectionAssert.AreEquivalent(HR("Id").Concat({"1", "1", "1"}).ToArray, Col(Notices, "UserId")) ' and the author's user
+            CollectionAssert.AreEquivalent(HR("Id").Concat({U, U, U}).ToArray, Col(Notices, "UserId")) ' and the author's user
         Finally
-            Dat.ExecuteSql("delete" & W) : Clean()
+            Dat.ExecuteSql("delete" & W) : Conf.ExecuteSql("delete from AspNetUsers where Id='" & U & "'") : A.DeleteEmployee() : Clean()
         End Try
     End Sub
 

@@ -70,13 +70,13 @@ Public Class ProcessesReservesRequests
         Return OBRIVIA.Web.GlobalVars.CreateConfToken("rq" & e.Employee("EmployeeId"))
     End Function
 
-    ''' <summary>Files a request of type t by e (observations = e's name); its id.</summary>
-    Private Function Req(e As NewEmployee, t As Integer, ByRef ph As ProcessManager.ProcessHelper) As Object
-        Dim q As New EntityObject("emp_Request", _conftoken)
+    ''' <summary>Files a request of type t by e (observations = e's name) as tok's user through the new-request form, whose insert runs InsertRequest; its id.</summary>
+    Private Function Req(e As NewEmployee, t As Integer, tok As ConfToken, ByRef js As String) As Object
+        Dim q As New EntityObject("emp_Request_New", tok)
         q("RequestType") = t : q("StatusId") = "pending" : q("Area") = 0 : q("Observations") = e.Employee("FullName")
         q("InsertedBy") = e.Employee("EmployeeId") : q("UpdatedBy") = e.Employee("EmployeeId")
-        ph = Run("Emp_Requests.InsertRequest", _conftoken, q)
-        Assert.IsTrue(ph.Success, ph.LastException?.Message)
+        Assert.IsTrue(q.Insert(), q.LastException?.Message)
+        js = q.LastReturnValues.JSCode
         Return data.GetValue("select max(RequestId) from Requests where InsertedBy=" & e.Employee("EmployeeId"))
     End Function
 
@@ -99,19 +99,19 @@ Public Class ProcessesReservesRequests
 
     <TestMethod>
     Public Sub RequestsInsertActionsAndStatus()
-        Dim r = Emp(Nothing), e = Emp(r.Employee("EmployeeId")), n = Emp(Nothing), ph As ProcessManager.ProcessHelper = Nothing
+        Dim r = Emp(Nothing), e = Emp(r.Employee("EmployeeId")), n = Emp(Nothing), ph As ProcessManager.ProcessHelper = Nothing, js As String = Nothing
         Dim em = e.Employee("Mail"), fn = e.Employee("FullName"), eid = e.Employee("EmployeeId"), rUser = "rq" & r.Employee("EmployeeId")
         Try
             Dim rTok = User(r), eTok = User(e)
-            ' With a responsable: pending; mail, notice and notice user for him; type 2 loads actions.
-            Dim q2 = Req(e, 2, ph)
-            StringAssert.Contains(ph.JSCode, "'emp_Requests_Types_Actions_Areas','Areas.Area=0',`{'RequestId':'" & q2 & "'}`")
+            ' Filed by e's user (role employees), with a responsable: pending; mail, notice and notice user for him; type 2 loads actions.
+            Dim q2 = Req(e, 2, eTok, js)
+            StringAssert.Contains(js, "'emp_Requests_Types_Actions_Areas','Areas.Area=0',`{'RequestId':'" & q2 & "'}`")
             Assert.AreEqual("pending", Status(q2))
             Assert.AreEqual(r.Employee("Mail"), Mails(q2, fn & " has made a request"))
             Assert.AreEqual(1, Notices(rUser, fn & " has made a request"))
             ' Without a responsable: approved at once, nothing sent; type 1 loads no actions.
-            Dim qn = Req(n, 1, ph)
-            Assert.IsNull(ph.JSCode) : Assert.AreEqual("approved", Status(qn)) : Assert.AreEqual("", Mails(qn, ""))
+            Dim qn = Req(n, 1, _conftoken, js)
+            Assert.IsNull(js) : Assert.AreEqual("approved", Status(qn)) : Assert.AreEqual("", Mails(qn, ""))
             ' AddActions: the list is stored with the request's area; none warns and adds nothing.
             Dim ent As New EntityObject("emp_Request", "RequestId=" & q2, _conftoken)
             Assert.IsTrue(Run("Emp_Requests.AddActions", _conftoken, ent, "Actions", "3,5").Success)
@@ -128,7 +128,7 @@ Public Class ProcessesReservesRequests
             Assert.IsTrue(Chg(rTok, q2, "managed").Success) : Assert.AreEqual("managed", Status(q2)) : Assert.AreEqual(em, Mails(w2, "Request has been managed."))
             Assert.IsTrue(Chg(rTok, q2, "reopen").Success) : Assert.AreEqual("approved", Status(q2))
             ' Type 1 (nobody notified): managed only once approved; an admin approves, the requester is mailed; denied.
-            Dim q1 = Req(e, 1, ph), w1 = "Requests.RequestId=" & q1
+            Dim q1 = Req(e, 1, eTok, js), w1 = "Requests.RequestId=" & q1
             Assert.AreEqual("Request is not accepted", Chg(_conftoken, q1, "managed").WarningMessage) : Assert.AreEqual("pending", Status(q1))
             Assert.IsTrue(Chg(_conftoken, q1, "approved").Success) : Assert.AreEqual(em, Mails(w1, "This request has been aproved."))
             Assert.IsTrue(Chg(_conftoken, q1, "denied").Success) : Assert.AreEqual("denied", Status(q1)) : Assert.AreEqual(em, Mails(w1, "Reply denied"))
