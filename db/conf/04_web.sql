@@ -2,10 +2,11 @@
 create table syslogins (id serial primary key, logdate timestamp not null default localtimestamp, username varchar(256), result varchar(30));
 create table syserrors (id serial primary key, logdate timestamp not null default localtimestamp, severity varchar(20), source varchar(200),
   objectname varchar(100), objectwhere text, connstringid varchar(100), message text, error text, username varchar(256), userid varchar(128), detail text);
--- Call limits: listkind 'Strict' refuses past maxcalls within periodseconds, 'LogAndAlert' only logs; functionname = Controller.Action.
+-- Call limits: listkind 'Strict' refuses past maxcalls within periodseconds, 'LogAndAlert' only logs; functionname = Controller.Action; counted per caller (client address).
 create table blacklists (listkind varchar(30), functionname varchar(200), maxcalls int not null, periodseconds int not null,
   primary key (listkind, functionname));
-create table blacklists_calls (id serial primary key, listkind varchar(30), functionname varchar(200), calldate timestamp not null default localtimestamp);
+create table blacklists_calls (id serial primary key, listkind varchar(30), functionname varchar(200), calldate timestamp not null default localtimestamp,
+  caller varchar(45) not null default '');
 create table useraccesstokens (token varchar(200) primary key, userid varchar(128) not null, expiresutc timestamp);
 -- Webhooks: the process run for an id; isauthuser = reached through the signed-in route; limitedtodomain = text the request header of that name must contain.
 create table webhooks (webhookid varchar(100) primary key, defaultprocess varchar(100) not null, limitedtodomain varchar(200) not null default '',

@@ -238,6 +238,8 @@ Public Class StandInCommand
             If v Is Nothing OrElse IsDBNull(v) Then
                 p.Value = DBNull.Value
             ElseIf TypeOf v Is Date Then
+                ' SQL Server's datetime starts in 1753: SqlClient refuses an earlier date (an empty Date is year 1).
+                If CDate(v) < #1/1/1753# Then Throw New SqlTypes.SqlTypeException("SqlDateTime overflow. Must be between 1/1/1753 12:00:00 AM and 12/31/9999 11:59:59 PM.")
                 p.Value = CDate(v).ToString("yyyy-MM-dd HH:mm:ss.FFFFFFF", CultureInfo.InvariantCulture)
             Else
                 p.Value = Convert.ToString(If(TypeOf v Is [Enum], Convert.ToInt64(v), v), CultureInfo.InvariantCulture)

@@ -8,11 +8,11 @@ Public MustInherit Class FlxController
     Inherits Controller
 End Class
 
-''' <summary>Compresses the action's response with gzip or deflate when the client accepts it.</summary>
+''' <summary>Compresses the action's result with gzip or deflate when the client accepts it; set as the result is written, so the error page of a failed action goes uncompressed.</summary>
 Public Class CompressAttribute
     Inherits ActionFilterAttribute
 
-    Public Overrides Sub OnActionExecuting(c As ActionExecutingContext)
+    Public Overrides Sub OnResultExecuting(c As ResultExecutingContext)
         Dim accept = If(c.HttpContext.Request.Headers("Accept-Encoding"), "").ToLowerInvariant()
         Dim r = c.HttpContext.Response
         If accept.Contains("gzip") Then

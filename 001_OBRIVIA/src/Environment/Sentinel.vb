@@ -49,15 +49,16 @@ Namespace Environment
             _kind = listKind
         End Sub
 
-        ''' <summary>False when functionName, limited in this list, was called more than its limit within the period (this call included); params: the call's values (not counted).</summary>
+        ''' <summary>False when functionName, limited in this list, was called by this caller (the request's client address) more than its limit within the period (this call included); params: the call's values (not counted).</summary>
         Public Function Check(functionName As String, params As IDictionary(Of String, Object)) As Boolean
             Dim dm As New DataManager("ConfConnectionString")
             Try
-                Dim p As New BaseCollection From {{"Kind", _kind}, {"Fn", functionName}}
+                Dim ctx = System.Web.HttpContext.Current
+                Dim p As New BaseCollection From {{"Kind", _kind}, {"Fn", functionName}, {"Caller", If(ctx Is Nothing, "", ctx.Request.UserHostAddress)}}
                 Dim t = dm.DataTable("SELECT b.[maxcalls], b.[periodseconds], (SELECT COUNT(*) FROM [blacklists_calls] c WHERE c.[listkind]=b.[listkind] AND c.[functionname]=b.[functionname] " &
-                                     "AND c.[calldate] > DATEADD(second, -b.[periodseconds], GETDATE())) + 1 AS [calls] FROM [blacklists] b WHERE b.[listkind]=@Kind AND b.[functionname]=@Fn", p)
+                                     "AND c.[caller]=@Caller AND c.[calldate] > DATEADD(second, -b.[periodseconds], GETDATE())) + 1 AS [calls] FROM [blacklists] b WHERE b.[listkind]=@Kind AND b.[functionname]=@Fn", p)
                 If t Is Nothing OrElse t.Rows.Count = 0 Then Return True
-                dm.ExecuteSql("INSERT INTO [blacklists_calls] ([listkind],[functionname]) VALUES (@Kind,@Fn)", p)
+                dm.ExecuteSql("INSERT INTO [blacklists_calls] ([listkind],[functionname],[caller]) VALUES (@Kind,@Fn,@Caller)", p)
                 Dim r = t.Rows(0)
                 If r("calls") <= r("maxcalls") Then Return True
                 _LastError = String.Format("{0} was called {1} times in {2} seconds (limit {3}).", functionName, r("calls"), r("periodseconds"), r("maxcalls"))

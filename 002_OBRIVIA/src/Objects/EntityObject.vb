@@ -154,8 +154,9 @@ Namespace Objects
             End Get
         End Property
 
-        ''' <summary>The entity's data: one table with its row; it tracks the changes not yet saved.</summary>
+        ''' <summary>The entity's data: one table with its row; it tracks the changes not yet saved. Refused without view rights, as the other reads.</summary>
         Public Function GetData() As DataSet
+            If Not CanView Then Throw New InvalidOperationException("You do not have permission to perform this action.")
             Return _ds
         End Function
 

@@ -121,11 +121,11 @@ Namespace Processing
                 ElseIf String.Equals(ps(i).Name, "Entity", StringComparison.OrdinalIgnoreCase) Then
                     args(i) = entity
                 ElseIf values.TryGetValue(ps(i).Name, v) Then
-                    args(i) = If(pt Is GetType(Object), v, ToType(v, pt, If(pt.IsValueType, Activator.CreateInstance(pt), Nothing))) ' an Object parameter gets the value as given (DBNull stays)
+                    args(i) = If(pt Is GetType(Object), If(v, DBNull.Value), ToType(v, pt, If(pt.IsValueType, Activator.CreateInstance(pt), Nothing))) ' an Object parameter gets the value as given; null: DBNull, as the processes test it
                 ElseIf ps(i).IsOptional Then
                     args(i) = ps(i).DefaultValue
                 Else
-                    args(i) = If(pt.IsValueType, Activator.CreateInstance(pt), Nothing)
+                    args(i) = If(pt Is GetType(Object), DBNull.Value, If(pt.IsValueType, Activator.CreateInstance(pt), Nothing))
                 End If
             Next
             Dim result = m.Invoke(Nothing, args)

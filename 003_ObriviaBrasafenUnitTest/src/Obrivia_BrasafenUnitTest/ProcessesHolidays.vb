@@ -27,8 +27,8 @@ Public Class ProcessesHolidays
                 Assert.AreEqual(2L, f.Rows(i)(2))
                 Assert.AreEqual({"hi", "bye"}(i), IO.File.ReadAllText(_conftoken.MapDocumentPath(f.Rows(i)(1))))
             Next
-            ' one time only: no times sent
-            Req(e, #3/5/2032#, #3/5/2032#, "10:00", DBNull.Value, Nothing)
+            ' one time only (the other null): no times sent
+            Req(e, #3/5/2032#, #3/5/2032#, "10:00", Nothing, Nothing)
             Assert.AreEqual(1, CInt(D.GetValue("select count(*) from Employees_Holidays where InitTime is null and EndTime is null and EmployeeId=" & e)))
         Finally
             Clean()

@@ -47,6 +47,8 @@ Public Class WebEntityProcess
             Dim w = J("Insert", Obj, Hol, Props, Kv("EmployeeId", 1, "Date", "2031-03-04T00:00:00Z", "InitTime", "09:30", "InsertedBy", -77, "StatusId", 1, "ApprovedBy", 5))(Whr).ToString()
             Dim row = data.DataTable("SELECT * FROM Employees_Holidays WHERE " & w).Rows(0)
             Assert.AreEqual("2 True 09:30:00 2031-03-04", Txt(row("StatusId"), IsDBNull(row("ApprovedBy")), row("InitTime"), CDate(row("Date")).ToString("yyyy-MM-dd")))
+            ' A date SQL Server can't hold (before 1753) is refused as SqlClient does: nothing stored (the count below).
+            StringAssert.Contains(J("Insert", Obj, Hol, Props, Kv("EmployeeId", 1, "Date", "0001-01-01", "InsertedBy", -77))(Er).ToString(), "SqlDateTime overflow")
             J("Update", Obj, Hol, Whr, w, Props, Kv("InitTime", "10:15", "Reason", ""))
             Dim p = J("Read", Obj, Hol, Whr, w)(Props)
             Assert.AreEqual("10:15:00 2", Txt(p("inittime")("Value"), p("StatusId")("Value")))
@@ -94,7 +96,9 @@ Public Class WebEntityProcess
             Dim h = Holidays(), w = "[Employees_Holidays].[RegId]=" & h, e = {Obj, "emp_Employee", Whr, "EmployeeId=1"}, card = e.Concat({"ViewName", "Card"}).ToArray()
             Dim n = J("GetProcesses", Obj, Hol, Whr, w)
             Assert.AreEqual("0 1 2 3 True " & w, Txt(Txt(n.Select(Function(x) x("NodeType")).ToArray()), n.All(Function(x) CBool(x("Enabled"))), n(1)(Whr)))
-            Assert.IsFalse(CBool(JIn(WebSession.SignIn("visitor", "visitor"), "GetProcesses", Obj, Hol, Whr, w, "Options", "edit")(0)("Enabled")))
+            Dim vis = WebSession.SignIn("visitor", "visitor")
+            Assert.IsFalse(CBool(JIn(vis, "GetProcesses", Obj, Hol, Whr, w, "Options", "edit")(0)("Enabled")))
+            Assert.AreEqual("You do not have permission to perform this action.", JIn(vis, "GetView", Obj, "flxUsers", Whr, "username='admin'")(Er).ToString()) ' a whole row, as its read
             n = J("GetProcesses", Obj, Hols, Whr, Mine, "Options", "delete")
             Assert.AreEqual("2 " & Hols, Txt(n.Single()("NodeType"), n(0)(Obj)))
             ' A collection's pages, order, filter and descriptions; a named view's columns.

@@ -94,6 +94,9 @@ Public Class WebModules
             Assert.AreEqual("c.txt:8", list("/Docs"))
             Assert.AreEqual("contract", File.ReadAllText(Path.Combine(root, "Docs", "c.txt")))
             StringAssert.Contains(fb("SetDocument", part, 400)("ErrorMessage"), "already exists")
+            Dim gz = Testing.WebSession.SignIn() ' a failed compressed action (a folder named as a file): the error page goes readable
+            gz.Headers("Accept-Encoding") = "gzip"
+            StringAssert.Contains(gz.PostJson("FileBrowser/GetData", JsonConvert.SerializeObject(New With {.ObjectName = "emp_Employee", .ObjectWhere = "[EmployeeId] = " & id, .ModuleName = "emp_EmployeeFiles", .ActionType = "newfolder", .NewFolderName = "c.txt", .Path = "Docs"})), "</html>")
             StringAssert.Contains(fb("AppendToDocument", append, 400)("ErrorMessage"), "No upload")
             StringAssert.Contains(fb("GetData", New With {.ActionType = "", .Path = "Docs/../.."}, 400)("ErrorMessage"), "outside")
             fb("GetData", New With {.ActionType = "delete", .SelectedEntries = {"Docs"}}, 200)

@@ -30,6 +30,10 @@ Public Class WebPages
             StringAssert.Contains(Click(s, ConfirmLink, "abc"), "El enlace o la contrase")
             Assert.IsNull(Sql("SELECT [passwordhash] FROM [aspnetusers] WHERE [id] = 'newuser'"))
             ResetNewUser()
+            ' Another caller's calls don't count against this one.
+            For i = 1 To 5
+                Sql("INSERT INTO [blacklists_calls] ([listkind],[functionname],[caller]) VALUES ('Strict', @p0, '127.0.0.2')", ConstFuncConfirmSecureBypass)
+            Next
             StringAssert.Contains(Click(s, ConfirmLink, "secret1"), "Su cuenta est")
             Assert.AreEqual(True, Sql("SELECT [emailconfirmed] FROM [aspnetusers] WHERE [id] = 'newuser'"))
             Assert.IsNotNull(WebSession.SignIn("newuser", "secret1"))
@@ -47,7 +51,7 @@ Public Class WebPages
             StringAssert.Contains(r, "1 &lt; 2 &amp; &quot;x&quot;")
             ResetNewUser()
             For i = 1 To 5
-                Sql("INSERT INTO [blacklists_calls] ([listkind],[functionname]) VALUES ('Strict', @p0)", ConstFuncConfirmSecureBypass)
+                Sql("INSERT INTO [blacklists_calls] ([listkind],[functionname],[caller]) VALUES ('Strict', @p0, '127.0.0.1')", ConstFuncConfirmSecureBypass)
             Next
             r = Click(s, ConfirmLink, "secret1")
             Assert.AreEqual(500, s.LastStatus)
