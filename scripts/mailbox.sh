@@ -1,7 +1,7 @@
 #!/usr/bin/env bash
 # The IMAP server of the mail module (Dovecot, scripts/dovecot.conf) with a fresh test mailbox: user admin@localhost,
 # password obrivia-mail (db/conf/09_mail.sql); INBOX holds 3 messages (the last unread, the second with an attachment),
-# folder Archive 1. A previous run is stopped first.
+# folder Archive 1 (sent from a -0500 zone). A previous run is stopped first.
 set -euo pipefail
 cd "$(dirname "$0")/.."
 m=/tmp/obrivia-mail
@@ -68,11 +68,11 @@ Content-Type: text/html; charset=utf-8
 <p>The <b>safety course</b> starts on Monday at 9.</p>
 --b2--
 EOF
-msg .Archive S "2024-12-02 10:00Z" <<'EOF'
+msg .Archive S "2024-12-02 04:30Z" <<'EOF'
 From: Alice Martin <alice@obrivia.local>
 To: admin@localhost
 Subject: Christmas lunch
-Date: Mon, 02 Dec 2024 10:00:00 +0000
+Date: Sun, 01 Dec 2024 23:30:00 -0500
 Message-ID: <christmas-2024@obrivia.local>
 Content-Type: text/plain; charset=utf-8
 

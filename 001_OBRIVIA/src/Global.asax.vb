@@ -27,6 +27,11 @@ Public Class Global_asax
         If Request.IsAuthenticated AndAlso cp IsNot Nothing AndAlso Not cp.Identities.Any() Then Context.User = New Global.System.Security.Claims.ClaimsPrincipal(User.Identity)
     End Sub
 
+    ''' <summary>Texts say their encoding (UTF-8): Mono writes the charset of text/html and text/plain only once Charset has been read.</summary>
+    Protected Sub Application_BeginRequest(sender As Object, e As EventArgs)
+        If String.IsNullOrEmpty(Response.Charset) Then Response.Charset = "utf-8"
+    End Sub
+
     ''' <summary>An abort still requested when the request ends (Response.End outside a page) is cancelled, so Mono can't deliver it in the next request of this thread.</summary>
     Protected Sub Application_EndRequest(sender As Object, e As EventArgs)
         If (Threading.Thread.CurrentThread.ThreadState And Threading.ThreadState.AbortRequested) <> 0 Then Threading.Thread.ResetAbort()

@@ -24,7 +24,11 @@ Module BlobStorage
             Try
                 Handle(c)
             Catch ex As Exception
-                Answer(c, 500, "InternalError", ex.Message)
+                Try
+                    Answer(c, 500, "InternalError", ex.Message)
+                Catch ' the answer was begun or the client left: this request is dropped, the next ones are served
+                    c.Response.Abort()
+                End Try
             End Try
         Loop
     End Sub

@@ -23,7 +23,11 @@ Module FormRecognizer
             Try
                 Handle(c)
             Catch ex As Exception
-                [Error](c, 500, "InternalServerError", ex.Message)
+                Try
+                    [Error](c, 500, "InternalServerError", ex.Message)
+                Catch ' the answer was begun or the client left: this request is dropped, the next ones are served
+                    c.Response.Abort()
+                End Try
             End Try
         Loop
     End Sub

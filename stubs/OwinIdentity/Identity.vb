@@ -59,13 +59,12 @@ Namespace Microsoft.AspNet.Identity
             Return user IsNot Nothing AndAlso VerifyHashedPassword(user.PasswordHash, password)
         End Function
 
-        ''' <summary>Confirms the e-mail when token is the user's current security stamp (the code of the confirmation link); the stamp is renewed.</summary>
+        ''' <summary>Confirms the e-mail when token is the user's current security stamp (the code of the confirmation link); the stamp stays, so the link works until a password is set.</summary>
         Public Function ConfirmEmail(userId As String, token As String) As IdentityResult
             Dim u = FindById(userId)
             If u Is Nothing Then Return New IdentityResult("User not found.")
             If String.IsNullOrEmpty(token) OrElse token <> u.SecurityStamp Then Return New IdentityResult("Invalid token.")
             u.EmailConfirmed = True
-            u.SecurityStamp = Guid.NewGuid().ToString()
             Store.Update(u)
             Return IdentityResult.Success
         End Function

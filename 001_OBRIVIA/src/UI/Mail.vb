@@ -102,7 +102,7 @@ Namespace UI
                         f.AddFlags(u, MessageFlags.Seen, True)
                         Exec(Conf, "UPDATE [mail_headers] SET [Seen] = 1 WHERE [UserId] = @p0 AND [Folder] = @p1 AND [Uid] = @p2", user, f.FullName, CLng(u.Id))
                         Return New With {.MessageId = m.MessageId, .Folder = f.FullName, .Uid = u.Id, .From = m.From.ToString(), .To = m.To.ToString(), .Cc = m.Cc.ToString(),
-                            .Subject = m.Subject, .MailDate = m.Date.DateTime, .Body = If(html, If(m.HtmlBody, New TextToHtml().Convert(If(m.TextBody, ""))), If(m.TextBody, WebUtility.HtmlDecode(Regex.Replace(If(m.HtmlBody, ""), "<[^>]*>", "")))),
+                            .Subject = m.Subject, .MailDate = m.Date.UtcDateTime, .Body = If(html, If(m.HtmlBody, New TextToHtml().Convert(If(m.TextBody, ""))), If(m.TextBody, WebUtility.HtmlDecode(Regex.Replace(If(m.HtmlBody, ""), "<[^>]*>", "")))),
                             .Attachments = m.Attachments.OfType(Of MimePart)().Select(Function(a) New With {.Name = a.FileName, .ContentType = a.ContentType.MimeType, .Base64 = Base64(a)}).ToList()}
                     Next
                 Next
@@ -180,7 +180,7 @@ Namespace UI
         Private Shared Function Header(f As IMailFolder, s As IMessageSummary) As MailHeader
             Dim e = s.Envelope, from = e.From.Mailboxes.FirstOrDefault()
             Return New MailHeader With {.Uid = s.UniqueId.Id, .MessageId = e.MessageId, .Folder = f.FullName, .FromAddress = from?.Address, .FromName = from?.Name,
-                .ToAddress = e.To.ToString(), .Subject = e.Subject, .MailDate = e.Date?.DateTime, .Seen = s.Flags.Value.HasFlag(MessageFlags.Seen), .Attachments = s.Attachments.Count()}
+                .ToAddress = e.To.ToString(), .Subject = e.Subject, .MailDate = e.Date?.UtcDateTime, .Seen = s.Flags.Value.HasFlag(MessageFlags.Seen), .Attachments = s.Attachments.Count()}
         End Function
 
         ''' <summary>The day of a date filter value (blank: none).</summary>

@@ -6,7 +6,7 @@ Imports Newtonsoft.Json
 Imports Newtonsoft.Json.Linq
 Imports OBRIVIA.Data
 Namespace Obrivia_BrasafenUnitTest
-''' <summary>Mail module (W15) over HTTP, on scripts/mailbox.sh's mailbox: INBOX uid 1 Alice, 2 Bob (attachment), 3 Carol (unread); Archive 1.</summary>
+''' <summary>Mail module (W15) over HTTP, on scripts/mailbox.sh's mailbox: INBOX uid 1 Alice, 2 Bob (attachment), 3 Carol (unread); Archive 1 (-0500).</summary>
 <TestClass>
 Public Class WebMail
     Inherits Testing.UnitTest
@@ -64,7 +64,8 @@ Public Class WebMail
         Assert.AreEqual("2", Uids(J("GetMails", New With {.MailAddress = "bob@", .Subject = "payroll"})))
         Assert.AreEqual("3", Uids(J("GetMails", New With {.Body = "safety", .MailDateMin = "2025-04-01"})))
         Assert.AreEqual("1", Uids(J("GetMails", New With {.Seen = True, .MailDateMax = "2025-03-03"})))
-        Assert.AreEqual("Christmas lunch", J("GetMails", New With {.Folder = "Archive"})(0)("Subject").ToString())
+        Dim a = J("GetMails", New With {.Folder = "Archive"})(0) ' sent at 23:30 -0500: 04:30 UTC the next day
+        Assert.AreEqual("Christmas lunch 2024-12-02 04:30", a("Subject").ToString() & " " & CDate(a("MailDate")).ToUniversalTime().ToString("yyyy-MM-dd HH:mm"))
         Fails("GetMails", New With {.Folder = "Nope"}, "The folder 'Nope' does not exist.")
         Fails("GetMails", New With {.MailDateMin = "soon"}, "is not a date")
     End Sub

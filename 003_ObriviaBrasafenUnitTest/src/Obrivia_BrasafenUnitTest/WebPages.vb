@@ -24,13 +24,13 @@ Public Class WebPages
         Try
             ResetNewUser()
             StringAssert.Contains(s.Send("GET", ConfirmLink, Nothing, Nothing), "Confirmar cuenta")
+            Assert.AreEqual("text/html; charset=utf-8", s.LastHeaders("Content-Type"))
             StringAssert.Contains(s.Send("GET", "Confirm.aspx?userId=newuser", Nothing, Nothing), ConstMsgInvalidToken)
             StringAssert.Contains(Click(s, "Confirm.aspx?code=wrong&userId=newuser", "secret1"), "No se pudo confirmar el correo")
             Assert.AreEqual(False, Sql("SELECT [emailconfirmed] FROM [aspnetusers] WHERE [id] = 'newuser'"))
             StringAssert.Contains(Click(s, ConfirmLink, "abc"), "El enlace o la contrase")
             Assert.IsNull(Sql("SELECT [passwordhash] FROM [aspnetusers] WHERE [id] = 'newuser'"))
-            ResetNewUser()
-            ' Another caller's calls don't count against this one.
+            ' The same link then takes a good password; another caller's calls don't count against this one.
             For i = 1 To 5
                 Sql("INSERT INTO [blacklists_calls] ([listkind],[functionname],[caller]) VALUES ('Strict', @p0, '127.0.0.2')", ConstFuncConfirmSecureBypass)
             Next
@@ -135,9 +135,9 @@ Public Class WebPages
         End Using
     End Function
 
-    ''' <summary>Download.ashx address of d's token (the handler URL-decodes the query value once more).</summary>
+    ''' <summary>Download.ashx address of d's token, URL-encoded once as Download.GetLink does (the handler URL-decodes the query value once more).</summary>
     Private Shared Function Link(d As Download, Optional query As String = "") As String
-        Return "Download.ashx?token=" & Uri.EscapeDataString(Uri.EscapeDataString(New Encryption().Encrypt(JsonConvert.SerializeObject(d)))) & query
+        Return "Download.ashx?token=" & Uri.EscapeDataString(New Encryption().Encrypt(JsonConvert.SerializeObject(d))) & query
     End Function
 
     ''' <summary>Gets the page, then posts it back as a click on MainButton with the password typed twice.</summary>
