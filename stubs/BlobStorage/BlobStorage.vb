@@ -16,21 +16,7 @@ Module BlobStorage
         For Each c In args.Skip(3)
             Containers(c) = New ConcurrentDictionary(Of String, Byte())
         Next
-        Dim l As New HttpListener()
-        l.Prefixes.Add("http://127.0.0.1:" & args(0) & "/")
-        l.Start()
-        Do
-            Dim c = l.GetContext()
-            Try
-                Handle(c)
-            Catch ex As Exception
-                Try
-                    Answer(c, 500, "InternalError", ex.Message)
-                Catch ' the answer was begun or the client left: this request is dropped, the next ones are served
-                    c.Response.Abort()
-                End Try
-            End Try
-        Loop
+        HttpStandIn.Serve(args(0), AddressOf Handle, Sub(c, ex) Answer(c, 500, "InternalError", ex.Message))
     End Sub
 
     Private Sub Handle(c As HttpListenerContext)

@@ -15,21 +15,7 @@ Module FormRecognizer
 
     Sub Main(args As String())
         Key = args(1)
-        Dim l As New HttpListener()
-        l.Prefixes.Add("http://127.0.0.1:" & args(0) & "/")
-        l.Start()
-        Do
-            Dim c = l.GetContext()
-            Try
-                Handle(c)
-            Catch ex As Exception
-                Try
-                    [Error](c, 500, "InternalServerError", ex.Message)
-                Catch ' the answer was begun or the client left: this request is dropped, the next ones are served
-                    c.Response.Abort()
-                End Try
-            End Try
-        Loop
+        HttpStandIn.Serve(args(0), AddressOf Handle, Sub(c, ex) [Error](c, 500, "InternalServerError", ex.Message))
     End Sub
 
     Private Sub Handle(c As HttpListenerContext)
