@@ -156,7 +156,7 @@ Namespace Objects
 
         ''' <summary>The entity's data: one table with its row; it tracks the changes not yet saved. Refused without view rights, as the other reads.</summary>
         Public Function GetData() As DataSet
-            If Not CanView Then Throw New InvalidOperationException("You do not have permission to perform this action.")
+            DemandView(Configuration)
             Return _ds
         End Function
 

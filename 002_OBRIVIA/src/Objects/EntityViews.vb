@@ -22,10 +22,15 @@ Namespace Objects
 
     ''' <summary>Pages, named views (table views), templates (table templates), the view log and navigation nodes of entities and collections.</summary>
     Friend Module EntityViews
+        ''' <summary>Refuses a read of the object's rows without view rights.</summary>
+        Friend Sub DemandView(s As ObjectSettings)
+            If Not s.CanView Then Throw New InvalidOperationException("You do not have permission to perform this action.")
+        End Sub
+
         ''' <summary>cols of table where every condition holds, ordered, one page (size 0: all); fields: the columns kept (blank: all); pars: values of @names.</summary>
         Friend Function Rows(s As ObjectSettings, dm As DataManager, cols As String, table As String, conds As IEnumerable(Of String), orderBy As String,
                              page As Integer, size As Integer, Optional fields As String = "", Optional pars As List(Of DbParameter) = Nothing) As DataTable
-            If Not s.CanView Then Throw New InvalidOperationException("You do not have permission to perform this action.")
+            DemandView(s)
             Dim order = If(Util.IsBlank(orderBy), If(Util.IsBlank(s.OrderBy), String.Join(", ", s.KeyFields.Select(Function(k) table & "." & SqlName(k))), s.OrderBy), orderBy)
             Dim sql = SelectSql(cols, table, conds) & If(order = "", "", " ORDER BY " & order) & If(size > 0, " OFFSET " & page * size & " ROWS FETCH NEXT " & size & " ROWS ONLY", "")
             If Not Util.IsBlank(fields) Then sql = "SELECT " & String.Join(", ", fields.Split(","c).Select(Function(f) SqlName(f.Trim()))) & " FROM (" & sql & ") [v]"
@@ -34,7 +39,7 @@ Namespace Objects
 
         ''' <summary>Number of rows of cols of table where every condition holds.</summary>
         Friend Function Count(s As ObjectSettings, dm As DataManager, cols As String, table As String, conds As IEnumerable(Of String)) As Integer
-            If Not s.CanView Then Throw New InvalidOperationException("You do not have permission to perform this action.")
+            DemandView(s)
             Return CInt(Query(dm, "SELECT COUNT(*) FROM (" & SelectSql(cols, table, conds) & ") [v]").Rows(0)(0))
         End Function
 
