@@ -137,6 +137,11 @@ Public Class AzureAuth
 
         'Not Auth Yet
         If Not code Is Nothing Then
+            ' The callback must carry the state this session sent to the authorize endpoint, so a
+            ' code obtained by someone else can't sign this browser in. The state is used once.
+            Dim state = Session(ConstParamState)
+            Session.Remove(ConstParamState)
+            If IsBlank(state) OrElse Request.QueryString(ConstParamState) <> state Then Throw New InvalidOperationException(ConstMsgInvalidLoginAzure)
             'Authenticate 
             Dim manager as ApplicationUserManager = Context.GetOwinContext().GetUserManager(Of ApplicationUserManager)()
             ' Authorization codes are single use, so reloading the callback URL fails at this
@@ -190,9 +195,12 @@ Public Class AzureAuth
 
         Else
             'Get Access Code 
-            Dim p2 = New Uri(azureendpoint)
-            ' AbsoluteUri gives the escaped form of the built authorize address. The request is not
-            ' ended by aborting the thread: on Mono that abort can resurface in a later request.
+            Dim state = Guid.NewGuid().ToString("N")
+            Session(ConstParamState) = state
+            Dim p2 = New Uri(azureendpoint & "&" & ConstParamState & "=" & state)
+            ' AbsoluteUri gives the escaped form of the built authorize address, with the state the
+            ' callback must bring back. The request is not ended by aborting the thread: on Mono
+            ' that abort can resurface in a later request.
             Response.Redirect(p2.AbsoluteUri, False)
         End If
 

@@ -12,6 +12,8 @@ Public Module Constants
     Public Const ConstConnDefault As String = "ConfConnectionString"
     Public Const ConstParamCode As String = "code"
     Public Const ConstParamReturnUrl As String = "ReturnUrl"
+    ''' <summary>OAuth 2.0 state: sent to the authorize endpoint, kept in the session under this name, checked on the callback.</summary>
+    Public Const ConstParamState As String = "state"
     Public Const ConstAppSettingsValidationLanguage As String = "ValidationLanguage"
     Public Const ConstAppSettingsAzureAuth As String = "AzureAuth"
     Public Const ConstAppSettingsAzureLogout As String = "AzureLogoutRedirect"

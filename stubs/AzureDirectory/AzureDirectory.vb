@@ -35,7 +35,8 @@ Module AzureDirectory
             End If
             Dim code = Guid.NewGuid().ToString("N")
             Codes(code) = {q("login_hint"), q("redirect_uri")}
-            Redirect(c, q("redirect_uri") & If(q("redirect_uri").Contains("?"), "&", "?") & "code=" & code)
+            ' The client's state comes back beside the code, as OAuth 2.0 asks.
+            Redirect(c, q("redirect_uri") & If(q("redirect_uri").Contains("?"), "&", "?") & "code=" & code & If(q("state") Is Nothing, "", "&state=" & Uri.EscapeDataString(q("state"))))
         ElseIf path.EndsWith("/token") Then
             ' The code is exchanged once, by the client it was issued to, for the redirect uri it was issued with.
             Dim f = Form(c.Request), v As String() = Nothing

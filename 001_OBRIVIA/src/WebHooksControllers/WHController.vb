@@ -79,7 +79,7 @@ Namespace WebHooksControllers
                 ' An empty stored domain means no restriction. Otherwise the request header of the
                 ' same name must contain it, ignoring case: stored "abc" matches header "xABCy".
                 If dt.Rows(0)(_Defaults.Param_WH_LimitedToDomain).ToString = Constants.cEmptyString OrElse _
-                    HttpContext.Current.Request.Headers(_Defaults.Param_WH_LimitedToDomain).ToString.ToLower.Contains(dt.Rows(0)(_Defaults.Param_WH_LimitedToDomain).ToString.ToLower) Then
+                    If(HttpContext.Current.Request.Headers(_Defaults.Param_WH_LimitedToDomain), Constants.cEmptyString).ToLower.Contains(dt.Rows(0)(_Defaults.Param_WH_LimitedToDomain).ToString.ToLower) Then
 
                     Dim objProcessManager As ProcessManager = New ProcessManager(dt.Rows(0)(_Defaults.Param_WH_DefaultProcess).ToString, getConfToken(verifyBasicAuth))
 

@@ -172,13 +172,16 @@ Public Class WebEntityProcess
             go("webhook/wh_unknown")
             Assert.AreEqual("401 401 True", Txt(s, ws.LastStatus, JToken.Parse(go("webhook/wh_contracts"))("Success")))
             StringAssert.Contains(conf.GetValue("SELECT [To] FROM sysOutboxMail WHERE Id > " & mail & " AND Subject = 'Next contract completions'").ToString(), "whhr@localhost")
-            ' A guest webhook needs the stored domain in the domain header.
+            ' A guest webhook needs the stored domain in the domain header (refused without it).
             ws = New WebSession()
             ws.Headers("LimitedToDomain") = "api.Partner.Example.com"
             Dim ok = JToken.Parse(go("webhook/guest/wh_guest"))("Success")
             ws.Headers("LimitedToDomain") = "other.org"
             go("webhook/guest/wh_guest")
-            Assert.AreEqual("True 401", Txt(ok, ws.LastStatus))
+            s = ws.LastStatus
+            ws.Headers.Remove("LimitedToDomain")
+            go("webhook/guest/wh_guest")
+            Assert.AreEqual("True 401 401", Txt(ok, s, ws.LastStatus))
         Finally
             data.ExecuteSql("DELETE FROM Employees_ContractData WHERE ContractId=-77")
             conf.ExecuteSql("DELETE FROM AspNetUsers WHERE Id='wh-hr'; DELETE FROM sysOutboxMail WHERE Id > " & mail & "; DELETE FROM sysNotice WHERE NoticeId > " & notice)

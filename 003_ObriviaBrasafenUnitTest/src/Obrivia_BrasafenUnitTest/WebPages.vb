@@ -102,23 +102,29 @@ Public Class WebPages
         End Try
     End Sub
 
-    ''' <summary>W1: no code → the directory's authorize address; its code signs a known mail in, registers an unknown one first, and works once; LogOut gives the sign-out script.</summary>
+    ''' <summary>W1: no code → the directory's authorize address with the browser's state; its code and state sign a known mail in, register an unknown one first, and work once; a code asked for by another browser is refused; LogOut gives the sign-out script.</summary>
     <TestMethod> Public Sub AzureAuthSignsIn()
         Const Mail As String = "azure.user@localhost"
         Try
-            Dim s As New WebSession(), code As String = Nothing
-            s.Send("GET", "AzureAuth.aspx", Nothing, Nothing)
-            Dim authorize = s.LastHeaders("Location")
-            StringAssert.StartsWith(authorize, "http://127.0.0.1:8085/obrivia/oauth2/v2.0/authorize?client_id=obrivia-portal&")
+            Dim s As WebSession = Nothing, q As String = Nothing
+            Dim authorize = Function()
+                                s.Send("GET", "AzureAuth.aspx", Nothing, Nothing)
+                                Return s.LastHeaders("Location")
+                            End Function
             For Each m In {"admin@localhost", Mail}
-                code = DirectoryCode(authorize, m)
                 s = New WebSession()
-                s.Send("GET", "AzureAuth.aspx?code=" & code & "&ReturnUrl=%2fback.aspx", Nothing, Nothing)
+                Dim a = authorize()
+                StringAssert.StartsWith(a, "http://127.0.0.1:8085/obrivia/oauth2/v2.0/authorize?client_id=obrivia-portal&")
+                q = DirectoryCode(a, m)
+                s.Send("GET", "AzureAuth.aspx?" & q & "&ReturnUrl=%2fback.aspx", Nothing, Nothing)
                 Assert.AreEqual("/back.aspx", s.LastHeaders("Location"))
                 StringAssert.Contains(s.LastHeaders("Set-Cookie"), ".OBRIVIA=")
             Next
             Assert.AreEqual(True, Sql("SELECT [emailconfirmed] FROM [aspnetusers] WHERE [username] = @p0 AND [email] = @p0", Mail))
-            StringAssert.Contains(New WebSession().Send("GET", "AzureAuth.aspx?code=" & code, Nothing, Nothing), "not present in the dictionary")
+            StringAssert.Contains(s.Send("GET", "AzureAuth.aspx?" & q, Nothing, Nothing), ConstMsgInvalidLoginAzure)
+            Dim v As New WebSession() ' opens a link with the code that s asked for
+            StringAssert.Contains(v.Send("GET", "AzureAuth.aspx?" & DirectoryCode(authorize(), "admin@localhost"), Nothing, Nothing), ConstMsgInvalidLoginAzure)
+            Assert.IsFalse(If(v.LastHeaders("Set-Cookie"), "").Contains(".OBRIVIA="))
             StringAssert.Contains(WebSession.SignIn().PostJson("Process/execProcessByName", "{""ProcessName"":""AzureAuth_LogOut""}"),
                                   "window.location.href = \u0027http://127.0.0.1:8085/obrivia/oauth2/v2.0/logout?client_id=obrivia-portal")
         Finally
@@ -126,12 +132,12 @@ Public Class WebPages
         End Try
     End Sub
 
-    ''' <summary>The code the directory stand-in sends back for the authorize address with login_hint mail.</summary>
+    ''' <summary>The query (code, state) the directory stand-in sends back for the authorize address with login_hint mail.</summary>
     Private Shared Function DirectoryCode(authorize As String, mail As String) As String
         Dim req = CType(WebRequest.Create(authorize & "&login_hint=" & Uri.EscapeDataString(mail)), HttpWebRequest)
         req.AllowAutoRedirect = False
         Using resp = req.GetResponse()
-            Return Regex.Match(resp.Headers("Location"), "code=(\w+)").Groups(1).Value
+            Return resp.Headers("Location").Split("?"c)(1)
         End Using
     End Function
 

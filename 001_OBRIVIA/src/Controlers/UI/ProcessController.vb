@@ -56,7 +56,7 @@ Namespace Controlers.UI
                 End If
 
                 If Not result.Success Then
-                    Throw result.LastException
+                    Throw If(result.LastException, New InvalidOperationException(My.Resources.mess_process))
                 End If
                 'Nueva propiedad para decidir si queremos que aparezca el mensaje de OK o no y personalizarlo
                 If Util.IsBlank(result.SuccessMessage) AndAlso conf.Config.ConfirmOkText Then
