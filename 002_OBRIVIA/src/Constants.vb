@@ -145,7 +145,10 @@ Public Module Constants
     Public Const cBlobDeleteResponseCall As String = "Accepted"
     Public Const cSignFirstNewLines As String = vbLf & vbLf & vbLf
     Public Const cNEWLINE As String = vbLf
-    Public Const cBlobSASTokenReturn As String = "st={0}&se={1}&sv={2}&sr=b&sp=r"
+    Public Const cBlobSASTokenReturn As String = "st={0}&se={1}&sv={2}&sr=b&sp=r&sig={3}"
+    ' What a read link of one blob signs (service SAS, version 2018-11-09 and later): permissions, start, expiry, resource, and
+    ' the fields the link leaves empty but for the version and the resource type.
+    Public Const cBlobSASStringToSign As String = "r" & vbLf & "{0}" & vbLf & "{1}" & vbLf & "/blob/{2}/{3}/{4}" & vbLf & vbLf & vbLf & vbLf & "{5}" & vbLf & "b" & vbLf & vbLf & vbLf & vbLf & vbLf & vbLf
     Public Const cBlobPutResourceDateTimeFormat As String = "yyyy-MM-dd'T'HH:mm:ss'Z'"
     ''' <summary>Blob service address, {0} = account: setting AZURE_STORAGE_URL (this machine), else the cloud's; then the URLs of a blob, a blob with a SAS query ({3}), List Blobs, List Containers.</summary>
     Private ReadOnly BlobService As String = If(Config.AppSettings("AZURE_STORAGE_URL").Value, "https://{0}.blob.core.windows.net")

@@ -78,7 +78,7 @@ Public Class FormRecognizer
                             ' The link is built only after the upload succeeds and uses the same
                             ' FileName. The analysis service reads the blob through this link, so
                             ' the two names must match.
-                            SasUrl = String.Format(cUrlSas, StorageAccount, ContainerName, FileName, GetSASToken(StorageAccountKey, StorageAccount, ContainerName, FileName))
+                            SasUrl = String.Format(cUrlSas, StorageAccount, ContainerName, Uri.EscapeDataString(FileName).Replace("%2F", "/"), GetSASToken(StorageAccountKey, StorageAccount, ContainerName, FileName))
 
                             ' A non-blank ModelId selects the custom-model endpoint. Otherwise the
                             ' general read endpoint is used; the invoice endpoint is never chosen
@@ -491,13 +491,13 @@ Public Class FormRecognizer
     ''' string, or the service refuses it.
     ''' </summary>
     Public Shared Function CreateFileInAzureStorage(Entity As EntityObject, ByRef Ret As ProcessManager.ProcessHelper, FileContents As Byte(), FileContentsLength As String, FileName As String, StorageName As String, StorageKey As String, ContainerName As String, ByRef Response As IRestResponse) As Boolean
-        Dim Now As DateTime = DateTime.Now.AddMonths(1)
+        Dim Now As DateTime = DateTime.UtcNow
 
         Dim Headers As New List(Of HeaderApi)
         Dim Header As HeaderApi
         Dim Params As New List(Of ParamApi)
         Dim Param As ParamApi
-        Dim EscapedFileName As String = FileName
+        Dim EscapedFileName As String = Uri.EscapeDataString(FileName).Replace("%2F", "/")
 
         Try
             Dim DateX = cBlobWriteDateX
@@ -553,12 +553,12 @@ Public Class FormRecognizer
     ''' header and placed in the signed resource, so the two must change together.
     ''' </summary>
     Public Shared Function DeleteFileInAzureStorage(Entity As EntityObject, ByRef Ret As ProcessManager.ProcessHelper, StorageName As String, StorageKey As String, ContainerName As String, FileName As String, ByRef Response As IRestResponse) As Boolean
-        Dim Now As DateTime = DateTime.Now.AddMonths(1)
+        Dim Now As DateTime = DateTime.UtcNow
 
         Dim Headers As New List(Of HeaderApi)
         Dim Header As HeaderApi
         Dim Params As New List(Of ParamApi)
-        Dim EscapedFileName As String = FileName
+        Dim EscapedFileName As String = Uri.EscapeDataString(FileName).Replace("%2F", "/")
 
         Try
             Dim DateVersionHeader = Now.ToString("R")
@@ -601,7 +601,7 @@ Public Class FormRecognizer
     ''' counts as success.
     ''' </summary>
     Public Shared Function GetFilesOfAzureStorage(Entity As EntityObject, ByRef Ret As ProcessManager.ProcessHelper, StorageName As String, StorageKey As String, ContainerName As String, ByRef Response As IRestResponse) As Boolean
-        Dim Now As DateTime = DateTime.Now.AddMonths(1)
+        Dim Now As DateTime = DateTime.UtcNow
 
         Dim Headers As New List(Of HeaderApi)
         Dim Header As HeaderApi
@@ -641,7 +641,7 @@ Public Class FormRecognizer
     ''' Lists the containers of the account. Only HTTP 200 counts as success.
     ''' </summary>
     Public Shared Function GetContainersOfAzureStorage(Entity As EntityObject, ByRef Ret As ProcessManager.ProcessHelper, StorageName As String, StorageKey As String, ByRef Response As IRestResponse) As Boolean
-        Dim Now As DateTime = DateTime.Now.AddMonths(1)
+        Dim Now As DateTime = DateTime.UtcNow
 
         Dim Headers As New List(Of HeaderApi)
         Dim Header As HeaderApi
@@ -682,7 +682,7 @@ Public Class FormRecognizer
     ''' downloading it. With True the blob is fetched.
     ''' </summary>
     Public Shared Function GetFileOfAzureStorage(Entity As EntityObject, ByRef Ret As ProcessManager.ProcessHelper, StorageName As String, StorageKey As String, ContainerName As String, BlobName As String, ByRef Response As IRestResponse, Optional BlobData As Boolean = False) As Boolean
-        Dim Now As DateTime = DateTime.Now.AddMonths(1)
+        Dim Now As DateTime = DateTime.UtcNow
 
         Dim Headers As New List(Of HeaderApi)
         Dim Header As HeaderApi
@@ -690,6 +690,7 @@ Public Class FormRecognizer
         Dim MethodCall As String = (If(BlobData, cOperationLocationMethodALL, cHEAD))
 
         Try
+            BlobName = Uri.EscapeDataString(BlobName).Replace("%2F", "/")
             Dim DateX = cBlobWriteDateX
             Dim DateVersionHeader = Now.ToString("R")
             Dim VersionHeader = cBlobVersion
@@ -757,15 +758,18 @@ Public Class FormRecognizer
     End Function
 
     ''' <summary>
-    ''' The link is valid from now until one day later, using local time formatted by
-    ''' cBlobPutResourceDateTimeFormat. Analysis has to read the blob inside that window.
+    ''' The link reads this one blob from now until one day later, in UTC formatted by
+    ''' cBlobPutResourceDateTimeFormat, and is signed with the account key (cBlobSASStringToSign).
+    ''' Analysis has to read the blob inside that window.
     ''' </summary>
     Public Shared Function GetSASToken(StorageKey As String, StorageAccount As String, ContainerName As String, BlobName As String) As String
-        Dim BlobStartTime As DateTime = DateTime.Now
-        Dim BlobExpiryTime As DateTime = DateTime.Now.AddDays(1)
+        Dim BlobStartTime As String = DateTime.UtcNow.ToString(cBlobPutResourceDateTimeFormat)
+        Dim BlobExpiryTime As String = DateTime.UtcNow.AddDays(1).ToString(cBlobPutResourceDateTimeFormat)
         Dim VersionHeader As String = cBlobVersion
+        Dim SignContent As String = String.Format(cBlobSASStringToSign, BlobStartTime, BlobExpiryTime, StorageAccount, ContainerName, BlobName, VersionHeader)
+        Dim Signature As String = Convert.ToBase64String((New HMACSHA256 With {.Key = Convert.FromBase64String(StorageKey)}).ComputeHash(Encoding.UTF8.GetBytes(SignContent)))
 
-        Return String.Format(cBlobSASTokenReturn, BlobStartTime.ToString(cBlobPutResourceDateTimeFormat), BlobExpiryTime.ToString(cBlobPutResourceDateTimeFormat), VersionHeader)
+        Return String.Format(cBlobSASTokenReturn, BlobStartTime, BlobExpiryTime, VersionHeader, Uri.EscapeDataString(Signature))
     End Function
 
 End Class

@@ -258,7 +258,7 @@ Public Class Google
                 Dim CalendarId As String = StringTable.CASE_i
 
                 'Obtiene el calendario ID asociado al usuario actual
-                GetCalendarId(userId, Ret, CalendarId)
+                If Not GetCalendarId(userId, Ret, CalendarId) Then Return False
 
                 'Auth Settings	
                 objHeader = New HeaderApi With {.Name = StringTable.CASE_BG, .Value = String.Format(StringTable.CASE_Bg, Token)}
@@ -345,6 +345,13 @@ Public Class Google
             Ret.Success = False
             Ret.LastException = ex
             Return False
+        Finally
+            If Data IsNot Nothing Then
+                Data.Close()
+            End If
+            If Config IsNot Nothing Then
+                Config.Close()
+            End If
         End Try
     End Function
 
@@ -369,7 +376,7 @@ Public Class Google
 
                 ' The calendar id is resolved first because both the batch URL and every part of
                 ' the body embed it.
-                GetCalendarId(userId, Ret, CalendarId)
+                If Not GetCalendarId(userId, Ret, CalendarId) Then Return False
 
                 objHeader = New HeaderApi With {.Name = StringTable.CASE_BB, .Value = StringTable.CASE_bR}
                 headers.Add(objHeader)

@@ -1,4 +1,4 @@
-' Stand-in for Azure Blob storage: blobs in memory behind the REST calls FormRecognizer makes, each checked for its SharedKey signature.
+' Stand-in for Azure Blob storage: blobs in memory behind the REST calls FormRecognizer makes, each checked for its SharedKey or SAS signature.
 Imports System.Collections.Concurrent
 Imports System.Net
 Imports System.Security
@@ -23,12 +23,21 @@ Module BlobStorage
         Dim r = c.Request, path = r.RawUrl.Split("?"c)(0), parts = path.Split({"/"c}, 4), verb = r.HttpMethod
         Dim blobs As ConcurrentDictionary(Of String, Byte()) = Nothing, name = If(parts.Length > 3, Uri.UnescapeDataString(parts(3)), ""), data As Byte() = Nothing
         If parts(1) <> Account Then Answer(c, 400, "InvalidUri", "Unknown account.") : Return
-        Dim auth = r.Headers("Authorization")
+        Dim auth = r.Headers("Authorization"), q = r.QueryString, dated As Date
         If auth Is Nothing Then
-            ' Public read access to blobs (what the analysis service does with the link FormRecognizer hands it).
-            If verb <> "GET" AndAlso verb <> "HEAD" OrElse name = "" Then Answer(c, 404, "ResourceNotFound", "Anonymous access to blobs only.") : Return
+            ' A blob is read without the key only through a service SAS link (what the analysis service does with the link
+            ' FormRecognizer hands it): read permission, inside its time window, signed with the account key.
+            If verb <> "GET" AndAlso verb <> "HEAD" OrElse name = "" OrElse q("sig") Is Nothing Then Answer(c, 404, "ResourceNotFound", "The container is private.") : Return
+            Dim sas = String.Join(vbLf, {q("sp"), q("st"), q("se"), "/blob/" & Account & "/" & parts(2) & "/" & name, q("si"), q("sip"), q("spr"), q("sv"), q("sr"), q("snapshot"), q("rscc"), q("rscd"), q("rsce"), q("rscl"), q("rsct")})
+            If q("sig") <> Convert.ToBase64String(New HMACSHA256(Key).ComputeHash(Encoding.UTF8.GetBytes(sas))) OrElse q("sr") <> "b" OrElse Not If(q("sp"), "").Contains("r") OrElse
+               Date.Parse(q("st")).ToUniversalTime() > Date.UtcNow.AddMinutes(5) OrElse Date.Parse(q("se")).ToUniversalTime() < Date.UtcNow Then
+                Answer(c, 403, "AuthenticationFailed", "The link's signature, permission or time window does not allow this.") : Return
+            End If
         ElseIf auth <> "SharedKey " & Account & ":" & Sign(r, path.Substring(Account.Length + 1)) Then
             Answer(c, 403, "AuthenticationFailed", "The signature does not match.") : Return
+        ElseIf Not Date.TryParse(r.Headers("x-ms-date"), dated) OrElse Math.Abs((dated.ToUniversalTime() - Date.UtcNow).TotalMinutes) > 15 Then
+            ' As the service: a signed request must be dated within 15 minutes of its arrival.
+            Answer(c, 403, "AuthenticationFailed", "The request's x-ms-date is not within 15 minutes of the server's time.") : Return
         End If
         If parts.Length > 2 AndAlso parts(2) <> "" AndAlso Not Containers.TryGetValue(parts(2), blobs) Then Answer(c, 404, "ContainerNotFound", "No such container.") : Return
         Dim x As New StringBuilder("<?xml version=""1.0"" encoding=""utf-8""?><EnumerationResults ServiceEndpoint=""http://" & r.Url.Authority & "/" & Account & "/""")

@@ -42,7 +42,7 @@ Public Class FormRecognizerServices
     End Function
 
     <TestMethod> Public Sub HelpDemoReadsTheFirstFile()
-        Dim a = Guid.NewGuid().ToString("N") & ".txt"
+        Dim a = Guid.NewGuid().ToString("N") & " #1.txt" ' a space and a reserved character
         Try
             Dim ph = Run("FormRecognizer.HelpDemo", "Files", Files(a, "Total: 12" & vbLf & "Thanks", "b" & a, "Other"))
             Assert.IsTrue(ph.Success)
