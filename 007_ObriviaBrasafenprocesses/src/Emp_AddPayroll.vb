@@ -93,7 +93,7 @@ Public Class Emp_AddPayroll
                             Case 3
                                 ' The match ignores case, and "ID" followed by digits only is
                                 ' accepted.
-                                Dim patron As String = "^ID(\d)*$"
+                                Dim patron As String = "^ID(\d)+$"
                                 Dim datenumber As String = Nothing
                                 If Regex.IsMatch(e("NewName").ToString(), patron, RegexOptions.IgnoreCase) Then
                                     ' The part is upper-cased first because Replace is

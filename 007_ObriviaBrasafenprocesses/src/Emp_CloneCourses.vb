@@ -31,10 +31,10 @@ Public Class Emp_CloneCourses
 				Return False
 			End If
 
-			' Aliases tableDescrip, progDescrip and programTitle keep the child columns apart from
-			' courses.Descrip and Title, which the copy reads below. A missing course makes
-			' Rows(0) throw, which the Catch reports.
-			Dim r As DataRow = DM.DataTable("select ct.Descrip as tableDescrip,ct.[End],ct.Inserted,ct.InsertedBy,ct.LastUpdate,ct.RegId,ct.Start,ct.UpdateBy,cp.RegId,cp.Date,cp.Descrip as progDescrip,cp.InsertedBy," & vbCrLf &
+			' Aliases tableDescrip, tableRegId, progDescrip, progRegId and programTitle keep the child
+			' columns apart from courses.Descrip and Title, which the copy reads below, and from each
+			' other. A missing course makes Rows(0) throw, which the Catch reports.
+			Dim r As DataRow = DM.DataTable("select ct.Descrip as tableDescrip,ct.[End],ct.Inserted,ct.InsertedBy,ct.LastUpdate,ct.RegId as tableRegId,ct.Start,ct.UpdateBy,cp.RegId as progRegId,cp.Date,cp.Descrip as progDescrip,cp.InsertedBy," & vbCrLf &
                 "                                                cp.InsertedBy,cp.LastUpdate,cp.Teacher,cp.Title as programTitle,cp.UpdateBy,courses.* from courses " & vbCrLf &
                 "                                                left join Courses_Program cp on cp.CourseId=courses.CourseId " & vbCrLf &
                 "                                                left join Courses_TimeTable ct on ct.CourseId=Courses.CourseId " & vbCrLf &
@@ -69,7 +69,7 @@ Public Class Emp_CloneCourses
 			coursesDestiny("OriginId") = 2 'insertat desde una copia
 
 
-			coursesDestiny.Insert(True)
+			If Not coursesDestiny.Insert(True) Then Throw coursesDestiny.LastException
 
 			If Documments = True Or AllClone = True Then
 				' Document links live in the configuration database, hence DMConf. Only the link
@@ -84,8 +84,8 @@ Public Class Emp_CloneCourses
 				Next
 
 			End If
-			' With no programme row, the left join leaves these source values as DBNull.
-			If AllClone = True OrElse Program = True Then
+			' With no programme row, the left join leaves these source values as DBNull: nothing to copy.
+			If (AllClone = True OrElse Program = True) AndAlso Not IsDBNull(r("progRegId")) Then
 				Dim programDestiny As New EntityObject("emp_Course_Program", Ret.ConfToken)
 				programDestiny("RegId") = DM.GetValue($"select ISNULL(MAX(RegId)+1, 1) from Courses_Program", Nothing)
 				programDestiny("CourseId") = coursesDestiny("CourseId")
@@ -100,10 +100,10 @@ Public Class Emp_CloneCourses
 				programDestiny("LastUpdate") = Date.Now
 				programDestiny("OriginId") = 2 'insertat desde una copia
 
-				programDestiny.Insert(True)
+				If Not programDestiny.Insert(True) Then Throw programDestiny.LastException
 			End If
 
-			If AllClone = True OrElse Timetable = True Then
+			If (AllClone = True OrElse Timetable = True) AndAlso Not IsDBNull(r("tableRegId")) Then
 				Dim timetableDestiny As New EntityObject("emp_Courses_TimeTable", Ret.ConfToken)
 				timetableDestiny("CourseId") = coursesDestiny("CourseId")
 
@@ -118,7 +118,7 @@ Public Class Emp_CloneCourses
 				timetableDestiny("LastUpdate") = Date.Now
 				timetableDestiny("OriginId") = 2 'insertat desde una copia
 
-				timetableDestiny.Insert(True)
+				If Not timetableDestiny.Insert(True) Then Throw timetableDestiny.LastException
 			End If
 
 			ReloadCache(Entity, Ret)

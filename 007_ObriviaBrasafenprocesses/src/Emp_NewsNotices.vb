@@ -72,7 +72,8 @@ Public Class Emp_NewsNotices
 	End Function
 
 	''' <summary>
-	''' Saves article edits and, for TypeId 1, writes the notice fields again.
+	''' Saves article edits and, for TypeId 1, writes the fields of the article's notice again (posts
+	''' one when it has none).
 	''' </summary>
 	Public Shared Function UpdateNews(ByVal Entity As EntityObject, ByVal Ret As ProcessManager.ProcessHelper) As Boolean
 		Try
@@ -87,7 +88,7 @@ Public Class Emp_NewsNotices
 				' Edits to other article types return success without touching any notice.
 				If Entity("TypeId") = 1 Then
 
-					Dim OArt As New EntityObject("sysNotice", Ret.ConfToken)
+					Dim OArt As New EntityObject("sysNotice", "ObjectName='emp_News_Article' AND ObjectWhere='News_Articles.NewsId=" & CLng(Entity("NewsId")) & "'", Ret.ConfToken)
 					Dim tr As New Translator()
 
 					OArt("Title") = tr.Translate("You have a new article you must read ", eTranslation_Areas.SysNotice)

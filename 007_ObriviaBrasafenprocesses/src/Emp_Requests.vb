@@ -38,7 +38,7 @@ Public Class Emp_Requests
 
             If dbMng.ExecuteStored("pEmp_InsertRequest", parameters) Then
 
-                Dim requestId = CInt(dbMng.GetValue("select MAX(RequestId) from Requests"))
+                Dim requestId = CInt(parameters("RequestId")) ' the procedure answers the new request's id
                 If CBool(requestType("LoadActions")) Then
                     Ret.JSCode = "obrivia.nav.openPage('list','emp_Requests_Types_Actions_Areas','Areas.Area=" & Entity("Area") & "',`{'RequestId':'" & requestId & "'}`,'modal600x500', true, null);"
                 End If
@@ -77,7 +77,7 @@ Public Class Emp_Requests
 
                     outBox("Status") = 1
                     outBox("ObjectName") = "emp_Request"
-                    outBox("ObjectWhere") = requestId
+                    outBox("ObjectWhere") = "Requests.RequestId=" & requestId
 
 
                     notice("Title") = trn.Translate("Request pending approval")
@@ -277,8 +277,8 @@ Public Class Emp_Requests
                 End If
 
 
-                Ret.Success = True
-                Return True
+                Ret.Success = Ret.LastException Is Nothing ' a mail or notice that failed leaves its exception
+                Return Ret.Success
             End If
 
             Ret.LastException = Entity.LastException
@@ -305,11 +305,11 @@ Public Class Emp_Requests
         notice("Message") = "<span>" & trn.Translate(title) & "</span><br/>"
 
         If Not OBRIVIA.Utilities.General.Util.IsBlank(observations) Then
-            notice("Message") &= "<h3>" & trn.Translate("Observations") & ": </h3> <span>" & observations & "</span><br/>"
+            notice("Message") &= "<h3>" & trn.Translate("Observations") & ": </h3> <span>" & System.Net.WebUtility.HtmlEncode(observations) & "</span><br/>"
         End If
 
         If Not OBRIVIA.Utilities.General.Util.IsBlank(replyComments) Then
-            notice("Message") &= "<h3>" & trn.Translate("Reply Comments") & ": </h3> <span>" & replyComments & "</span><br/>"
+            notice("Message") &= "<h3>" & trn.Translate("Reply Comments") & ": </h3> <span>" & System.Net.WebUtility.HtmlEncode(replyComments) & "</span><br/>"
         End If
 
 
@@ -324,7 +324,7 @@ Public Class Emp_Requests
         notice("InsertDate") = Date.Now
 
         If notice.Insert(True) Then
-            Dim table = request.DataManager.DataTable("SELECT EmployeeId FROM Requests_Types_Notifieds WHERE RequestType = @RequestType", New List(Of System.Data.Common.DbParameter) From {New System.Data.SqlClient.SqlParameter("@RequestType", If(request("RequestType"), DBNull.Value))})
+            Dim table = request.DataManager.DataTable("SELECT EmployeeId FROM Requests_Types_Notifieds WHERE RequestType = @RequestType and Not EmployeeId is null", New List(Of System.Data.Common.DbParameter) From {New System.Data.SqlClient.SqlParameter("@RequestType", If(request("RequestType"), DBNull.Value))})
             For Each row As DataRow In table.Rows
                 Dim noticeuser = New EntityObject("sysNoticeUser", ret.ConfToken)
                 Dim userId = notice.DataManager.GetValue(String.Format("select id from aspNetUsers where reference={0}", row("EmployeeId")))
@@ -332,7 +332,10 @@ Public Class Emp_Requests
                 noticeuser("NoticeId") = notice("NoticeId")
                 noticeuser("UserId") = userId
 
-                noticeuser.InsertProcess(noticeuser.TableName)
+                If Not noticeuser.InsertProcess(noticeuser.TableName) Then
+                    ret.Success = False
+                    ret.LastException = noticeuser.LastException
+                End If
             Next
         Else
             ret.Success = False
@@ -361,11 +364,11 @@ Public Class Emp_Requests
         outBox("Body") &= "<span>" & trn.Translate(message) & "</span><br/>"
 
         If Not OBRIVIA.Utilities.General.Util.IsBlank(observations) Then
-            outBox("Body") &= "<h3>" & trn.Translate("Observations") & ": </h3> <span>" & observations & "</span><br/><br/>"
+            outBox("Body") &= "<h3>" & trn.Translate("Observations") & ": </h3> <span>" & System.Net.WebUtility.HtmlEncode(observations) & "</span><br/><br/>"
         End If
 
         If Not OBRIVIA.Utilities.General.Util.IsBlank(replyComments) Then
-            outBox("Body") &= "<h3>" & trn.Translate("Reply Comments") & ": </h3> <span>" & replyComments & "</span><br/><br/>"
+            outBox("Body") &= "<h3>" & trn.Translate("Reply Comments") & ": </h3> <span>" & System.Net.WebUtility.HtmlEncode(replyComments) & "</span><br/><br/>"
         End If
 
         outBox("Body") &= "<div class='txt-info'><a href='" & href & "'>" & trn.Translate("Go to Brasafen") & "</a></div>"

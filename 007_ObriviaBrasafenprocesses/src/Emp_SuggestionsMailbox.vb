@@ -48,6 +48,8 @@ Public Class Emp_SuggestionsMailbox
             BaseCol.Add("CreatedDate", Entity("CreatedDate"))
 
             If DmData.ExecuteStored("pEmp_InsertSuggestion", BaseCol) Then
+                ' The procedure answers the new SuggestionId, which the link and the notice filter name.
+                Entity("SuggestionId") = BaseCol("SuggestionId")
                 'Send email to HRR
                 Dim _Tabel As Data.DataTable = DmConf.DataTable("select distinct Id, Email, UserName, Reference from AspNetUsers
                     where RoleId = 'hresources' or ProfileName = 'HHRR_Profile'")

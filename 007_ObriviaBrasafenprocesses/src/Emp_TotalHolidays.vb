@@ -223,6 +223,8 @@ Public Class Emp_TotalHolidays
             aRet.Success = False
             aRet.LastException = New Exception(ex.Message)
             Return -1
+        Finally
+            Data.Close()
         End Try
     End Function
 

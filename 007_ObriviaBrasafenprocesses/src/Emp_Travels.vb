@@ -189,7 +189,7 @@ Public Class Emp_Travels
             End If
             Dim oEmpTravel As New EntityObject("emp_Travel", "TravelId=" & Entity("TravelId"), Ret.ConfToken)
             oEmpTravel("StatusId") = NewStatus
-            oEmpTravel.Update(True)
+            If Not oEmpTravel.Update(True) Then Throw oEmpTravel.LastException
             ' Status 2 is the only one that sends the closing mail to the travellers.
             If NewStatus = 2 Then
                 Dim oSysOutboxMail As New EntityObject("sysOutboxMail", Ret.ConfToken)

@@ -201,6 +201,8 @@ Public Class Pers_IntegrationWithERP
             Ret.Success = False
             Ret.LastException = ex
 
+        Finally
+            dm.Close()
         End Try
 
     End Function
@@ -530,6 +532,7 @@ Public Class Pers_IntegrationWithERP
                 Dim dmupdate As New DataManager("ConfConnectionString", False)
                 dmupdate.ExecuteSql("update objects set Active=1 where ObjectName = 'emp_TiposGastos_Linea'")
                 dmupdate.ExecuteSql("update objects set Active=1 where ObjectName = 'emp_TiposGastos_Lineas'")
+                dmupdate.Close()
 
                 Dim eoPartE As New EntityObject("emp_TiposGastos_Linea", Ret.ConfToken)
                 ' The new ERP line id is the current maximum plus one, or 1 when
@@ -614,9 +617,9 @@ Public Class Pers_IntegrationWithERP
 
         Try
             ' TDG is the TiposGastos_Delegaciones row with IdDelegacion -1, and TDD is the row for
-            ' the delegation of the employee's department. ISNULL uses the delegation's subaccount
-            ' and falls back to the -1 row's subaccount.
-            subcuenta = dm.GetValue("SELECT  ISNULL(TDD.SubCuenta, TDG.SubCuenta) AS Subcuenta FROM Empleados_Datos ED INNER JOIN Departamentos D ON ED.IdDepartamento = D.IdDepartamento LEFT JOIN TiposGastos_Delegaciones TDG ON TDG.IdDelegacion = -1 LEFT JOIN TiposGastos_Delegaciones TDD ON TDD.IdDelegacion = D.IdDelegacion where ed.IdEmpleado=@IdEmpleado and (IsNULL(TDG.IdTipoGasto, '') =@IdTipoGasto OR IsNULL(TDG.IdTipoGasto, '') =@IdTipoGasto)", New List(Of DbParameter) From {New SqlParameter("@IdEmpleado", IdEmpleado), New SqlParameter("@IdTipoGasto", IdTipoGasto)}).ToString
+            ' the delegation of the employee's department, both of the expense type. ISNULL uses the
+            ' delegation's subaccount and falls back to the -1 row's subaccount.
+            subcuenta = dm.GetValue("SELECT  ISNULL(TDD.SubCuenta, TDG.SubCuenta) AS Subcuenta FROM Empleados_Datos ED INNER JOIN Departamentos D ON ED.IdDepartamento = D.IdDepartamento LEFT JOIN TiposGastos_Delegaciones TDG ON TDG.IdDelegacion = -1 LEFT JOIN TiposGastos_Delegaciones TDD ON TDD.IdDelegacion = D.IdDelegacion AND TDD.IdTipoGasto = @IdTipoGasto where ed.IdEmpleado=@IdEmpleado and (IsNULL(TDG.IdTipoGasto, '') =@IdTipoGasto OR IsNULL(TDD.IdTipoGasto, '') =@IdTipoGasto)", New List(Of DbParameter) From {New SqlParameter("@IdEmpleado", IdEmpleado), New SqlParameter("@IdTipoGasto", IdTipoGasto)}).ToString
         Catch ex As Exception
             ' Any failure gives an empty subaccount instead of stopping the transfer, including
             ' the case where GetValue returns Nothing and ToString throws.
@@ -950,6 +953,8 @@ Public Class Pers_IntegrationWithERP
             Ret.LastException = ex
             Return False
 
+        Finally
+            dm.Close()
         End Try
 
     End Function

@@ -90,7 +90,7 @@ Public Class TeamHolidaysValidation
     Public Shared Function ChangeStatusPendingHolidays(RegId As Integer, Validation As Boolean, EmployeeId As Integer, DenyReason As String, fromTimeline As Boolean, Validationtype As Integer, ByRef Ret As ProcessHelper) As Boolean
 
         Try
-            ValidationHoliday(RegId, Validation, Validationtype, Ret, DenyReason)
+            If Not ValidationHoliday(RegId, Validation, Validationtype, Ret, DenyReason) Then Return False
             Dim holiday As EntityObject = New EntityObject("emp_Employee_Holiday", "Employees_Holidays.RegId = " & RegId, Ret.ConfToken)
             Dim Status = holiday.Item("StatusId")
             If (fromTimeline) Then
@@ -199,7 +199,7 @@ Public Class TeamHolidaysValidation
                 omail("UserId") = UserId
                 omail("SendDate") = Date.Now
                 omail("Status") = 1
-                If Not IsBlank(UserMail) _
+                If MealPlanETable.Rows.Count > 0 AndAlso Not IsBlank(UserMail) _
                    AndAlso Not IsBlank(omail.Item("FromEmail")) Then
 
                     If omail.Insert(True) Then
@@ -267,8 +267,8 @@ Public Class TeamHolidaysValidation
                     (SELECT  ', ' + CONVERT(nvarchar, date, 106) as [text()] 
                     from Employees_Holidays eh1 
                     inner join Employees e on e.EmployeeId=eh1.EmployeeId 
-                    inner join Holidays_Types ht on ht.[Type] = eh2.[Type]
-                    where eh1.StatusId=2  and eh1.EmployeeId = eh2.EmployeeId AND (HT.HHRRValidation = 1 and ((HT.ResponsableValidation = 1 and eh2.ResponsableValidated=1) or (HT.ResponsableValidation = 0)))
+                    inner join Holidays_Types ht on ht.[Type] = eh1.[Type]
+                    where eh1.StatusId=2  and eh1.EmployeeId = eh2.EmployeeId AND (HT.HHRRValidation = 1 and ((HT.ResponsableValidation = 1 and eh1.ResponsableValidated=1) or (HT.ResponsableValidation = 0)))
                     FOR XML PATH ('')), 2, 1000) as dates
                     ,(select count(*) from Employees_Holidays eh3 
                     left join Employees on eh3.EmployeeId=Employees.EmployeeId
@@ -298,7 +298,7 @@ Public Class TeamHolidaysValidation
                 omail("UserId") = HHRRId
                 omail("SendDate") = Date.Now
                 omail("Status") = 1
-                If Not IsBlank(HHRRMail) _
+                If MealPlanETable.Rows.Count > 0 AndAlso Not IsBlank(HHRRMail) _
                    AndAlso Not IsBlank(omail.Item("FromEmail")) Then
 
                     If omail.Insert(True) Then
@@ -363,10 +363,11 @@ Public Class TeamHolidaysValidation
             Dim entityCol As EntityObject = New EntityObject("emp_Employee_Holiday", "Employees_Holidays.RegId = " & RegId, Ret.ConfToken)
             If (entityCol.CanUpdate) Then
                 entityCol = UpdateHolidayStatus(ValidationType, Validation, CurrentReference, entityCol)
+                Dim ReasonField = If(ValidationType = 1, "HHRRDenyReason", "DenyReason") ' the reason of the one who validates
                 If entityCol.Item("StatusId") = 3 AndAlso Reason <> "DefaultValue" Then
-                    entityCol.Item("DenyReason") = If(IsBlank(Reason), DBNull.Value, Reason)
+                    entityCol.Item(ReasonField) = If(IsBlank(Reason), DBNull.Value, Reason)
                 Else
-                    entityCol.Item("DenyReason") = DBNull.Value
+                    entityCol.Item(ReasonField) = DBNull.Value
                 End If
                 If entityCol.Update(True) Then
                     If SendChangeStatusMail(entityCol.Item("EmployeeId").ToString(), Ret) Then
@@ -435,7 +436,7 @@ Public Class TeamHolidaysValidation
 
             Return Entity
         Catch ex As Exception
-            Throw Entity.LastException
+            Throw
         Finally
             If Data IsNot Nothing Then
                 Data.Close()
@@ -463,6 +464,8 @@ Public Class TeamHolidaysValidation
             Id = row("Id")
             Mail = row("Email")
         Next
+        data.Close()
+        appData.Close()
 
         Dim Outboxmail = New EntityObject("sysOutboxMail", Ret.ConfToken)
         Outboxmail("FromName") = "Info Brasafen"

@@ -26,5 +26,5 @@ insert into empleados_datos values
   (902, 0, 'Luis', 'Gómez', 'luis.gomez@erp.example', '910000002', true, '1979-11-20', 'FR', '2 rue Haute', 'Gironde', 'Bordeaux', '33000',
    null, null, 0, 4, 20),
   (903, -1, 'Eva', 'Sanz', 'eva.sanz@erp.example', null, false, '1990-06-15', 'ES', null, null, null, null, '87654321X', null, 0, 0, 10);
-insert into tiposgastos_delegaciones values (-1, 'KM', '6290000'), (-1, 'DIETA', '6290100'), (1, 'KM', '6290001');
+insert into tiposgastos_delegaciones values (-1, 'KM', '6290000'), (-1, 'DIETA', '6290100'), (1, 'DIETA', '6290101'), (1, 'KM', '6290001');
 insert into clientes_datos values ('C001', 'Cliente Uno'), ('C002', 'Cliente Dos');

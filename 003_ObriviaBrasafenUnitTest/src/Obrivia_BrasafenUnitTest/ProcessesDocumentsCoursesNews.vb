@@ -83,12 +83,15 @@ Public Class ProcessesDocumentsCoursesNews
                 Assert.AreEqual("This is a course title|0|2|" & If(fl(1), "This is a program|This is a course timetable", "|"), Rows(Dat, "select Title,Status,OriginId,(select max(Title) from Courses_Program where CourseId=c.CourseId),(select max(Descrip) from Courses_TimeTable where CourseId=c.CourseId) from Courses c where CourseId=" & n))
                 Assert.AreEqual(If(fl(0), "1", "0"), Rows(Conf, "select count(*) from Documents_Objects where ObjectName='emp_Course' and ObjectId='" & n & "'"))
             Next
+            ' A course without programme and timetable (the first copy): a full clone copies none.
+            Assert.IsTrue(Run("Emp_CloneCourses", New EntityObject("emp_Course", "CourseId=(select min(CourseId) from Courses where CourseId>" & id & ")", _conftoken), "AllClone", True).Success)
+            Assert.AreEqual("0|0", Rows(Dat, "select (select count(*) from Courses_Program p where p.CourseId=c.CourseId),(select count(*) from Courses_TimeTable t where t.CourseId=c.CourseId) from Courses c where CourseId=(select max(CourseId) from Courses)"))
             ' Without insert rights: refused, nothing copied.
             Dim rt As New ConfToken(_conftoken.Connections, "courses.reader")
             Dim pr = New ProcessManager("Emp_CloneCourses", rt).Run(New EntityObject("emp_Course", "CourseId=" & id, rt), {New KeyValuePairs("AllClone", True)})
             Assert.IsFalse(pr.Success)
             StringAssert.Contains(pr.LastException.Message, "credentials to insert")
-            Assert.AreEqual("3", Rows(Dat, "select count(*) from Courses where CourseId>=" & id))
+            Assert.AreEqual("4", Rows(Dat, "select count(*) from Courses where CourseId>=" & id))
             ' The portal's update runs UpdateCourses: the edit saved, the all-users notice posted.
             Dim e As New EntityObject("emp_Course", "CourseId=" & id, _conftoken)
             e("Title") = "Course renamed"
@@ -114,7 +117,7 @@ Public Class ProcessesDocumentsCoursesNews
                 Dim w = "News_Articles.NewsId=" & a("NewsId"), sql = "select Title from News_Articles where NewsId=" & a("NewsId")
                 Dim notes = Function() Rows(Conf, "select Title,Message,AllUsers from sysnotice where ObjectWhere='" & w & "' order by NoticeId")
                 ws.Add(w)
-                a("Title") = "News " & ty : a("TypeId") = ty : a("CategoryId") = nw.NewsCategory("CategoryId")
+                a("Title") = "News " & ty : a("TypeId") = ty : a("CategoryId") = nw.NewsCategory("CategoryId") : a("Inserted") = Now
                 Assert.IsTrue(a.Insert(), a.LastException?.Message) ' the portal's insert runs InsertNews
                 Assert.AreEqual("News " & ty, Rows(Dat, sql))
                 Assert.AreEqual(If(ty = 1, T & "News 1|True", ""), notes())
@@ -122,7 +125,7 @@ Public Class ProcessesDocumentsCoursesNews
                 a("Title") = "Edited " & ty
                 Assert.IsTrue(a.Update(), a.LastException?.Message)
                 Assert.AreEqual("Edited " & ty, Rows(Dat, sql))
-                Assert.AreEqual(If(ty = 1, T & "News 1|True;" & T & "Edited 1|True", ""), notes())
+                Assert.AreEqual(If(ty = 1, T & "Edited 1|True", ""), notes()) ' its notice rewritten
             Next
         Finally
             Conf.ExecuteSql("delete from sysnotice where ObjectWhere in " & Lst(ws))

@@ -96,8 +96,11 @@ Public Class ProcessesHolidays
             Assert.AreEqual("1|True|True|1|", S(a))
             Assert.AreEqual("actualizarItemAceptado(" & a & ",1)", r.JSCode)
             r = Run(P, Nothing, "RegId", b, "Validation", False, "DenyReason", "Busy", "fromTimeline", True, "Validationtype", 1)
-            Assert.AreEqual("3||False|1|Busy", S(b, "DenyReason"))
+            Assert.AreEqual("3||False|1|Busy", S(b, "HHRRDenyReason"))
             Assert.AreEqual("actualizarItemDenegado(" & b & ",3)", r.JSCode)
+            ' a user without update rights is refused
+            Dim v = New ProcessManager(P, OBRIVIA.Web.GlobalVars.CreateConfToken("visitor1")).Run(Nothing, {New KeyValuePairs("RegId", c), New KeyValuePairs("Validation", True), New KeyValuePairs("Validationtype", 0)}, True)
+            Assert.IsFalse(v.Success) : Assert.AreEqual("2|||1|", S(c))
             ' the placeholder reason "DefaultValue" stores none
             Run(T & "ValidationHoliday", Nothing, "RegId", c, "Validation", False, "ValidationType", 0, "Reason", "DefaultValue")
             Assert.AreEqual("3|False||1|", S(c, "DenyReason"))

@@ -79,7 +79,7 @@ Public Class ProcessesNotificationsTravels
         H("SurveillanceId") = -11 : H("EmployeeId") = 1 : Assert.IsTrue(H.Insert(True))
         Dim W = " from Documents_Objects where ObjectName='" & H.Name & "' and ObjectId='" & H("RegId") & "'", S = " from Health_Surveillances_Employees where SurveillanceId=-11"
         Try
-            Ok(Run("Emp_Health_Surveillances.RejectSubscriptionEmployee", H, "SurveillanceId", -11, "EmployeeId", 1, "Docs", "[{""name"":""report"",""extension"":"".txt"",""base64"":""data:text/plain;base64,T0s=""}]"))
+            Ok(Run("Emp_Health_Surveillances.RejectSubscriptionEmployee", H, "SurveillanceId", -11, "EmployeeId", 1, "Docs", "[{""name"":""report"",""extension"":"".txt"",""base64"":""data:application/vnd.ms-excel.sheet.macroEnabled.12;base64,T0s=""}]"))
             Assert.AreEqual(1, Num("select count(*)" & S & " and ResultId=-1"))
             Dim d = Conf.DataTable("select d.DocGuid, Name, FilePath from Documents d join Documents_Versions v on v.DocGuid=d.DocGuid and d.DocGuid in (select DocGuid" & W & ")").Rows(0)
             Dim F = _conftoken.MapDocumentPath(d("FilePath")) : Assert.AreEqual("report", d("Name")) : Assert.AreEqual("OK", IO.File.ReadAllText(F))
@@ -103,6 +103,7 @@ Public Class ProcessesNotificationsTravels
             Dim ml = Mails() ' one mail and one notice per HR user
             CollectionAssert.AreEquivalent(HR("Email"), Col(ml, "To")) : CollectionAssert.AreEquivalent(HR("Id"), Col(ml, "UserId"))
             CollectionAssert.AreEquivalent(HR("Id"), Col(Notices, "UserId")) : StringAssert.Contains(ml.Rows(0)("Body"), "&lt;More light&gt;")
+            Assert.AreEqual("Suggestions_Mailbox.SuggestionId =" & Num("select SuggestionId" & W), Notices.Rows(0)("ObjectWhere")) ' the new suggestion's
             S = New EntityObject("emp_Suggestions_Mailbox", "Title='" & T & "'", _conftoken)
             For Each c In {({"accepted", "ACCEPTED", "Suggestion approved."}), ({"Denied", "DENIED", "Suggestion denied."}), ({"read", Nothing, Nothing})}
                 Dim r = Run("Emp_SuggestionsMailbox.ChangueStatusSuggestion", S, "NewStatus", c(0), "Comments", "why " & c(0))
@@ -152,6 +153,8 @@ Public Class ProcessesNotificationsTravels
             TM("")
             r = Travel(Nm, D.AddDays(10), D.AddDays(11)) ' no travels manager: stored, not sent
             Ok(r) : Warned(r, "Travel manager not found. Inform it in settings") : Assert.AreEqual(2, Num("select count(*)" & W)) : Assert.AreEqual(2, Mails.Rows.Count)
+            TM(Mgr) : Dat.ExecuteSql("delete" & W) ' meanwhile deleted: the status can't be saved, nothing is sent
+            Assert.IsFalse(Run(P, Tr, "NewStatus", 2).Success) : Assert.AreEqual(2, Mails.Rows.Count)
         Finally
             TM(Mgr) : If G IsNot Nothing Then DocumentManager.RemoveDocument(G, "emp_Travel", T)
             Dat.ExecuteSql("delete from Travels_Mates where TravelId in (select TravelId" & W & ")") : Dat.ExecuteSql("delete" & W) : E.DeleteEmployee() : Clean()

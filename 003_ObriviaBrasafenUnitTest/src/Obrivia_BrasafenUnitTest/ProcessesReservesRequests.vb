@@ -94,7 +94,7 @@ Public Class ProcessesReservesRequests
     End Function
 
     Private Function Chg(tok As ConfToken, id As Object, st As String) As ProcessManager.ProcessHelper
-        Return Run("Emp_Requests.ChangeStatusRequest", tok, New EntityObject("emp_Request", "RequestId=" & id, tok), "NewStatus", st, "replyComments", "Reply " & st)
+        Return Run("Emp_Requests.ChangeStatusRequest", tok, New EntityObject("emp_Request", "RequestId=" & id, tok), "NewStatus", st, "replyComments", "Reply <" & st & ">")
     End Function
 
     <TestMethod>
@@ -107,11 +107,11 @@ Public Class ProcessesReservesRequests
             Dim q2 = Req(e, 2, eTok, js)
             StringAssert.Contains(js, "'emp_Requests_Types_Actions_Areas','Areas.Area=0',`{'RequestId':'" & q2 & "'}`")
             Assert.AreEqual("pending", Status(q2))
-            Assert.AreEqual(r.Employee("Mail"), Mails(q2, fn & " has made a request"))
+            Assert.AreEqual(r.Employee("Mail"), Mails("Requests.RequestId=" & q2, fn & " has made a request"))
             Assert.AreEqual(1, Notices(rUser, fn & " has made a request"))
             ' Without a responsable: approved at once, nothing sent; type 1 loads no actions.
             Dim qn = Req(n, 1, _conftoken, js)
-            Assert.IsNull(js) : Assert.AreEqual("approved", Status(qn)) : Assert.AreEqual("", Mails(qn, ""))
+            Assert.IsNull(js) : Assert.AreEqual("approved", Status(qn)) : Assert.AreEqual("", Mails("Requests.RequestId=" & qn, ""))
             ' AddActions: the list is stored with the request's area; none warns and adds nothing.
             Dim ent As New EntityObject("emp_Request", "RequestId=" & q2, _conftoken)
             Assert.IsTrue(Run("Emp_Requests.AddActions", _conftoken, ent, "Actions", "3,5").Success)
@@ -122,8 +122,8 @@ Public Class ProcessesReservesRequests
             Dim w2 = "Requests.RequestId=" & q2
             Assert.IsFalse(Chg(eTok, q2, "approved").Success) : Assert.AreEqual("pending", Status(q2))
             Assert.IsTrue(Chg(rTok, q2, "approved").Success) : Assert.AreEqual("approved", Status(q2))
-            Assert.AreEqual("admin@localhost", Mails(w2, "Request has been aproved."))
-            Assert.AreEqual(1, Notices("1", "%" & fn & "%Reply approved%"))
+            Assert.AreEqual("admin@localhost;hr.requests@localhost", Mails(w2, "Request has been aproved.")) ' the second, a mail only
+            Assert.AreEqual(1, Notices("1", "%" & fn & "%Reply &lt;approved&gt;%"))
             Assert.AreEqual("Request is not managed", Chg(rTok, q2, "reopen").WarningMessage)
             Assert.IsTrue(Chg(rTok, q2, "managed").Success) : Assert.AreEqual("managed", Status(q2)) : Assert.AreEqual(em, Mails(w2, "Request has been managed."))
             Assert.IsTrue(Chg(rTok, q2, "reopen").Success) : Assert.AreEqual("approved", Status(q2))
@@ -131,7 +131,7 @@ Public Class ProcessesReservesRequests
             Dim q1 = Req(e, 1, eTok, js), w1 = "Requests.RequestId=" & q1
             Assert.AreEqual("Request is not accepted", Chg(_conftoken, q1, "managed").WarningMessage) : Assert.AreEqual("pending", Status(q1))
             Assert.IsTrue(Chg(_conftoken, q1, "approved").Success) : Assert.AreEqual(em, Mails(w1, "This request has been aproved."))
-            Assert.IsTrue(Chg(_conftoken, q1, "denied").Success) : Assert.AreEqual("denied", Status(q1)) : Assert.AreEqual(em, Mails(w1, "Reply denied"))
+            Assert.IsTrue(Chg(_conftoken, q1, "denied").Success) : Assert.AreEqual("denied", Status(q1)) : Assert.AreEqual(em, Mails(w1, "Reply &lt;denied&gt;"))
         Finally
             Dim ids = " in (select RequestId from Requests where InsertedBy in (" & eid & "," & n.Employee("EmployeeId") & "))", m = "'%" & fn & "%'"
             data.ExecuteSql("delete from Requests_Actions where RequestId" & ids) : data.ExecuteSql("delete from Requests where RequestId" & ids)
