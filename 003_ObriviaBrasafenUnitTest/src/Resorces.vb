@@ -128,7 +128,7 @@ Public Class NewCourseCategoryFolderAndArticle
         If CourseFolder.Delete(True) = False Then Throw (CourseFolder.LastException)
     End Sub
     Sub DeleteCourse()
-        CourseArticle.DataManager.ExecuteSql("delete Courses where MainTeacher=-1")
+        CourseArticle.DataManager.ExecuteSql("delete Courses where MainTeacher=" & CLng(CourseArticle("MainTeacher")))
     End Sub
 
 End Class

@@ -38,8 +38,8 @@ Public Class AddContractData
     ''' The contract is removed before the employee it was created for.
     ''' </summary>
     Private Sub CleanScenary()
-        Contract.DeleteContract()
-        Employee.DeleteEmployee()
+        Contract?.DeleteContract()
+        Employee?.DeleteEmployee()
     End Sub
 End Class
 End Namespace

@@ -128,17 +128,25 @@ Public Class AddCourse
     End Sub
 
     ''' <summary>
-    ''' Records created with the CourseId go first, then the course, its article, folder and
-    ''' category, and the employee last.
+    ''' Records created with the CourseId go first (with the rating and the clone's programme and
+    ''' timetable, found by the main teacher that the clone keeps), then the course and its clone,
+    ''' its article, folder and category, and the employee last. What a failed step never created
+    ''' is skipped.
     ''' </summary>
     Private Sub CleanScenary()
-        newDocument.DeleteCourseDocuments()
-        newTimeTable.DeleteTimetable()
-        newCategoryFolderAndArticle.DeleteCourse()
-        newCategoryFolderAndArticle.CourseArticle.Delete(True)
-        newCategoryFolderAndArticle.DeleteFolder()
-        newCategoryFolderAndArticle.DeleteCategory()
-        NewEmployee.DeleteEmployee()
+        newDocument?.DeleteCourseDocuments()
+        newTimeTable?.DeleteTimetable()
+        newProgram?.DeleteProgram()
+        newAssitant?.DeleteAssistant()
+        If newCategoryFolderAndArticle IsNot Nothing Then
+            Dim ids = " where CourseId in (select CourseId from Courses where MainTeacher=" & CLng(newCategoryFolderAndArticle.CourseArticle("MainTeacher")) & ")"
+            newCategoryFolderAndArticle.CourseArticle.DataManager.ExecuteSql("delete from Courses_Evaluations" & ids & "; delete from Courses_Program" & ids & "; delete from Courses_TimeTable" & ids)
+        End If
+        newCategoryFolderAndArticle?.DeleteCourse()
+        newCategoryFolderAndArticle?.CourseArticle.Delete(True)
+        newCategoryFolderAndArticle?.DeleteFolder()
+        newCategoryFolderAndArticle?.DeleteCategory()
+        NewEmployee?.DeleteEmployee()
     End Sub
 End Class
 End Namespace

@@ -110,13 +110,13 @@ Public Class AddDocuments
     ''' last.
     ''' </summary>
     Private Sub CleanScenary()
-        User.DeleteUserAccesss()
-        Area.DeleteAreaAccess()
-        initView.DeletenewView()
-        Documents.DeleteDocumentArticle()
-        Documents.DeleteDocumentFolder()
-        Documents.DeleteDocumentCategory()
-        NewEmployee.DeleteEmployee()
+        User?.DeleteUserAccesss()
+        Area?.DeleteAreaAccess()
+        initView?.DeletenewView()
+        Documents?.DeleteDocumentArticle()
+        Documents?.DeleteDocumentFolder()
+        Documents?.DeleteDocumentCategory()
+        NewEmployee?.DeleteEmployee()
     End Sub
 End Class
 End Namespace

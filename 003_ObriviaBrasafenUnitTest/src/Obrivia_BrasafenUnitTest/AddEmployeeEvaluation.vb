@@ -42,8 +42,8 @@ Namespace Obrivia_BrasafenUnitTest
     ''' The evaluation is deleted before the employee it was created for.
     ''' </summary>
     Private Sub CleanScenary()
-        PerformanceEvaluation.DeleteEvaluation()
-        Employee.DeleteEmployee()
+        PerformanceEvaluation?.DeleteEvaluation()
+        Employee?.DeleteEmployee()
     End Sub
 
 End Class

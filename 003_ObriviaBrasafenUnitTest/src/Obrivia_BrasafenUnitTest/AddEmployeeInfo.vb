@@ -52,9 +52,9 @@ Namespace Obrivia_BrasafenUnitTest
     ''' The employee is deleted last, after the records created alongside it.
     ''' </summary>
     Private Sub CleanScenary()
-        Info.DeleteEmployeeInfo()
-        Experience.DeleteEmployeeExperience()
-        Employee.DeleteEmployee()
+        Info?.DeleteEmployeeInfo()
+        Experience?.DeleteEmployeeExperience()
+        Employee?.DeleteEmployee()
 
     End Sub
 

@@ -87,9 +87,9 @@ Public Class AddNews
     ''' created with.
     ''' </summary>
     Private Sub CleanScenary()
-        NewNews.DeleteNewsArticle()
-        NewNews.DeleteNewsCategory()
-        NewEmployee.DeleteEmployee()
+        NewNews?.DeleteNewsArticle()
+        NewNews?.DeleteNewsCategory()
+        NewEmployee?.DeleteEmployee()
     End Sub
 End Class
 End Namespace

@@ -44,9 +44,9 @@ Public Class AddPartExpense
     ''' The part line goes before the part, and both before the employee the part was created for.
     ''' </summary>
     Private Sub CleanScenary()
-        Part.DeletePartLine()
-        Part.DeletePart()
-        Employee.DeleteEmployee()
+        Part?.DeletePartLine()
+        Part?.DeletePart()
+        Employee?.DeleteEmployee()
     End Sub
 End Class
 End Namespace

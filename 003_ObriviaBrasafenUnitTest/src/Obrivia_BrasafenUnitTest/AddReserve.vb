@@ -34,7 +34,7 @@ Public Class AddReserve
             Assert.Fail(AsertFormatException(ex, ""))
         Finally
             ' The employee id is read again here, after the test steps have run.
-            CleanScenary(NewEmployee.Employee("EmployeeId"))
+            If NewEmployee IsNot Nothing Then CleanScenary(NewEmployee.Employee("EmployeeId"))
         End Try
     End Sub
     Private Sub AddNewEmployee()
@@ -91,7 +91,7 @@ Public Class AddReserve
     ''' repeat calls added under this employee go too. It runs before the employee is deleted.
     ''' </summary>
     Private Sub CleanScenary(EmployeeId)
-        reserves.reserve.DataManager.ExecuteSql("delete Reserves where EmployeeId=" & EmployeeId)
+        reserves?.reserve.DataManager.ExecuteSql("delete Reserves where EmployeeId=" & EmployeeId)
         NewEmployee.DeleteEmployee()
     End Sub
 End Class

@@ -38,7 +38,7 @@ Namespace Testing
     End Sub
 
     Public Function AsertFormatException(ByVal ex As Exception, Optional ByVal text As String = "") As String
-        Return ReadInnerExceptions(ex, "")
+        Return ReadInnerExceptions(ex, text)
     End Function
 
     ''' <summary>
