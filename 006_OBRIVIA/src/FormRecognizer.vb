@@ -78,7 +78,7 @@ Public Class FormRecognizer
                             ' The link is built only after the upload succeeds and uses the same
                             ' FileName. The analysis service reads the blob through this link, so
                             ' the two names must match.
-                            SasUrl = String.Format(cUrlSas, StorageAccount, ContainerName, Uri.EscapeDataString(FileName).Replace("%2F", "/"), GetSASToken(StorageAccountKey, StorageAccount, ContainerName, FileName))
+                            SasUrl = String.Format(cUrlSas, StorageAccount, ContainerName, EscapeBlobName(FileName), GetSASToken(StorageAccountKey, StorageAccount, ContainerName, FileName))
 
                             ' A non-blank ModelId selects the custom-model endpoint. Otherwise the
                             ' general read endpoint is used; the invoice endpoint is never chosen
@@ -497,7 +497,7 @@ Public Class FormRecognizer
         Dim Header As HeaderApi
         Dim Params As New List(Of ParamApi)
         Dim Param As ParamApi
-        Dim EscapedFileName As String = Uri.EscapeDataString(FileName).Replace("%2F", "/")
+        Dim EscapedFileName As String = EscapeBlobName(FileName)
 
         Try
             Dim DateX = cBlobWriteDateX
@@ -558,7 +558,7 @@ Public Class FormRecognizer
         Dim Headers As New List(Of HeaderApi)
         Dim Header As HeaderApi
         Dim Params As New List(Of ParamApi)
-        Dim EscapedFileName As String = Uri.EscapeDataString(FileName).Replace("%2F", "/")
+        Dim EscapedFileName As String = EscapeBlobName(FileName)
 
         Try
             Dim DateVersionHeader = Now.ToString("R")
@@ -690,7 +690,7 @@ Public Class FormRecognizer
         Dim MethodCall As String = (If(BlobData, cOperationLocationMethodALL, cHEAD))
 
         Try
-            BlobName = Uri.EscapeDataString(BlobName).Replace("%2F", "/")
+            BlobName = EscapeBlobName(BlobName)
             Dim DateX = cBlobWriteDateX
             Dim DateVersionHeader = Now.ToString("R")
             Dim VersionHeader = cBlobVersion
@@ -755,6 +755,14 @@ Public Class FormRecognizer
                                       & (If(IsBlank(HeaderResource), cEmpty, HeaderResource)) & cNEWLINE _
                                       & UrlResource
         Return SignContent
+    End Function
+
+    ''' <summary>
+    ''' The blob name as the address and the signed resource carry it: escaped, with the folder
+    ''' separators kept.
+    ''' </summary>
+    Private Shared Function EscapeBlobName(Name As String) As String
+        Return Uri.EscapeDataString(Name).Replace("%2F", "/")
     End Function
 
     ''' <summary>
