@@ -136,7 +136,6 @@ Public Class AddCourse
     Private Sub CleanScenary()
         newDocument?.DeleteCourseDocuments()
         newTimeTable?.DeleteTimetable()
-        newProgram?.DeleteProgram()
         newAssitant?.DeleteAssistant()
         If newCategoryFolderAndArticle IsNot Nothing Then
             Dim ids = " where CourseId in (select CourseId from Courses where MainTeacher=" & CLng(newCategoryFolderAndArticle.CourseArticle("MainTeacher")) & ")"
