@@ -1,6 +1,6 @@
-Namespace MyAppServices
+Namespace My
 
-    Partial Friend Class ApplicationHost
+    Partial Friend Class MyApplication
         Inherits Global.Microsoft.VisualBasic.ApplicationServices.ApplicationBase
     End Class
 End Namespace

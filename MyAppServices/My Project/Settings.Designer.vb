@@ -2,16 +2,16 @@ Option Strict On
 Option Explicit On
 
 
-Namespace MyAppServices
+Namespace My
 
     <Global.System.CodeDom.Compiler.GeneratedCodeAttribute("Microsoft.VisualStudio.Editors.SettingsDesigner.SettingsSingleFileGenerator", "14.0.0.0"), _
      Global.System.ComponentModel.EditorBrowsableAttribute(Global.System.ComponentModel.EditorBrowsableState.Advanced)> _
-    Partial Friend NotInheritable Class AppSettings
+    Partial Friend NotInheritable Class MySettings
         Inherits Global.System.Configuration.ApplicationSettingsBase
 
-        Private Shared defaultInstance As AppSettings = CType(Global.System.Configuration.ApplicationSettingsBase.Synchronized(New AppSettings), AppSettings)
+        Private Shared defaultInstance As MySettings = CType(Global.System.Configuration.ApplicationSettingsBase.Synchronized(New MySettings), MySettings)
 
-        Public Shared ReadOnly Property GetInstance() As AppSettings
+        Public Shared ReadOnly Property [Default]() As MySettings
             Get
                 Return defaultInstance
             End Get
@@ -19,16 +19,16 @@ Namespace MyAppServices
     End Class
 End Namespace
 
-Namespace MyAppServices
+Namespace My
     
     <Global.Microsoft.VisualBasic.HideModuleNameAttribute(),  _
      Global.System.Diagnostics.DebuggerNonUserCodeAttribute()>  _
-    Friend Module MySettingsModule
+    Friend Module MySettingsProperty
         
         <Global.System.ComponentModel.Design.HelpKeywordAttribute("My.Settings")>  _
-        Friend ReadOnly Property Settings() As Global.MyAppServices.AppSettings
+        Friend ReadOnly Property Settings() As Global.My.MySettings
             Get
-                Return Global.MyAppServices.AppSettings.GetInstance
+                Return Global.My.MySettings.Default
             End Get
         End Property
     End Module
