@@ -1,6 +1,6 @@
 #!/usr/bin/env bash
 # The start command: installs what is needed, starts PostgreSQL with fresh databases, builds the solution and
-# serves the web application (001_OBRIVIA/src) on http://127.0.0.1:8080: nginx in front of fastcgi-mono-server4.
+# serves the web application (OBRIVIA.WebApp) on http://127.0.0.1:8080: nginx in front of fastcgi-mono-server4.
 # A previous run is stopped first. Logs: /tmp/obrivia-fastcgi.log, /tmp/obrivia-nginx-*.log, /tmp/obrivia-azuredirectory.log.
 set -euo pipefail
 cd "$(dirname "$0")/.."
@@ -35,7 +35,7 @@ echo $! >/tmp/obrivia-formrecognizer.pid
 bash scripts/mailbox.sh
 
 mkdir -p /tmp/obrivia-nginx
-setsid nohup fastcgi-mono-server4 /applications=/:"$PWD/001_OBRIVIA/src" /socket=tcp:127.0.0.1:9001 \
+setsid nohup fastcgi-mono-server4 /applications=/:"$PWD/OBRIVIA.WebApp" /socket=tcp:127.0.0.1:9001 \
   >/tmp/obrivia-fastcgi.log 2>&1 </dev/null &
 echo $! >/tmp/obrivia-fastcgi.pid
 nginx -p "$PWD/" -c scripts/nginx.conf

@@ -13,7 +13,7 @@ create table clientes_datos (idcliente varchar(20) primary key, cliente varchar(
 create table vacaciones (idvacacion serial primary key, idempleado int, fecha timestamp, idtipo varchar(20), descrip text);
 create table fichajes (idempleado int, fecha timestamp, horas numeric(5,2), primary key (idempleado, fecha));
 
--- The portal's approved holidays written into the ERP (also in 001_OBRIVIA/src/emp/integration/script.sql).
+-- The portal's approved holidays written into the ERP (also in OBRIVIA.WebApp/emp/integration/script.sql).
 create or replace function pvuelca_vacaciones(idempleado int, fecha timestamp, idtipo varchar, descrip text default null)
   returns table (idvacacion int) language sql as
   'insert into vacaciones (idempleado, fecha, idtipo, descrip) values ($1, $2, $3, $4) returning idvacacion';
