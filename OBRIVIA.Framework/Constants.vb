@@ -6,7 +6,7 @@ Public Module Constants
     Public Const cErrorInvalidSession As String = "Invalid session."
     ''' <summary>Source name of the process controller's error log entries.</summary>
     Public Const cParam_Process As String = "ProcessController"
-    ' Confirm.aspx and AzureAuth.aspx (001): query keys, connection, setting keys (appSettings of Web.config).
+    ' Confirm.aspx and AzureAuth.aspx: query keys, connection, setting keys (appSettings of Web.config).
     Public Const ConstEmptyString As String = ""
     Public Const ConstTrue As String = "true"
     Public Const ConstConnDefault As String = "ConfConnectionString"
@@ -78,7 +78,7 @@ Public Module Constants
     Public Const ConstErrorInvalidToken As String = "Invalid token"
     Public Const ConstSqlConfirmNullPassError As String = "SELECT [translation] FROM [translations] WHERE [cultureid] = '{0}' AND [area] = 'ConfirmMessages' AND [text] = 'NullPassError'"
     Public Const ConstSqlConfirmMessageError As String = "SELECT [translation] FROM [translations] WHERE [cultureid] = '{0}' AND [area] = 'ConfirmMessages' AND [text] = '{1}'"
-    ' FormRecognizer (006): Form Recognizer v2.1 and Blob storage REST (SharedKey); entries of the Files JSON; messages.
+    ' FormRecognizer: Form Recognizer v2.1 and Blob storage REST (SharedKey); entries of the Files JSON; messages.
     Public Const cEmpty As String = ""
     Public Const cCurrFolder As String = "CurrFolder"
     Public Const cName As String = "Name"

@@ -1,4 +1,4 @@
-' Namespaces that given files import without using anything from them; each needs a public type (else warning BC40056).
+' Namespaces that other projects import without using anything from them; each needs a public type (else warning BC40056).
 Namespace CORE
 ''' <summary>Marks the namespace (imported by Confirm.aspx, AzureAuth.aspx).</summary>
 Public NotInheritable Class NamespaceDoc
@@ -10,17 +10,17 @@ Public NotInheritable Class NamespaceDoc
 End Class
 End Namespace
 Namespace Security.Websecurity
-''' <summary>Marks the namespace (imported by seven 003 tests).</summary>
+''' <summary>Marks the namespace (imported by seven tests).</summary>
 Public NotInheritable Class NamespaceDoc
 End Class
 End Namespace
 Namespace Utilities.SqlBuilder
-''' <summary>Marks the namespace (imported by seven 003 tests).</summary>
+''' <summary>Marks the namespace (imported by seven tests).</summary>
 Public NotInheritable Class NamespaceDoc
 End Class
 End Namespace
 Namespace Utilities.Json
-''' <summary>Marks the namespace (imported by six 003 tests).</summary>
+''' <summary>Marks the namespace (imported by six tests).</summary>
 Public NotInheritable Class NamespaceDoc
 End Class
 End Namespace

@@ -68,7 +68,7 @@ Namespace Processing
                 Dim r = dt.Rows(0)
                 Dim s = Function(c As String) If(IsDBNull(r(c)), Nothing, r(c).ToString())
                 Dim b = Function(c As String) Not IsDBNull(r(c)) AndAlso CBool(r(c))
-                Config = New ProcessConfig With {.ProcessName = s("processname"), .TypeId = CType(CInt(r("typeid")), eProcessType),
+                Config = New ProcessConfig With {.ProcessName = s("processname"), .TypeId = CType(r("typeid"), eProcessType),
                     .AssemblyName = s("assemblyname"), .ClassName = s("classname"), .MethodName = s("methodname"),
                     .ProcedureName = s("procedurename"), .ConnStringId = s("connstringid"), .ConfirmOkText = b("confirmoktext"),
                     .CloseDialogOnOk = b("closedialogonok"), .TargetId = s("targetid"), .Refresh = b("refresh"), .Active = b("active")}
