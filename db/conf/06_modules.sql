@@ -1,4 +1,4 @@
--- Portal modules (step 8): settings per module, chatter, images, saved searches, menus by application.
+-- Portal modules: settings per module, chatter, images, saved searches, menus by application.
 -- Module settings: object shown; groupproperty = funnel stage / kanban column property; columnlist = kanban columns
 -- 'value=Title,...'; titleproperty, idproperty, parentproperty = card / org chart node; folder = file browser root.
 alter table modules add column objectname varchar(100), add column groupproperty varchar(100), add column columnlist text,

@@ -1,4 +1,4 @@
--- Mail module (step 9, OBRIVIA.UI.Mail): each user's IMAP account (security = MailKit SecureSocketOptions name:
+-- Mail module (OBRIVIA.UI.Mail): each user's IMAP account (security = MailKit SecureSocketOptions name:
 -- None, Auto, SslOnConnect, StartTls, StartTlsWhenAvailable); the test account is scripts/mailbox.sh's Dovecot user.
 create table mail_accounts (userid varchar(128) primary key references aspnetusers on delete cascade, server varchar(200) not null,
   port int not null default 143, security varchar(30) not null default 'Auto', username varchar(256) not null, password varchar(256) not null);
