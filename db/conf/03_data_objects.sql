@@ -32,7 +32,7 @@ insert into objects_properties_dependencies (objectname, propertyname, depending
   select o, 'IdClient', 'Client', 1, false, 'Select Cliente FROM Clientes_Datos Where IdCliente=''{{IdClient}}''', 'ERPConnectionString'
   from unnest(array['emp_Part_Expenses', 'emp_Travel']) o;
 
--- Processes: Dll (0) = Public Shared functions of 007; Stored (1) = functions of obrivia_data; Container (2) = run by the client only.
+-- Processes: Dll (0) = Public Shared functions of Obrivia_Brasafen_processes; Stored (1) = functions of obrivia_data; Container (2) = run by the client only.
 insert into processes (processname, typeid, assemblyname, classname, methodname)
 select n, 0, 'Obrivia_Brasafen_processes', 'Obrivia_Brasafen_processes.' || c, m from (values
   ('Emp_AddPayroll', 'Emp_AddPayroll', 'InsertPayRoll'), ('Emp_AddPayroll.Delete', 'Emp_AddPayroll', 'Delete'),
