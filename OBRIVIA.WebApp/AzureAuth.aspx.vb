@@ -53,14 +53,13 @@ Public Class AzureAuth
     ''' </summary>
     Public Shared Function LogOut(ByVal Entity As EntityObject, ByRef Ret As ProcessManager.ProcessHelper) As Boolean
         'Get Settings
-        Dim tempredirecturl = AppSettings(ConstAppSettingsAzureLogout).Value
+        Dim logoutredirecturl = AppSettings(ConstAppSettingsAzureLogout).Value
         Dim clientid = AppSettings(ConstAppSettingsAzureClientId).Value
         Dim choosentenant = AppSettings(ConstAppSettingsAzureTenant).Value
 
         Dim val = AppSettings(ConstAppSettingsAzureLogOutUrl).Value
-        ' Placeholders here are the tenant, the client id and the logout redirect. Keep this in
-        ' step with the same substitution in OpenIdAuth.
-        val = val.Replace(ConstParamTentantId1, choosentenant).Replace(ConstParamTentantId2, clientid).Replace(ConstParamTentantId3, tempredirecturl)
+        ' Keep this in step with the same substitution in OpenIdAuth.
+        val = val.Replace(ConstParamTenant, choosentenant).Replace(ConstParamClientId, clientid).Replace(ConstParamLogoutRedirect, logoutredirecturl)
 
         Ret.JSCode = String.Format(ConstRedirectAzureLogoutFormat, val)
         Ret.Success = True
@@ -110,14 +109,13 @@ Public Class AzureAuth
     Sub OpenIdAuth(ByVal code As String)
 
         'Get Settings
-        Dim tempredirecturl = AppSettings(ConstAppSettingsAzureLogout).Value
+        Dim logoutredirecturl = AppSettings(ConstAppSettingsAzureLogout).Value
         Dim redirecturl = AppSettings(ConstAppSettingsAzureRedirect).Value
-        ' The redirect setting may hold the ConstParamTentantId3 placeholder. It is filled with
+        ' The redirect setting may hold the ConstParamLogoutRedirect placeholder. It is filled with
         ' the logout setting, as the sign-out address is.
-        redirecturl = redirecturl.Replace(ConstParamTentantId3, tempredirecturl)
+        redirecturl = redirecturl.Replace(ConstParamLogoutRedirect, logoutredirecturl)
 
-        ' The client secret is read from ConstAppSettingsAzureId, not from the client id setting.
-        Dim clientesecret = AppSettings(ConstAppSettingsAzureId).Value
+        Dim clientesecret = AppSettings(ConstAppSettingsAzureClientSecret).Value
         Dim clientid = AppSettings(ConstAppSettingsAzureClientId).Value
 
         'First Login with Office 265 Account, choose which tenant
@@ -125,14 +123,14 @@ Public Class AzureAuth
 
         Dim choosentenant = AppSettings(ConstAppSettingsAzureTenant).Value
         Dim azureendpoint = AppSettings(ConstAppSettingsAzureOpenId).Value
-        azureendpoint = azureendpoint.Replace(ConstParamTentantId1, choosentenant).Replace(ConstParamTentantId2, clientid).Replace(ConstParamRedirectUrl, redirecturl)
+        azureendpoint = azureendpoint.Replace(ConstParamTenant, choosentenant).Replace(ConstParamClientId, clientid).Replace(ConstParamRedirectUrl, redirecturl)
 
         Dim tokenendpoint = AppSettings(ConstAppSettingsAzureToken).Value
-        tokenendpoint = tokenendpoint.Replace(ConstParamTentantId1, choosentenant)
+        tokenendpoint = tokenendpoint.Replace(ConstParamTenant, choosentenant)
         Dim userendpoint = AppSettings(ConstAppSettingsAzureUserEndPoint).Value
 
         Dim val = AppSettings(ConstAppSettingsAzureLogOutUrl).Value
-        val = val.Replace(ConstParamTentantId1, choosentenant).Replace(ConstParamTentantId2, clientid).Replace(ConstParamTentantId3, tempredirecturl)
+        val = val.Replace(ConstParamTenant, choosentenant).Replace(ConstParamClientId, clientid).Replace(ConstParamLogoutRedirect, logoutredirecturl)
 
 
         'Not Auth Yet
@@ -161,7 +159,7 @@ Public Class AzureAuth
 
 
                     Dim confToken As ConfToken = GlobalVars.CreateConfToken(ConstDefault)
-                    Dim crystal = New ProcessManager(AppSettings(ConstAppSettingsAzureRegisterFunc).Value, confToken)
+                    Dim objProcessManager = New ProcessManager(AppSettings(ConstAppSettingsAzureRegisterFunc).Value, confToken)
                     Dim Params As KeyValuePairs() = New KeyValuePairs(0) {}
                     ' The whole claims dictionary goes to the configured registration process as
                     ' its only parameter.
@@ -169,7 +167,7 @@ Public Class AzureAuth
 
                     Dim ent As New EntityObject(ConstAzureRegister, confToken)
 
-                    Dim result = crystal.run(ent, Params, True)
+                    Dim result = objProcessManager.run(ent, Params, True)
 
                     If result.Success Then
                         ' The process creates the user on its own, so the user is looked up again.
