@@ -195,11 +195,10 @@ Public Class AzureAuth
             'Get Access Code 
             Dim state = Guid.NewGuid().ToString("N")
             Session(ConstParamState) = state
-            Dim p2 = New Uri(azureendpoint & "&" & ConstParamState & "=" & state)
             ' AbsoluteUri gives the escaped form of the built authorize address, with the state the
             ' callback must bring back. The request is not ended by aborting the thread: on Mono
             ' that abort can resurface in a later request.
-            Response.Redirect(p2.AbsoluteUri, False)
+            Response.Redirect(New Uri(azureendpoint & "&" & ConstParamState & "=" & state).AbsoluteUri, False)
         End If
 
 
@@ -210,9 +209,8 @@ Public Class AzureAuth
     ''' identity. On success it goes to the ReturnUrl query value.
     ''' </summary>
     Sub LogUser(user As ApplicationUser)
-        Dim lsrv = New LoginService()
         Dim validationMsg As String = ConstEmptyString
-        Dim loginresult = lsrv.DirectSignIn(user.UserName, True, False, validationMsg)
+        Dim loginresult = New LoginService().DirectSignIn(user.UserName, True, False, validationMsg)
 
         ' The attempt is logged before the result is checked, so failed sign-ins are recorded too.
         login1.Log_User(loginresult, user.UserName)

@@ -34,8 +34,7 @@ Namespace WebHooksControllers
             Try
                 ' True filters the stored lookup by authenticated user and runs the process under
                 ' the signed-in user's configuration token.
-                Dim result As ProcessHelper = executeWebHook(WebHookID, True)
-                Return Json(result)
+                Return Json(executeWebHook(WebHookID, True))
             Catch ex As Exception
                 Throw New Exception("Error executing secure webHook: " & WebHookID & " - " & ex.Message, ex)
             End Try
@@ -55,8 +54,7 @@ Namespace WebHooksControllers
             Try
                 ' False looks the webhook up for guests and runs the process under the guest
                 ' user's token.
-                Dim result As ProcessHelper = executeWebHook(WebHookID, False)
-                Return Json(result)
+                Return Json(executeWebHook(WebHookID, False))
             Catch ex As Exception
                 Throw New Exception("Error executing secure webHook: " & WebHookID & " - " & ex.Message, ex)
             End Try
@@ -89,8 +87,7 @@ Namespace WebHooksControllers
                     filters(0) = New KeyValuePairs(_Defaults.Param_WebHookID, WebHookID)
                     filters(1) = New KeyValuePairs(_Defaults.param_WebHookCallContent, HttpContext.Current.Request)
 
-                    Dim result As ProcessHelper = objProcessManager.run(Nothing, filters, True)
-                    Return result
+                    Return objProcessManager.run(Nothing, filters, True)
                 Else
                     LaunchError(Constants.cErrorInvalidSession)
                 End If

@@ -574,7 +574,6 @@ Namespace Controlers.UI
       Dim _coll As EntityCollection = Nothing
       Dim _ent As EntityObject = Nothing
       Dim _template As Settings.Template
-      Dim _auxPageSize As Integer
       Dim _useColl As Boolean
 
       Try
@@ -583,8 +582,7 @@ Namespace Controlers.UI
         If objectWhere Is Nothing Then objectWhere = Constants.cEmptyString
         If Util.IsBlank(Page) Then Page = "0"
         If Util.IsBlank(PageSize) Then
-          _auxPageSize = CN_DEF_PAGE_SIZE
-          PageSize = _auxPageSize.ToString()
+          PageSize = CN_DEF_PAGE_SIZE.ToString()
         End If
         If Util.IsBlank(Filter) Then Filter = Constants.cEmptyString
         If Util.IsBlank(OrderBy) Then OrderBy = Constants.cEmptyString
@@ -652,8 +650,7 @@ Namespace Controlers.UI
           ObjectName = GlobalVars.ConfToken.ObjectsConfiguration(ObjectName).DefaultChild
         End If
 
-        Dim _basicConfig = GlobalVars.ConfToken.ObjectsConfiguration(ObjectName).getObjBasicConfig()
-        Return Json(_basicConfig)
+        Return Json(GlobalVars.ConfToken.ObjectsConfiguration(ObjectName).getObjBasicConfig())
 
       Catch ex As Exception
         Sentinel.logControllerErrors(ex, Sentinel.eErrorSeverity.Err, "EntityController", ObjectName, Constants.cEmptyString, "msgErrorGeneric", "There was an error getting the object configuration.",

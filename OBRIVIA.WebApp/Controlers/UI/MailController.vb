@@ -42,8 +42,7 @@ Namespace Controlers.UI
         <CompressAttribute(), BlacklistCheckAttribute()>
         Function DownloadMails(ByVal Folder As String, Optional PageSize As Integer = 50) As ActionResult
             Try
-                Dim objOption As Object = OBRIVIA.UI.Mail.DownloadMails(Folder, PageSize)
-                Return Json(objOption)
+                Return Json(OBRIVIA.UI.Mail.DownloadMails(Folder, PageSize))
             Catch ex As LocalizedException
                 Return Json(Utilities.AjaxError.AjaxGenericException(Translation.DownloadMails.Translate, ex, Response))
             End Try

@@ -86,8 +86,7 @@ Namespace Controlers.UI
         <BlacklistCheck, Compress()>
         Public Function getProcessInfoByName(ProcessName As String) As ActionResult
             Try
-                Dim conf As ProcessManager = New ProcessManager(ProcessName, GlobalVars.ConfToken)
-                Return Json(conf.Config)
+                Return Json(New ProcessManager(ProcessName, GlobalVars.ConfToken).Config)
             Catch ex As Exception
                 Sentinel.logControllerErrors(ex, Environment.Sentinel.eErrorSeverity.Medium, cParam_Process,
                         String.Empty, String.Empty, String.Empty, ProcessName, GlobalVars.ConfToken.UserSecurity.UserName, GlobalVars.ConfToken.UserSecurity.UserId, String.Empty)
