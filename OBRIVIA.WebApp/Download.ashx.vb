@@ -110,7 +110,7 @@ Public Class Download : Implements System.Web.IHttpHandler
                         width = documentSize.Split("x")(1)
                     End If
 
-                    Dim miniature() As Byte = Utilities.General.Util.GetMiniature(doc.Path.ToString, height, width)
+                    Dim miniature() As Byte = Utilities.General.Util.GetMiniature(doc.Path, height, width)
                     ' Sends the whole file when no thumbnail bytes come back.
                     If Not Utilities.General.Util.IsBlank(miniature) Then
                         context.Response.BinaryWrite(miniature)

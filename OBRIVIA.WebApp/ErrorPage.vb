@@ -55,7 +55,7 @@ Partial Class ErrorPage
             InnerMessage.Text = System.Web.HttpUtility.HtmlEncode(err.GetType().ToString)
 
             If Not err.StackTrace Is Nothing Then
-                InnerTrace.Text = System.Web.HttpUtility.HtmlEncode(err.StackTrace.ToString.TrimStart)
+                InnerTrace.Text = System.Web.HttpUtility.HtmlEncode(err.StackTrace.TrimStart)
             End If
 
         End If
