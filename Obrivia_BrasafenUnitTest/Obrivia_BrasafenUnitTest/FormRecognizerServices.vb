@@ -7,7 +7,7 @@ Imports OBRIVIA.Processing
 Imports OBRIVIA.Utilities.General
 Imports RestSharp
 Namespace Obrivia_BrasafenUnitTest
-''' <summary>Form recognition and blob storage (job I1) against the stand-ins stubs/FormRecognizer and stubs/BlobStorage.</summary>
+''' <summary>Form recognition and blob storage against the stand-ins stubs/FormRecognizer and stubs/BlobStorage.</summary>
 <TestClass>
 Public Class FormRecognizerServices
     Inherits Testing.UnitTest

@@ -5,7 +5,7 @@ Imports OBRIVIA.Processing
 Imports OBRIVIA.Utilities.General
 Imports OBRIVIA.Configuration.Tokens
 Namespace Obrivia_BrasafenUnitTest
-''' <summary>Payroll, course and news processes (jobs P1-P3, P7, P8), run by name or by the saves that the objects configuration hands them.</summary>
+''' <summary>Payroll, course and news processes, run by name or by the saves that the objects configuration hands them.</summary>
 <TestClass>
 Public Class ProcessesDocumentsCoursesNews
     Inherits Testing.UnitTest

@@ -5,7 +5,7 @@ Imports OBRIVIA.Processing
 Imports OBRIVIA.Utilities.General
 
 Namespace Obrivia_BrasafenUnitTest
-''' <summary>Holiday processes: request (P6), yearly totals (P12), team validation and pending notices (P16).</summary>
+''' <summary>Holiday processes: request, yearly totals, team validation and pending notices.</summary>
 <TestClass>
 Public Class ProcessesHolidays
     Inherits Testing.UnitTest

@@ -8,7 +8,7 @@ Imports OBRIVIA.Processing
 Imports OBRIVIA.Utilities.General
 
 Namespace Obrivia_BrasafenUnitTest
-''' <summary>ERP (P14) and time-tracking (P15) integration processes, run against the ERP database.</summary>
+''' <summary>ERP and time-tracking integration processes, run against the ERP database.</summary>
 <TestClass>
 Public Class ProcessesIntegration
     Inherits Testing.UnitTest

@@ -7,7 +7,7 @@ Imports OBRIVIA.UI
 Imports OBRIVIA.Utilities.General
 Imports PH = OBRIVIA.Processing.ProcessManager.ProcessHelper
 Namespace Obrivia_BrasafenUnitTest
-''' <summary>P4, P5, P11, P13 run by process name (a new suggestion by its insert); checks the rows, notices and queued mails they leave.</summary>
+''' <summary>HR notifications, health surveillance, suggestions and travels run by process name (a new suggestion by its insert); checks the rows, notices and queued mails they leave.</summary>
 <TestClass>
 Public Class ProcessesNotificationsTravels
     Inherits Testing.UnitTest

@@ -5,7 +5,7 @@ Imports OBRIVIA.Processing
 Imports OBRIVIA.Utilities.General
 Imports OBRIVIA.Configuration.Tokens
 Namespace Obrivia_BrasafenUnitTest
-''' <summary>Repeated reserves (P9) and requests (P10): rows, notices and queued mails.</summary>
+''' <summary>Repeated reserves and requests: rows, notices and queued mails.</summary>
 <TestClass>
 Public Class ProcessesReservesRequests
     Inherits Testing.UnitTest

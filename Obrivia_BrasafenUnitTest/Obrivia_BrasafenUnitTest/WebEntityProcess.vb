@@ -5,7 +5,7 @@ Imports OBRIVIA.Data
 Imports OBRIVIA.Utilities.General
 Imports Obrivia_BrasafenUnitTest.Testing
 Namespace Obrivia_BrasafenUnitTest
-''' <summary>Entity and process API, webhooks, login page (W5–W9, W18) over HTTP.</summary>
+''' <summary>Entity and process API, webhooks, login page over HTTP.</summary>
 <TestClass>
 Public Class WebEntityProcess
     Inherits Testing.UnitTest

@@ -6,7 +6,7 @@ Imports Newtonsoft.Json
 Imports Newtonsoft.Json.Linq
 Imports OBRIVIA.Data
 Namespace Obrivia_BrasafenUnitTest
-''' <summary>Mail module (W15) over HTTP, on scripts/mailbox.sh's mailbox: INBOX uid 1 Alice, 2 Bob (attachment), 3 Carol (unread); Archive 1 (-0500).</summary>
+''' <summary>Mail module over HTTP, on scripts/mailbox.sh's mailbox: INBOX uid 1 Alice, 2 Bob (attachment), 3 Carol (unread); Archive 1 (-0500).</summary>
 <TestClass>
 Public Class WebMail
     Inherits Testing.UnitTest

@@ -6,7 +6,7 @@ Imports Newtonsoft.Json
 Imports Newtonsoft.Json.Linq
 Imports OBRIVIA.Data
 Namespace Obrivia_BrasafenUnitTest
-''' <summary>Portal modules (W10–W14, W16, W17) over HTTP in the running web application; checks the rows and files they leave.</summary>
+''' <summary>Portal modules over HTTP in the running web application; checks the rows and files they leave.</summary>
 <TestClass>
 Public Class WebModules
     Inherits Testing.UnitTest

@@ -18,7 +18,7 @@ Public Class WebPages
     Inherits Testing.UnitTest
     Const ConfirmLink As String = "Confirm.aspx?code=confirm-newuser&userId=newuser"
 
-    ''' <summary>W2: the link's code confirms the seeded user's e-mail and sets its first password; texts and refusals come in the validation language (es-es).</summary>
+    ''' <summary>The link's code confirms the seeded user's e-mail and sets its first password; texts and refusals come in the validation language (es-es).</summary>
     <TestMethod> Public Sub ConfirmSetsFirstPassword()
         Dim s As New WebSession()
         Try
@@ -42,7 +42,7 @@ Public Class WebPages
         End Try
     End Sub
 
-    ''' <summary>W3 (and W2's call limit): a plain request shows the default message and the encoded handler text; past the strict limit the click fails and the error page shows that error.</summary>
+    ''' <summary>A plain request shows the default message and the encoded handler text; past the strict limit the click fails and the error page shows that error.</summary>
     <TestMethod> Public Sub ErrorPageShowsLastError()
         Dim s As New WebSession()
         Try
@@ -65,7 +65,7 @@ Public Class WebPages
         End Try
     End Sub
 
-    ''' <summary>W4: a token serves its file as an attachment, inline for the viewer or as a thumbnail, signs in by access token; then the error paths.</summary>
+    ''' <summary>A token serves its file as an attachment, inline for the viewer or as a thumbnail, signs in by access token; then the error paths.</summary>
     <TestMethod> Public Sub DownloadServesTokenFile()
         Dim s = WebSession.SignIn(), dir = Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString("N")), tok = Guid.NewGuid().ToString("N")
         Dim txt = Path.Combine(dir, "a.txt"), png = Path.Combine(dir, "b.png")
@@ -102,7 +102,7 @@ Public Class WebPages
         End Try
     End Sub
 
-    ''' <summary>W1: no code → the directory's authorize address with the browser's state; its code and state sign a known mail in, register an unknown one first, and work once; a code asked for by another browser is refused; LogOut gives the sign-out script.</summary>
+    ''' <summary>No code → the directory's authorize address with the browser's state; its code and state sign a known mail in, register an unknown one first, and work once; a code asked for by another browser is refused; LogOut gives the sign-out script.</summary>
     <TestMethod> Public Sub AzureAuthSignsIn()
         Const Mail As String = "azure.user@localhost"
         Try
