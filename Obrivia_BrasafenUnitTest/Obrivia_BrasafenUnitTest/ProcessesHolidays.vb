@@ -16,7 +16,7 @@ Public Class ProcessesHolidays
     <TestMethod>
     Public Sub HolidayRequest()
         Try
-            Dim e = NewEmp("P6"), docs = "[{'Name':'a','Extension':'.txt','Base64':'data:text/plain;base64,aGk='},{'Name':'b','Extension':'.txt','Base64':'Ynll'}]"
+            Dim e = NewEmp("Requester"), docs = "[{'Name':'a','Extension':'.txt','Base64':'data:text/plain;base64,aGk='},{'Name':'b','Extension':'.txt','Base64':'Ynll'}]"
             Dim r = Req(e, #3/1/2032#, #3/2/2032#, "09:00", "13:30", docs)
             Assert.AreEqual("Pending validation", r.SuccessMessage)
             Dim h = D.DataTable("select RegId, InitTime, EndTime, StatusId, UpdateBy from Employees_Holidays where EmployeeId=" & e & " order by Date")
@@ -38,7 +38,7 @@ Public Class ProcessesHolidays
     <TestMethod>
     Public Sub FillHolidays()
         Try
-            Dim a = NewEmp("P12a"), b = NewEmp("P12b"), c = NewEmp("P12c")
+            Dim a = NewEmp("Totals A"), b = NewEmp("Totals B"), c = NewEmp("Totals C")
             D.ExecuteSql("insert into Holidays_Totals (Year, DefaultTotalDays) values (2031, 22)")
             Contract(a, #7/1/2030#, Nothing, 22)
             Contract(b, #1/1/2029#, #6/30/2030#, 30) : Contract(b, #7/2/2031#, Nothing, 0)
@@ -50,8 +50,8 @@ Public Class ProcessesHolidays
             Assert.AreEqual("26|0|0", Tot(b)) ' 30*182/365 + 22*182/365 (0: default)
             Assert.AreEqual("|0|0", Tot(c))
             Assert.AreEqual("Total holidays updated", r.SuccessMessage)
-            StringAssert.Contains(r.JSCode, "Employee: Proves P12c has no contracts<br>")
-            Assert.IsFalse(r.JSCode.Contains("P12b"))
+            StringAssert.Contains(r.JSCode, "Employee: Proves Totals C has no contracts<br>")
+            Assert.IsFalse(r.JSCode.Contains("Totals B"))
             ' no default days for the year: warning, nothing stored
             r = Run("Emp_TotalHolidays.FillHolidays", ent, "year", 1999)
             StringAssert.StartsWith(r.WarningMessage, "Please, inform default holidays")
@@ -78,7 +78,7 @@ Public Class ProcessesHolidays
             Run(T & "DenyAll", ent, "ValidationType", 0, "DenyReason", "No")
             Assert.AreEqual("3|False||1|No", S(d2, "DenyReason"))
             Assert.AreEqual("1|True|True|1|", S(h0))
-            Assert.AreEqual("4|4", Sent("p16e"))
+            Assert.AreEqual("4|4", Sent("teame"))
         Finally
             Clean()
         End Try
@@ -104,7 +104,7 @@ Public Class ProcessesHolidays
             ' the placeholder reason "DefaultValue" stores none
             Run(T & "ValidationHoliday", Nothing, "RegId", c, "Validation", False, "ValidationType", 0, "Reason", "DefaultValue")
             Assert.AreEqual("3|False||1|", S(c, "DenyReason"))
-            Assert.AreEqual("4|4", Sent("p16e"))
+            Assert.AreEqual("4|4", Sent("teame"))
         Finally
             Clean()
         End Try
@@ -117,10 +117,10 @@ Public Class ProcessesHolidays
             Run(T & "ValidationHoliday", Nothing, "RegId", b, "Validation", True, "ValidationType", 0)
             Assert.AreEqual("Proccess execute successfully.", Run(T & "SolicitedHolidays", Nothing).SuccessMessage)
             ' responsable: a awaits it; HR: b, validated by the responsable
-            For Each u In {"p16r|15 Mar 2032|You have team holidays-absences pending approval", "p16h|16 Mar 2032|Employees holidays pending approval"}
+            For Each u In {"teamr|15 Mar 2032|You have team holidays-absences pending approval", "teamh|16 Mar 2032|Employees holidays pending approval"}
                 Dim x = u.Split("|"c)
                 Dim m = C.GetValue("select Body from sysOutboxMail where Status=1 and [To]='" & x(0) & "@test'")
-                StringAssert.Contains(m, "P16 Emp:")
+                StringAssert.Contains(m, "Team Emp:")
                 StringAssert.Contains(m, x(1))
                 Assert.AreEqual(x(2), C.GetValue("select Title from sysNotice n join sysNoticeUser u on u.NoticeId=n.NoticeId where u.UserId='" & x(0) & "'"))
             Next
@@ -141,7 +141,7 @@ Public Class ProcessesHolidays
     End Function
 
     Private Function Req(e, d1, d2, t1, t2, docs) As ProcessManager.ProcessHelper
-        Return Run("Emp_Holidays.HolidayRequest", New AddHolidays(_conftoken, e).Holidays, "EmployeeId", e, "date1", d1, "date2", d2, "time1", t1, "time2", t2, "Reason", "P6",
+        Return Run("Emp_Holidays.HolidayRequest", New AddHolidays(_conftoken, e).Holidays, "EmployeeId", e, "date1", d1, "date2", d2, "time1", t1, "time2", t2, "Reason", "Holiday request",
                    "Type", 0, "RegId", -1, "InsertedBy", 7, "UpdatedBy", 7, "Inserted", Now, "LastUpdate", Now, "document", docs)
     End Function
 
@@ -179,17 +179,17 @@ Public Class ProcessesHolidays
         If Not k.Update() Then Throw k.LastException
     End Sub
 
-    ''' <summary>"P16 Emp" under "P16 Resp"; users p16e, p16r and HR user p16h.</summary>
+    ''' <summary>"Team Emp" under "Team Resp"; users teame, teamr and HR user teamh.</summary>
     Private Function Team() As EntityObject
-        Dim r = NewEmp("P16 Resp"), e = NewEmp("P16 Emp", r)
-        For Each u In {"p16e|" & e & "|users", "p16r|" & r & "|users", "p16h|0|hresources"}
+        Dim r = NewEmp("Team Resp"), e = NewEmp("Team Emp", r)
+        For Each u In {"teame|" & e & "|users", "teamr|" & r & "|users", "teamh|0|hresources"}
             Dim x = u.Split("|"c)
             C.ExecuteSql("insert into AspNetUsers (Id, UserName, Email, Reference, RoleId) values ('" & x(0) & "','" & x(0) & "','" & x(0) & "@test','" & x(1) & "','" & x(2) & "')")
         Next
         Return Emps(1).Employee
     End Function
 
-    ''' <summary>Removes the employees, their holidays, files, contracts and totals, and the P16 users, mails and notices.</summary>
+    ''' <summary>Removes the employees, their holidays, files, contracts and totals, and the team users, mails and notices.</summary>
     Private Sub Clean()
         Dim ids = String.Join(",", Emps.Select(Function(n) n.Employee("EmployeeId")))
         For Each h As DataRow In D.DataTable("select RegId from Employees_Holidays where EmployeeId in (" & ids & ")").Rows
@@ -200,7 +200,7 @@ Public Class ProcessesHolidays
         For Each x In {"Employees_Holidays", "Employees_ContractData", "Employees_Holidays_Totals"}
             D.ExecuteSql("delete from " & x & " where EmployeeId in (" & ids & ")")
         Next
-        C.ExecuteSql("delete from sysNotice where NoticeId in (select NoticeId from sysNoticeUser where UserId like 'p16_'); delete from sysOutboxMail where UserId like 'p16_'; delete from AspNetUsers where Id like 'p16_'")
+        C.ExecuteSql("delete from sysNotice where NoticeId in (select NoticeId from sysNoticeUser where UserId like 'team_'); delete from sysOutboxMail where UserId like 'team_'; delete from AspNetUsers where Id like 'team_'")
         Emps.ForEach(Sub(n) n.DeleteEmployee())
         D.Close() : C.Close()
     End Sub
