@@ -98,14 +98,14 @@ Public Class AddCourse
     Private Sub TheEmployeeValoratesAndAddComment()
         Me.NewComment = New NewComment(Me._conftoken)
         Dim processm As New ProcessManager("pEmp_evaluation_Course", Me._conftoken)
-        Dim keysvaluesAssitant As KeyValuePairs() = {
+        Dim keysvaluesComment As KeyValuePairs() = {
             New KeyValuePairs() With {.Key = "CourseId", .Value = newCategoryFolderAndArticle.CourseArticle("CourseId")},
             New KeyValuePairs() With {.Key = "EmployeeId", .Value = NewEmployee.Employee("EmployeeId")},
             New KeyValuePairs() With {.Key = "Satisfaction", .Value = 3},
             New KeyValuePairs() With {.Key = "Comment", .Value = "This is a comment in a course XXXXX XXXXxxxx xxXXXXX Xxxxx"},
             New KeyValuePairs() With {.Key = "Inserted", .Value = DateTime.Now}
         }
-        Dim comment1 As ProcessManager.ProcessHelper = processm.run(Me.NewComment.Comment, keysvaluesAssitant)
+        Dim comment1 As ProcessManager.ProcessHelper = processm.run(Me.NewComment.Comment, keysvaluesComment)
         If comment1.Success = False Then
             Throw comment1.LastException
         End If
@@ -116,12 +116,12 @@ Public Class AddCourse
     ''' </summary>
     Private Sub CloneAllTheCourse()
         Dim processm As New ProcessManager("Emp_CloneCourses", Me._conftoken)
-        Dim keysvaluesAssitant As KeyValuePairs() = {New KeyValuePairs() With {.Key = "AllClone", .Value = True},
+        Dim keysvaluesClone As KeyValuePairs() = {New KeyValuePairs() With {.Key = "AllClone", .Value = True},
                                                        New KeyValuePairs() With {.Key = "Documments", .Value = False},
                                                        New KeyValuePairs() With {.Key = "Program", .Value = False},
                                                        New KeyValuePairs() With {.Key = "Timetable", .Value = False}
                                                        }
-        Dim NewCloneCourse As ProcessManager.ProcessHelper = processm.run(newCategoryFolderAndArticle.CourseArticle, keysvaluesAssitant)
+        Dim NewCloneCourse As ProcessManager.ProcessHelper = processm.run(newCategoryFolderAndArticle.CourseArticle, keysvaluesClone)
         If NewCloneCourse.Success = False Then
             Throw NewCloneCourse.LastException
         End If

@@ -24,7 +24,7 @@ Public Class AddDocuments
 
             AddNewEmployee()
             AddNewDocumentsCategoryFolderAndArticle(NewEmployee.Employee("EmployeeId"))
-            ' The b record of this first view is the row the view, like and dislike processes
+            ' The newView record of this first view is the row the view, like and dislike processes
             ' below run against, so it must exist before them.
             AddFirstViewDocument(NewEmployee.Employee("EmployeeId"), Documents.DocumentArticle("ArticleId"))
             AddNewViewDocument()

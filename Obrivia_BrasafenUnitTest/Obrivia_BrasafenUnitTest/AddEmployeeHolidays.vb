@@ -49,7 +49,7 @@ Public Class AddEmployeeHolidays
         Dim processm As New ProcessManager("pEmp_Choose_holidays", Me._conftoken)
         ' Both dates are the current time, so the request covers a single day; the employee is
         ' recorded as inserter and updater, and the approval fields are left empty.
-        Dim keysvaluesAssitant As KeyValuePairs() = {
+        Dim keysvaluesHolidays As KeyValuePairs() = {
             New KeyValuePairs() With {.Key = "RegId", .Value = -1},
             New KeyValuePairs() With {.Key = "EmployeeId", .Value = EmployeeId},
             New KeyValuePairs() With {.Key = "date1", .Value = DateTime.Now},
@@ -61,7 +61,7 @@ Public Class AddEmployeeHolidays
             New KeyValuePairs() With {.Key = "InsertedBy", .Value = EmployeeId},
             New KeyValuePairs() With {.Key = "UpdateBy", .Value = EmployeeId}
           }
-        Dim Confirmation As ProcessManager.ProcessHelper = processm.run(holiday.Holidays, keysvaluesAssitant, True)
+        Dim Confirmation As ProcessManager.ProcessHelper = processm.run(holiday.Holidays, keysvaluesHolidays, True)
         If Confirmation.Success = False Then
             Throw Confirmation.LastException
         End If
@@ -71,12 +71,12 @@ Public Class AddEmployeeHolidays
     Private Sub DeleteOneHolidays(ByVal EmployeeId As Object)
         Dim processm As New ProcessManager("pEmp_Delete_holidays", Me._conftoken)
         ' Uses the same single-day range, the current time, as the request made above.
-        Dim keysvaluesAssitant As KeyValuePairs() = {New KeyValuePairs() With {.Key = "EmployeeId", .Value = EmployeeId},
+        Dim keysvaluesHolidays As KeyValuePairs() = {New KeyValuePairs() With {.Key = "EmployeeId", .Value = EmployeeId},
             New KeyValuePairs() With {.Key = "FistDate", .Value = DateTime.Now},
             New KeyValuePairs() With {.Key = "EndDate", .Value = DateTime.Now}
         }
         ' Failure shows up in Success; LastException is rethrown so the test's catch reports it.
-        Dim Confirmation As ProcessManager.ProcessHelper = processm.run(holiday.Holidays, keysvaluesAssitant, True)
+        Dim Confirmation As ProcessManager.ProcessHelper = processm.run(holiday.Holidays, keysvaluesHolidays, True)
         If Confirmation.Success = False Then
             Throw Confirmation.LastException
         End If
