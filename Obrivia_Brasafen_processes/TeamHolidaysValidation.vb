@@ -113,26 +113,26 @@ Public Class TeamHolidaysValidation
     Public Shared Function SolicitedHolidays(Entity As EntityObject, ByRef Ret As ProcessHelper) As Boolean
         Dim trans As New OBRIVIA.Localization.Translator(Ret.ConfToken.UserSecurity.CultureId)
         Dim subject As String = ""
-        Dim data As DataManager = New DataManager("ConfConnectionString")
-        Dim Datat As DataManager = New DataManager("DataConnectionString")
+        Dim conf As DataManager = New DataManager("ConfConnectionString")
+        Dim appData As DataManager = New DataManager("DataConnectionString")
         Try
-            Dim path = Datat.GetValue("select Content from Settings where IdSettings='pathApplication'")
+            Dim path = appData.GetValue("select Content from Settings where IdSettings='pathApplication'")
             If (Util.IsBlank(path)) Then
                 subject = "<p><b>" + trans.Translate("Please validate the requests", eTranslation_Areas.WebServer) + "</b></p>"
             Else
                 subject = "<a href='" & path & "'><b>" & trans.Translate("Please validate the requests", eTranslation_Areas.WebServer) & "</b></a>"
             End If
-            Dim responable = SendPendingHolidaysNotificationsToHHRR(Datat, data, trans, subject, Ret)
-            Dim hhrr = SendPendingHolidaysResponsable(Datat, data, trans, subject, Ret)
+            Dim hhrrSent = SendPendingHolidaysNotificationsToHHRR(appData, conf, trans, subject, Ret)
+            Dim responsableSent = SendPendingHolidaysResponsable(appData, conf, trans, subject, Ret)
 
-            If (responable AndAlso hhrr) Then
+            If (hhrrSent AndAlso responsableSent) Then
                 Ret.Success = True
                 Ret.SuccessMessage = trans.Translate("Proccess execute successfully.")
                 Return True
             Else
-                If (Not responable) Then
+                If (Not hhrrSent) Then
                     Ret.WarningMessage = trans.Translate("Process execute with errors on HHRR notification.")
-                ElseIf (Not hhrr) Then
+                ElseIf (Not responsableSent) Then
                     Ret.WarningMessage = trans.Translate("Process execute with errors on Responsable notification.")
                 End If
                 Ret.Success = False
@@ -149,45 +149,45 @@ Public Class TeamHolidaysValidation
         Dim UserId As String = ""
         Dim UserMail As String = ""
         Dim builder As StringBuilder = New StringBuilder()
-        Dim responableName = ""
+        Dim employeeName = ""
         Try
 
 
-            Dim HHRRTable As DataTable = data.DataTable("select distinct e.ResponsableId, count(RegId) as totals from Employees_Holidays eh 
+            Dim ResponsablesTable As DataTable = data.DataTable("select distinct e.ResponsableId, count(RegId) as totals from Employees_Holidays eh 
                                                             inner join Employees e on e.EmployeeId=eh.EmployeeId 
                                                             where eh.StatusId=2 group by e.ResponsableId")
-            For Each RHRow As DataRow In HHRRTable.Rows
+            For Each ResponsableRow As DataRow In ResponsablesTable.Rows
 
 
-                If IsBlank(RHRow("ResponsableId")) Then
+                If IsBlank(ResponsableRow("ResponsableId")) Then
                     Continue For
                 End If
 
-                Dim MealPlanETable As DataTable = data.DataTable($"select distinct FullName, SUBSTRING(
+                Dim PendingEmployeesTable As DataTable = data.DataTable($"select distinct FullName, SUBSTRING(
 	                                                    (SELECT  ', ' + CONVERT(nvarchar, date, 106) as [text()] 
 	                                                    FROM Employees_Holidays eh1 
 	                                                    inner join Holidays_Types ht on ht.[Type] = eh1.[Type]
 	                                                    inner join Employees e on e.EmployeeId=eh1.EmployeeId 
-	                                                    where eh1.StatusId=2 and e.ResponsableId={RHRow("ResponsableId")} and eh1.EmployeeId = eh2.EmployeeId  and ht.ResponsableValidation = 1
+	                                                    where eh1.StatusId=2 and e.ResponsableId={ResponsableRow("ResponsableId")} and eh1.EmployeeId = eh2.EmployeeId  and ht.ResponsableValidation = 1
 	                                                    FOR XML PATH ('')), 2, 1000) as dates,
 	                                                    (select count(*) 
 		                                                    from Employees_Holidays eh3 
 		                                                    left join Employees on eh3.EmployeeId=Employees.EmployeeId
 		                                                    inner join Holidays_Types ht on ht.[Type] = eh3.[Type]
-		                                                    where eh3.StatusId=2 and Employees.ResponsableId={RHRow("ResponsableId")} and ht.ResponsableValidation = 1) as total 
+		                                                    where eh3.StatusId=2 and Employees.ResponsableId={ResponsableRow("ResponsableId")} and ht.ResponsableValidation = 1) as total 
                                                     from Employees_Holidays eh2 
                                                     inner join Employees e on e.EmployeeId=eh2.EmployeeId 
                                                     inner join Holidays_Types ht on ht.[Type] = eh2.[Type]
-                                                    where eh2.StatusId=2 and e.ResponsableId={RHRow("ResponsableId")} and ht.ResponsableValidation = 1 and eh2.ResponsableValidated is null")
+                                                    where eh2.StatusId=2 and e.ResponsableId={ResponsableRow("ResponsableId")} and ht.ResponsableValidation = 1 and eh2.ResponsableValidated is null")
                 builder.Clear()
 
 
-                For Each MPRow As DataRow In MealPlanETable.Rows
-                    builder.AppendLine("<p style='color:#2a968b; font-weight:600;' class='callout'>" & MPRow("FullName") & ":  " & MPRow("dates") & "</p>")
-                    responableName = MPRow("FullName")
+                For Each PendingEmployeeRow As DataRow In PendingEmployeesTable.Rows
+                    builder.AppendLine("<p style='color:#2a968b; font-weight:600;' class='callout'>" & PendingEmployeeRow("FullName") & ":  " & PendingEmployeeRow("dates") & "</p>")
+                    employeeName = PendingEmployeeRow("FullName")
                 Next
-                UserMail = conf.GetValue($"select email from AspNetUsers where Reference = {RHRow("ResponsableId")}")
-                UserId = conf.GetValue(String.Format("select Id from AspNetUsers where Reference=" & RHRow("ResponsableId")))
+                UserMail = conf.GetValue($"select email from AspNetUsers where Reference = {ResponsableRow("ResponsableId")}")
+                UserId = conf.GetValue(String.Format("select Id from AspNetUsers where Reference=" & ResponsableRow("ResponsableId")))
                 'Generate Mail
                 Dim omail = New EntityObject("sysOutboxMail", Ret.ConfToken)
                 omail("FromName") = "Info Brasafen"
@@ -199,7 +199,7 @@ Public Class TeamHolidaysValidation
                 omail("UserId") = UserId
                 omail("SendDate") = Date.Now
                 omail("Status") = 1
-                If MealPlanETable.Rows.Count > 0 AndAlso Not IsBlank(UserMail) _
+                If PendingEmployeesTable.Rows.Count > 0 AndAlso Not IsBlank(UserMail) _
                    AndAlso Not IsBlank(omail.Item("FromEmail")) Then
 
                     If omail.Insert(True) Then
@@ -207,7 +207,7 @@ Public Class TeamHolidaysValidation
 
                         Dim notice = New EntityObject("sysNotice", Ret.ConfToken)
                         notice("Title") = t.Translate("You have team holidays-absences pending approval")
-                        notice("Message") = MealPlanETable.Rows.Count & IIf(MealPlanETable.Rows.Count = 1, responableName & t.Translate(" has "), t.Translate(" employees have ")) & RHRow("totals") & IIf(MealPlanETable.Rows.Count = 1, t.Translate(" holiday-absence "), t.Translate(" holidays-absences ")) & t.Translate(" pending approval")
+                        notice("Message") = PendingEmployeesTable.Rows.Count & IIf(PendingEmployeesTable.Rows.Count = 1, employeeName & t.Translate(" has "), t.Translate(" employees have ")) & ResponsableRow("totals") & IIf(PendingEmployeesTable.Rows.Count = 1, t.Translate(" holiday-absence "), t.Translate(" holidays-absences ")) & t.Translate(" pending approval")
                         notice("ReminderTime") = Date.Now
                         notice("AllUsers") = "false"
                         notice("MethodName") = "app"
@@ -263,7 +263,7 @@ Public Class TeamHolidaysValidation
             Dim HHRRTable As DataTable = conf.DataTable("select Email, Id from AspNetUsers where RoleId  = 'hresources'")
             For Each HHRRRow As DataRow In HHRRTable.Rows
 
-                Dim MealPlanETable As DataTable = data.DataTable("select distinct FullName, SUBSTRING(
+                Dim PendingEmployeesTable As DataTable = data.DataTable("select distinct FullName, SUBSTRING(
                     (SELECT  ', ' + CONVERT(nvarchar, date, 106) as [text()] 
                     from Employees_Holidays eh1 
                     inner join Employees e on e.EmployeeId=eh1.EmployeeId 
@@ -282,8 +282,8 @@ Public Class TeamHolidaysValidation
                 builder.Clear()
 
 
-                For Each MPRow As DataRow In MealPlanETable.Rows
-                    builder.AppendLine("<p style='color:#2a968b; font-weight:600;' class='callout'>" & MPRow("FullName") & ":  " & MPRow("dates") & "</p>")
+                For Each PendingEmployeeRow As DataRow In PendingEmployeesTable.Rows
+                    builder.AppendLine("<p style='color:#2a968b; font-weight:600;' class='callout'>" & PendingEmployeeRow("FullName") & ":  " & PendingEmployeeRow("dates") & "</p>")
                 Next
                 HHRRId = HHRRRow("Id")
                 HHRRMail = HHRRRow("Email")
@@ -298,7 +298,7 @@ Public Class TeamHolidaysValidation
                 omail("UserId") = HHRRId
                 omail("SendDate") = Date.Now
                 omail("Status") = 1
-                If MealPlanETable.Rows.Count > 0 AndAlso Not IsBlank(HHRRMail) _
+                If PendingEmployeesTable.Rows.Count > 0 AndAlso Not IsBlank(HHRRMail) _
                    AndAlso Not IsBlank(omail.Item("FromEmail")) Then
 
                     If omail.Insert(True) Then
@@ -360,17 +360,17 @@ Public Class TeamHolidaysValidation
             Dim trans As New Translator()
             Dim CurrentReference = Ret.ConfToken.UserSecurity.Reference.ToString()
 
-            Dim entityCol As EntityObject = New EntityObject("emp_Employee_Holiday", "Employees_Holidays.RegId = " & RegId, Ret.ConfToken)
-            If (entityCol.CanUpdate) Then
-                entityCol = UpdateHolidayStatus(ValidationType, Validation, CurrentReference, entityCol)
+            Dim holiday As EntityObject = New EntityObject("emp_Employee_Holiday", "Employees_Holidays.RegId = " & RegId, Ret.ConfToken)
+            If (holiday.CanUpdate) Then
+                holiday = UpdateHolidayStatus(ValidationType, Validation, CurrentReference, holiday)
                 Dim ReasonField = If(ValidationType = 1, "HHRRDenyReason", "DenyReason") ' the reason of the one who validates
-                If entityCol.Item("StatusId") = 3 AndAlso Reason <> "DefaultValue" Then
-                    entityCol.Item(ReasonField) = If(IsBlank(Reason), DBNull.Value, Reason)
+                If holiday.Item("StatusId") = 3 AndAlso Reason <> "DefaultValue" Then
+                    holiday.Item(ReasonField) = If(IsBlank(Reason), DBNull.Value, Reason)
                 Else
-                    entityCol.Item(ReasonField) = DBNull.Value
+                    holiday.Item(ReasonField) = DBNull.Value
                 End If
-                If entityCol.Update(True) Then
-                    If SendChangeStatusMail(entityCol.Item("EmployeeId").ToString(), Ret) Then
+                If holiday.Update(True) Then
+                    If SendChangeStatusMail(holiday.Item("EmployeeId").ToString(), Ret) Then
                         Ret.SuccessMessage = "Mail sent"
                     Else
                         Ret.SuccessMessage = trans.Translate("Status changed, but Error ocurred sending mail.", eTranslation_Areas.WebServer)
@@ -379,7 +379,7 @@ Public Class TeamHolidaysValidation
                     Return True
                 End If
                 Ret.Success = False
-                Ret.LastException = entityCol.LastException
+                Ret.LastException = holiday.LastException
                 Return False
             End If
 
@@ -448,7 +448,7 @@ Public Class TeamHolidaysValidation
 
         Dim link = ""
         Dim trans As New Translator()
-        Dim data As New DataManager("ConfConnectionString")
+        Dim conf As New DataManager("ConfConnectionString")
         Dim appData As DataManager = New DataManager("DataConnectionString")
         Dim Id
         Dim Mail
@@ -459,12 +459,12 @@ Public Class TeamHolidaysValidation
             link = "<a href='" & path & "'><b>" & trans.Translate("Changes on holiday status", eTranslation_Areas.WebServer) & "</b></a>"
         End If
 
-        Dim dtEmployee As DataTable = data.DataTable($"select Id, Email from AspNetUsers where Reference={EmployeeId}")
+        Dim dtEmployee As DataTable = conf.DataTable($"select Id, Email from AspNetUsers where Reference={EmployeeId}")
         For Each row As DataRow In dtEmployee.Rows
             Id = row("Id")
             Mail = row("Email")
         Next
-        data.Close()
+        conf.Close()
         appData.Close()
 
         Dim Outboxmail = New EntityObject("sysOutboxMail", Ret.ConfToken)
