@@ -68,9 +68,9 @@ Public Class Emp_AddPayroll
                                 Else
                                     ' This message is written for every non-matching part. It
                                     ' survives only if no later part matches.
-                                    Dim Doc20 = New EntityObject("Document", "DocGuid='" & e("DocGuid").ToString() & "'", Ret.ConfToken)
-                                    Doc20("Description") = "The document name doesn't have a valid DNI separated by _ "
-                                    Doc20.Update(True)
+                                    Dim unmatchedDoc = New EntityObject("Document", "DocGuid='" & e("DocGuid").ToString() & "'", Ret.ConfToken)
+                                    unmatchedDoc("Description") = "The document name doesn't have a valid DNI separated by _ "
+                                    unmatchedDoc.Update(True)
                                 End If
 
                             Case 2
@@ -85,33 +85,33 @@ Public Class Emp_AddPayroll
                                     DMCOnf.ExecuteSql("Update Documents set Name='" & Replace(Tipo & "_" & Fecha.ToShortDateString & "_" & e("FinalName").ToString(), "'", "''") & "' ,Description='' where DocGuid='" & e("DocGuid").ToString() & "'")
                                     check = True
                                 Else
-                                    Dim Doc20 = New EntityObject("Document", "DocGuid='" & e("DocGuid").ToString() & "'", Ret.ConfToken)
-                                    Doc20("Description") = "The document name doesn't have a valid FullName separated by _ "
-                                    Doc20.Update(True)
+                                    Dim unmatchedDoc = New EntityObject("Document", "DocGuid='" & e("DocGuid").ToString() & "'", Ret.ConfToken)
+                                    unmatchedDoc("Description") = "The document name doesn't have a valid FullName separated by _ "
+                                    unmatchedDoc.Update(True)
                                 End If
 
                             Case 3
                                 ' The match ignores case, and "ID" followed by digits only is
                                 ' accepted.
                                 Dim patron As String = "^ID(\d)+$"
-                                Dim datenumber As String = Nothing
+                                Dim EmpLook As String = Nothing
                                 If Regex.IsMatch(e("NewName").ToString(), patron, RegexOptions.IgnoreCase) Then
                                     ' The part is upper-cased first because Replace is
                                     ' case-sensitive while the match was not, so "id42" becomes
                                     ' 42.
-                                    datenumber = DMC.GetValue(String.Format("Select EmployeeId from Employees where EmployeeId={0}", Replace(e("NewName").ToString().ToUpper, "ID", ""), "EmployeeId"), Nothing)
+                                    EmpLook = DMC.GetValue(String.Format("Select EmployeeId from Employees where EmployeeId={0}", Replace(e("NewName").ToString().ToUpper, "ID", ""), "EmployeeId"), Nothing)
                                 End If
-                                If datenumber IsNot Nothing Then
+                                If EmpLook IsNot Nothing Then
                                     Dim EmpUpdate As New EntityObject("Document_Object", "DocGuid='" & e("DocGuid").ToString() & "' and ObjectName='emp_Employee_Payroll'", Ret.ConfToken)
-                                    EmpUpdate("ObjectId") = datenumber
+                                    EmpUpdate("ObjectId") = EmpLook
                                     EmpUpdate("ObjectName") = "emp_Employee"
                                     EmpUpdate.Update(True)
                                     DMCOnf.ExecuteSql("Update Documents set Name='" & Replace(Tipo & "_" & Fecha.ToShortDateString & "_" & e("FinalName").ToString(), "'", "''") & "' ,Description='' where DocGuid='" & e("DocGuid").ToString() & "'")
                                     check = True
                                 Else
-                                    Dim Doc20 = New EntityObject("Document", "DocGuid='" & e("DocGuid").ToString() & "'", Ret.ConfToken)
-                                    Doc20("Description") = "The document name doesn't have a valid EmployeeId separated by _ID "
-                                    Doc20.Update(True)
+                                    Dim unmatchedDoc = New EntityObject("Document", "DocGuid='" & e("DocGuid").ToString() & "'", Ret.ConfToken)
+                                    unmatchedDoc("Description") = "The document name doesn't have a valid EmployeeId separated by _ID "
+                                    unmatchedDoc.Update(True)
                                 End If
 
                             ' An unknown Mode returns on the first row before any document is

@@ -22,32 +22,32 @@ Public Class Emp_CoursesNotices
 			End If
 			If Entity.UpdateProcess(ObjectSettings.eUpdateType.Standard, "") Then
 
-				Dim OArt As New EntityObject("sysNotice", Ret.ConfToken)
+				Dim oNotice As New EntityObject("sysNotice", Ret.ConfToken)
 				Dim tr As New Translator()
 
-				OArt("Title") = tr.Translate("A course has been modified", eTranslation_Areas.SysNotice)
-				OArt("Message") = Entity("Title")
+				oNotice("Title") = tr.Translate("A course has been modified", eTranslation_Areas.SysNotice)
+				oNotice("Message") = Entity("Title")
 				' The notice runs from the course's last update until its start date.
-				OArt("ReminderTime") = Entity("LastUpdate")
-				OArt("ExpiryTime") = Entity("StartDate")
-				OArt("AllUsers") = "true"
-				OArt("AllUsersIsSent") = "true"
-				OArt("MethodName") = "app"
-				OArt("TypeId") = "object"
-				OArt("PageTypeId") = "View"
-				OArt("ObjectName") = "emp_Course"
+				oNotice("ReminderTime") = Entity("LastUpdate")
+				oNotice("ExpiryTime") = Entity("StartDate")
+				oNotice("AllUsers") = "true"
+				oNotice("AllUsersIsSent") = "true"
+				oNotice("MethodName") = "app"
+				oNotice("TypeId") = "object"
+				oNotice("PageTypeId") = "View"
+				oNotice("ObjectName") = "emp_Course"
 				' The filter lets the notice open this particular course's view page.
-				OArt("ObjectWhere") = "Courses.CourseId=" + Entity("CourseId").ToString()
-				OArt("TargetId") = "current"
-				OArt("InsertDate") = Entity("Inserted")
+				oNotice("ObjectWhere") = "Courses.CourseId=" + Entity("CourseId").ToString()
+				oNotice("TargetId") = "current"
+				oNotice("InsertDate") = Entity("Inserted")
 
 
-				If OArt.Insert(True) Then
+				If oNotice.Insert(True) Then
 					Ret.Success = True
 					Return True
 				Else
 					Ret.Success = False
-					Ret.LastException = OArt.LastException
+					Ret.LastException = oNotice.LastException
 					Return False
 				End If
 

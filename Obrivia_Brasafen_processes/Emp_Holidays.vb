@@ -45,12 +45,12 @@ Public Class Emp_Holidays
             If (Util.IsBlank(document) = False) Then
                 ' HolidaysId is read back after the procedure runs, as a comma-separated list. For
                 ' example, "12,13" means two records.
-                Dim docholide() As String = Split(params.Item("HolidaysId"), ",")
+                Dim holidayIds() As String = Split(params.Item("HolidaysId"), ",")
                 Dim CollectionDoc As New List(Of DocumentObject)
                 CollectionDoc = Newtonsoft.Json.JsonConvert.DeserializeObject(Of List(Of DocumentObject))(document)
                 For Each obj As DocumentObject In CollectionDoc
                     Dim first = True
-                    For Each item As String In docholide
+                    For Each item As String In holidayIds
                         Dim result As OBRIVIA.UI.DocumentManager.DocumentResult
                         ' Each file is uploaded once, against the first holiday id. The remaining
                         ' ids are linked to the same docGuid.
@@ -62,7 +62,7 @@ Public Class Emp_Holidays
                             Dim result_base64 As String = obj.Base64.ToString.Substring(search + 1)
                             ' The stored file name is Name followed directly by Extension, with no
                             ' separator added.
-                            result = OBRIVIA.UI.DocumentManager.SetDocument("emp_Employee_Holiday", docholide(0), obj.Name + obj.Extension, "diskfile", result_base64, Nothing, Nothing, Nothing, "upload", False, False, Ret.ConfToken, "")
+                            result = OBRIVIA.UI.DocumentManager.SetDocument("emp_Employee_Holiday", holidayIds(0), obj.Name + obj.Extension, "diskfile", result_base64, Nothing, Nothing, Nothing, "upload", False, False, Ret.ConfToken, "")
 
                         Else
 

@@ -23,32 +23,32 @@ Public Class Emp_NewsNotices
 			If Entity.InsertProcess(Entity.TableName, ObjectSettings.eUpdateType.Standard, "") Then
 					If Entity("TypeId") = 1 Then
 
-						Dim OArt As New EntityObject("sysNotice", Ret.ConfToken)
+						Dim oNotice As New EntityObject("sysNotice", Ret.ConfToken)
 						Dim tr As New Translator()
 
-						OArt("Title") = tr.Translate("You have a new article you must read ", eTranslation_Areas.SysNotice)
-						OArt("Message") = Entity("Title")
+						oNotice("Title") = tr.Translate("You have a new article you must read ", eTranslation_Areas.SysNotice)
+						oNotice("Message") = Entity("Title")
 						' The notice runs from the article's PubDate until its EndDate.
-						OArt("ReminderTime") = Entity("PubDate")
-						OArt("ExpiryTime") = Entity("EndDate")
-						OArt("AllUsers") = "true"
-						OArt("AllUsersIsSent") = "true"
-						OArt("MethodName") = "app"
-						OArt("TypeId") = "object"
-						OArt("PageTypeId") = "View"
-						OArt("ObjectName") = "emp_News_Article"
+						oNotice("ReminderTime") = Entity("PubDate")
+						oNotice("ExpiryTime") = Entity("EndDate")
+						oNotice("AllUsers") = "true"
+						oNotice("AllUsersIsSent") = "true"
+						oNotice("MethodName") = "app"
+						oNotice("TypeId") = "object"
+						oNotice("PageTypeId") = "View"
+						oNotice("ObjectName") = "emp_News_Article"
 						' The filter lets the notice open this article's view page by NewsId.
-						OArt("ObjectWhere") = "News_Articles.NewsId=" + Entity("NewsId").ToString()
-						OArt("TargetId") = "current"
-						OArt("InsertDate") = Entity("Inserted")
+						oNotice("ObjectWhere") = "News_Articles.NewsId=" + Entity("NewsId").ToString()
+						oNotice("TargetId") = "current"
+						oNotice("InsertDate") = Entity("Inserted")
 
 
-						If OArt.Insert(True) Then
+						If oNotice.Insert(True) Then
 							Ret.Success = True
 							Return True
 						Else
 							Ret.Success = False
-							Ret.LastException = OArt.LastException
+							Ret.LastException = oNotice.LastException
 							Return False
 						End If
 
@@ -88,28 +88,28 @@ Public Class Emp_NewsNotices
 				' Edits to other article types return success without touching any notice.
 				If Entity("TypeId") = 1 Then
 
-					Dim OArt As New EntityObject("sysNotice", "ObjectName='emp_News_Article' AND ObjectWhere='News_Articles.NewsId=" & CLng(Entity("NewsId")) & "'", Ret.ConfToken)
+					Dim oNotice As New EntityObject("sysNotice", "ObjectName='emp_News_Article' AND ObjectWhere='News_Articles.NewsId=" & CLng(Entity("NewsId")) & "'", Ret.ConfToken)
 					Dim tr As New Translator()
 
-					OArt("Title") = tr.Translate("You have a new article you must read ", eTranslation_Areas.SysNotice)
-					OArt("Message") = Entity("Title")
-					OArt("ReminderTime") = Entity("PubDate")
-					OArt("ExpiryTime") = Entity("EndDate")
-					OArt("AllUsers") = "true"
-					OArt("MethodName") = "app"
-					OArt("TypeId") = "object"
-					OArt("PageTypeId") = "View"
-					OArt("ObjectName") = "emp_News_Article"
-					OArt("ObjectWhere") = "News_Articles.NewsId=" + Entity("NewsId").ToString()
-					OArt("TargetId") = "current"
-					OArt("InsertDate") = Entity("Inserted")
+					oNotice("Title") = tr.Translate("You have a new article you must read ", eTranslation_Areas.SysNotice)
+					oNotice("Message") = Entity("Title")
+					oNotice("ReminderTime") = Entity("PubDate")
+					oNotice("ExpiryTime") = Entity("EndDate")
+					oNotice("AllUsers") = "true"
+					oNotice("MethodName") = "app"
+					oNotice("TypeId") = "object"
+					oNotice("PageTypeId") = "View"
+					oNotice("ObjectName") = "emp_News_Article"
+					oNotice("ObjectWhere") = "News_Articles.NewsId=" + Entity("NewsId").ToString()
+					oNotice("TargetId") = "current"
+					oNotice("InsertDate") = Entity("Inserted")
 
-					If OArt.Update(True) Then
+					If oNotice.Update(True) Then
 						Ret.Success = True
 						Return True
 					Else
 						Ret.Success = False
-						Ret.LastException = OArt.LastException
+						Ret.LastException = oNotice.LastException
 						Return False
 					End If
 				End If

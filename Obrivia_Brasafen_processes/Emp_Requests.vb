@@ -50,7 +50,7 @@ Public Class Emp_Requests
                 Else
                     user = CInt(Entity("InsertedBy"))
                 End If
-                Dim modifiElement As String = CStr(dbMng.GetValue(String.Format("Select FullName from Employees where EmployeeId={0}", user), "FullName"))
+                Dim employeeName As String = CStr(dbMng.GetValue(String.Format("Select FullName from Employees where EmployeeId={0}", user), "FullName"))
 
                 Dim respId = dbMng.GetValue(String.Format("Select ResponsableId from Employees where EmployeeId={0}", user), "ResponsableId")
 
@@ -70,7 +70,7 @@ Public Class Emp_Requests
                     outBox("FromName") = "Brasafen"
 
                     outBox("Body") = "<h1 style='color:#1d92e5'>Brasafen</span> by <span style='color:#2DB7B0'>flexy</span>go</h1> 
-                            <br>  <span>" & trn.Translate("You have received this email because ") & modifiElement &
+                            <br>  <span>" & trn.Translate("You have received this email because ") & employeeName &
                         trn.Translate(" has made a request") &
                        "</span>
                                <div class='txt-info'><a href='" & href & "'>Ir a Brasafen </a></div>"
@@ -81,7 +81,7 @@ Public Class Emp_Requests
 
 
                     notice("Title") = trn.Translate("Request pending approval")
-                    notice("Message") = modifiElement & trn.Translate(" has made a request")
+                    notice("Message") = employeeName & trn.Translate(" has made a request")
                     notice("ReminderTime") = DateTime.Now
                     notice("ExpiryTime") = DateTime.Now.AddDays(7)
                     notice("AllUsers") = "false"

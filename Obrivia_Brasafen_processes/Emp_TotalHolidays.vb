@@ -25,10 +25,10 @@ Public Class Emp_TotalHolidays
             ' An empty collection skips all work and still returns the "Total holidays updated"
             ' success.
             If Entity.Count > 0 Then
-                Dim emp As New EntityObject("emp_Holidays_Totals", "year=" & year, Ret.ConfToken)
+                Dim yearTotals As New EntityObject("emp_Holidays_Totals", "year=" & year, Ret.ConfToken)
                 ' Without a nonzero DefaultTotalDays for the year nothing is computed. This ends
                 ' as a warning with Success = True, not as a failure.
-                Dim defaultHol As Integer = IIf(IsBlank(emp("DefaultTotalDays")), 0, emp("DefaultTotalDays"))
+                Dim defaultHol As Integer = IIf(IsBlank(yearTotals("DefaultTotalDays")), 0, yearTotals("DefaultTotalDays"))
                 If defaultHol <> 0 Then
                     For Each ent As EntityObject In Entity
                         Dim holTotal As New EntityObject("emp_Employee_Holiday_Total", "EmployeeId='" & ent("EmployeeId").ToString & "' and Year= " & year, Ret.ConfToken)
@@ -38,10 +38,10 @@ Public Class Emp_TotalHolidays
                             ' Counts approved (StatusId=1) Type 0 holiday days dated in the
                             ' previous year. The SQL does the subtraction itself, e.g. year(date)
                             ' = 2024-1.
-                            Dim companyPostsHolidyasCount = Data.GetValue(String.Format("Select count(*) from Employees_Holidays where Type=0  and year(date) = {1}-1 and EmployeeId={0} and StatusId=1", ent("EmployeeId"), year))
+                            Dim lastYearHolidaysTaken = Data.GetValue(String.Format("Select count(*) from Employees_Holidays where Type=0  and year(date) = {1}-1 and EmployeeId={0} and StatusId=1", ent("EmployeeId"), year))
                             ' When that count is 0, HolidaysLastYears is set to 0 rather than to
                             ' last year's entitlement.
-                            If companyPostsHolidyasCount <> 0 Then
+                            If lastYearHolidaysTaken <> 0 Then
                                 ' Every comparison calls GetTotalHolidays again and reruns its
                                 ' queries. The codes are: -1 exception (Ret already filled), -2
                                 ' total outside 0..50, 0 nothing prorated for that year.
@@ -59,7 +59,7 @@ Public Class Emp_TotalHolidays
                                     Else
                                         ' Carry-over is last year's entitlement minus approved
                                         ' days taken, e.g. 22 - 5 = 17.
-                                        holTotal("HolidaysLastYears") = GetTotalHolidays(ent("EmployeeId"), year - 1, defaultHol, Ret) - companyPostsHolidyasCount
+                                        holTotal("HolidaysLastYears") = GetTotalHolidays(ent("EmployeeId"), year - 1, defaultHol, Ret) - lastYearHolidaysTaken
                                     End If
                                 Else
                                     ' A -1 aborts the whole run. Totals already inserted for

@@ -703,7 +703,7 @@ Public Class Pers_IntegrationWithERP
 
             ' Only holidays with StatusId 1 that have not been sent yet are selected.
             Dim dt As DataTable = dmData.DataTable("Select h.*,ht.ExternalCode from Employees_Holidays h INNER JOIN Holidays_Types ht on h.Type=ht.Type where sent=0 and StatusId=1")
-            Dim errif As Boolean = False
+            Dim ok As Boolean = False
             For Each row As DataRow In dt.Rows
                 Dim sproceureBC As New Utilities.General.BaseCollection
                 sproceureBC.Add("IdEmpleado", row("EmployeeId"))
@@ -712,10 +712,10 @@ Public Class Pers_IntegrationWithERP
                 sproceureBC.Add("Descrip", row("Reason"))
 
 
-                ' Sent is set only when errif comes back True. Otherwise the run stops, while rows
+                ' Sent is set only when ok comes back True. Otherwise the run stops, while rows
                 ' handled earlier keep Sent=1, so a rerun picks up only the rows still left.
-                dm.ExecuteStored("pVuelca_Vacaciones", sproceureBC, errif)
-                If errif Then
+                dm.ExecuteStored("pVuelca_Vacaciones", sproceureBC, ok)
+                If ok Then
                     dmData.ExecuteSql(String.Format("Update Employees_Holidays Set Sent=1 where RegId={0}", row("RegId").ToString))
                 Else
                     Throw New ArgumentException("Could not execute pVuleca_Vacaciones", dm.LastException)

@@ -11,11 +11,11 @@ Imports OBRIVIA.Processing.ProcessManager
 Public Class Pers_IntegrationWithTribus
     Public Shared Function InsertTribusModules(Entity As EntityObject, Ret As ProcessHelper) As Boolean
         'insert Modules and activate objects
-        Dim DataHR As New DataManager("ConfConnectionString", False)
+        Dim dmConf As New DataManager("ConfConnectionString", False)
         ' These two updates run outside the Try. A failure here is thrown to the caller instead of
         ' being reported through Ret, and then no module is inserted.
-        DataHR.ExecuteSql("update objects set Active=1 where ObjectName = 'emp_TribusTracing'")
-        DataHR.ExecuteSql("update objects set Active=1 where ObjectName = 'emp_TribusTracings'")
+        dmConf.ExecuteSql("update objects set Active=1 where ObjectName = 'emp_TribusTracing'")
+        dmConf.ExecuteSql("update objects set Active=1 where ObjectName = 'emp_TribusTracings'")
         Try
 
 
