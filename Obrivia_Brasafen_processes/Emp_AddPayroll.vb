@@ -23,9 +23,8 @@ Public Class Emp_AddPayroll
 
                 For Each item As EntityObject In Entity
                     Dim check As Boolean = False
-                    Dim Doc = item("DocGuid")
                     Dim docParams As BaseCollection = New BaseCollection()
-                    docParams.Add("DocGuid", Doc)
+                    docParams.Add("DocGuid", item("DocGuid"))
                     ' STRING_SPLIT gives one row per underscore-separated part of the name, so
                     ' "A_B_C" yields rows "A", "B" and "C". Each part is tried in turn as the
                     ' match key.

@@ -96,16 +96,13 @@ Public Class Emp_Health_Surveillances
                     End If
                     ' No separator is added, so "report" and ".pdf" give "report.pdf".
                     Dim content As String = doc("name") + doc("extension")
-                    Dim encodingno As Encoding = Encoding.UTF8
-                    Dim contentBytes As Byte() = encodingno.GetBytes(content)
-                    Dim utf8 As Encoding = Encoding.UTF8
-                    content = utf8.GetString(contentBytes)
+                    Dim contentBytes As Byte() = Encoding.UTF8.GetBytes(content)
+                    content = Encoding.UTF8.GetString(contentBytes)
                     ' Removes a data-URL prefix such as "data:application/pdf;base64," (media
                     ' types may hold digits, dots and plus signs) so only the Base64 payload is
                     ' stored. A value without that prefix passes unchanged.
                     Dim base64 As String = Regex.Replace(doc("base64"), "^data:[a-zA-Z0-9\-.+]+\/[a-zA-Z0-9\-.+]+;base64,", String.Empty)
-                    Dim CommentDoc As String = ""
-                    DocumentManager.SetDocumentFLX(_EntityResult.Name, _EntityResult("RegId").ToString(), content, "diskfile", base64, , , , "upload", CommentDoc, False, False, Ret.ConfToken)
+                    DocumentManager.SetDocumentFLX(_EntityResult.Name, _EntityResult("RegId").ToString(), content, "diskfile", base64, , , , "upload", "", False, False, Ret.ConfToken)
                 Next
             End If
 

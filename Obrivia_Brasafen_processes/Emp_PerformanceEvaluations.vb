@@ -17,8 +17,7 @@ Public Class Emp_PerformanceEvaluations
  Public Shared Function UpdateQuestionResult(ByVal Entity As EntityObject, ByVal result As String, ByVal Ret As ProcessManager.ProcessHelper)
   Entity("result") = result
 
-  Dim bool = Entity.Update(True)
-  If bool = True Then
+  If Entity.Update(True) = True Then
    Ret.Success = True
    Return True
   Else

@@ -83,7 +83,7 @@ Public Class Emp_SuggestionsMailbox
                         ' The sender address comes from the system.net/mailSettings/smtp
                         ' config section. From is reached late-bound, so a missing section
                         ' fails at run time and ends in the Catch.
-                        EntityMail("FromEmail") = CType(ConfigurationManager.GetSection("system.net/mailSettings/smtp"), Object).From.ToString
+                        EntityMail("FromEmail") = ConfigurationManager.GetSection("system.net/mailSettings/smtp").From.ToString
                         EntityMail("To") = _Row("Email")
                         EntityMail("Subject") = _TR.Translate("New pendding suggestion.", eTranslation_Areas.Custom)
                         EntityMail("Body") = "<h1 style='color:#1d92e5'>Brasafen</span> <span style='color: black;font-size: smaller;'>by </span> <span style='color:#2DB7B0'>flexy</span><span style='color:black'>Go</span></h1>
@@ -243,7 +243,7 @@ Public Class Emp_SuggestionsMailbox
                 EntityMail = New EntityObject("sysOutboxMail", Ret.ConfToken)
                 EntityMail("Subject") = _TR.Translate("The status of your suggestion has been changed.", eTranslation_Areas.Custom)
                 EntityMail("To") = employeeMail
-                EntityMail("FromEmail") = CType(ConfigurationManager.GetSection("system.net/mailSettings/smtp"), Object).From.ToString
+                EntityMail("FromEmail") = ConfigurationManager.GetSection("system.net/mailSettings/smtp").From.ToString
                 EntityMail("FromName") = "Info Brasafen"
                 EntityMail("Status") = 1
                 EntityMail("SendDate") = Date.Now

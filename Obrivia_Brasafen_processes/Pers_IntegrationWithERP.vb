@@ -475,15 +475,12 @@ Public Class Pers_IntegrationWithERP
                 EntityERP("NIF") = Entity("IDNumber")
                 EntityERP("TelefonoCasa") = Entity("PersonalPhone")
                 EntityERP("NHijos") = Entity("Children")
-                EntityERP("NIF") = Entity("IDNumber")
-                EntityERP("NIF") = Entity("IDNumber")
             End If
 
             ' A failed ERP update is only a warning. The function still returns True, because the
             ' portal data is already saved.
             If Not EntityERP.Update Then
                 Ret.WarningMessage = ts.Translate("Error updating ERP data", Localization.eTranslation_Areas.SysProcess)
-                Dim ret2 = EntityERP.LastException
             End If
 
             Ret.Success = True
