@@ -51,7 +51,7 @@ Public Class Emp_RepeatReserves
 					Dim DiaSemana As DayOfWeek = DateAdd(DateInterval.Day, c, ReserveDate).DayOfWeek
 					' Monday to Friday are DayOfWeek 1 to 5; Saturday (6) and Sunday (0) count as
 					' weekend.
-					If DiaSemana >= 1 AndAlso DiaSemana <= 5 Then
+					If DiaSemana >= DayOfWeek.Monday AndAlso DiaSemana <= DayOfWeek.Friday Then
 					 IsWeekend = False
 					Else
 					 IsWeekend = True

@@ -760,7 +760,7 @@ Public Class Pers_IntegrationWithERP
             ' and the file's line breaks must match Environment.NewLine. For example, "A" CRLF
             ' "GO" CRLF "B" gives the two batches "A" and CRLF "B". Empty pieces are dropped and
             ' the whole text is trimmed first.
-            Dim sql As IList(Of String) = New List(Of String)(sb.ToString.Trim.Split(New String() {System.Environment.NewLine + "GO"}, StringSplitOptions.RemoveEmptyEntries))
+            Dim sql As IList(Of String) = New List(Of String)(sb.ToString.Trim.Split(New String() {Environment.NewLine + "GO"}, StringSplitOptions.RemoveEmptyEntries))
             For Each command As String In sql
                 dm.ExecuteSql(command)
             Next
