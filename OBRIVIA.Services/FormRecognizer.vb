@@ -217,7 +217,7 @@ Public Class FormRecognizer
         Dim Param As ParamApi
         Dim ParamsGet As New List(Of ParamApi)
 
-        Dim State As Integer = 0
+        Dim Polls As Integer = 0
 
         Try
             Header = New HeaderApi With {.Name = cKey, .Value = SubscriptionKey}
@@ -240,17 +240,17 @@ Public Class FormRecognizer
                 Dim SettingsJ As New JsonSerializerSettings
 
                 ' The same Headers list is reused, so every poll carries the subscription key.
-                Response = APIActions(OperationLocation, Headers, ParamsGet, cOperationLocationMethodALL)
+                Response = APIActions(OperationLocation, Headers, ParamsGet, cGET)
                 Model = JsonConvert.DeserializeObject(Response.Content, SettingsJ)
 
                 ' There is at most 10 polls after the first, 3 seconds apart, so the wait is about
                 ' 30 seconds plus request time. The loop stops on the succeeded status or when the
                 ' count runs out.
-                While Model(cAnalyzeResultStatus) <> cAnalyzeResultStatusSucceeded AndAlso State < 10
-                    State = State + 1
+                While Model(cAnalyzeResultStatus) <> cAnalyzeResultStatusSucceeded AndAlso Polls < 10
+                    Polls = Polls + 1
                     System.Threading.Thread.Sleep(3000)
 
-                    Response = APIActions(OperationLocation, Headers, ParamsGet, cOperationLocationMethodALL)
+                    Response = APIActions(OperationLocation, Headers, ParamsGet, cGET)
                     Model = JsonConvert.DeserializeObject(Response.Content, SettingsJ)
                 End While
 
@@ -283,7 +283,7 @@ Public Class FormRecognizer
         Dim Param As ParamApi
         Dim ParamsGet As New List(Of ParamApi)
 
-        Dim State As Integer = 0
+        Dim Polls As Integer = 0
 
         ' Set the client's subscription key and request URI.
         Try
@@ -302,16 +302,16 @@ Public Class FormRecognizer
             If Not IsBlank(OperationLocation) Then
                 Dim SettingsJ As New JsonSerializerSettings
 
-                Response = APIActions(OperationLocation, Headers, ParamsGet, cOperationLocationMethodALL)
+                Response = APIActions(OperationLocation, Headers, ParamsGet, cGET)
                 Model = JsonConvert.DeserializeObject(Response.Content, SettingsJ)
 
                 ' Up to 10 extra polls, 3 seconds apart, about 30 seconds in all. True is returned
                 ' even if the count runs out first.
-                While Model(cAnalyzeResultStatus) <> cAnalyzeResultStatusSucceeded AndAlso State < 10
-                    State = State + 1
+                While Model(cAnalyzeResultStatus) <> cAnalyzeResultStatusSucceeded AndAlso Polls < 10
+                    Polls = Polls + 1
                     System.Threading.Thread.Sleep(3000)
 
-                    Response = APIActions(OperationLocation, Headers, ParamsGet, cOperationLocationMethodALL)
+                    Response = APIActions(OperationLocation, Headers, ParamsGet, cGET)
                     Model = JsonConvert.DeserializeObject(Response.Content, SettingsJ)
                 End While
 
@@ -342,7 +342,7 @@ Public Class FormRecognizer
         Dim Param As ParamApi
         Dim ParamsGet As New List(Of ParamApi)
 
-        Dim State As Integer = 0
+        Dim Polls As Integer = 0
 
         ' Set the client's subscription key and request URI.
         Try
@@ -362,16 +362,16 @@ Public Class FormRecognizer
             If Not IsBlank(OperationLocation) Then
                 Dim SettingsJ As New JsonSerializerSettings
 
-                Response = APIActions(OperationLocation, Headers, ParamsGet, cOperationLocationMethodALL)
+                Response = APIActions(OperationLocation, Headers, ParamsGet, cGET)
                 Model = JsonConvert.DeserializeObject(Response.Content, SettingsJ)
 
                 ' Up to 10 extra polls, 3 seconds apart. True is returned even if the count runs
                 ' out first.
-                While Model(cAnalyzeResultStatus) <> cAnalyzeResultStatusSucceeded AndAlso State < 10
-                    State = State + 1
+                While Model(cAnalyzeResultStatus) <> cAnalyzeResultStatusSucceeded AndAlso Polls < 10
+                    Polls = Polls + 1
                     System.Threading.Thread.Sleep(3000)
 
-                    Response = APIActions(OperationLocation, Headers, ParamsGet, cOperationLocationMethodALL)
+                    Response = APIActions(OperationLocation, Headers, ParamsGet, cGET)
                     Model = JsonConvert.DeserializeObject(Response.Content, SettingsJ)
                 End While
 
@@ -403,7 +403,7 @@ Public Class FormRecognizer
         Dim Param As ParamApi
         Dim ParamsGet As New List(Of ParamApi)
 
-        Dim State As Integer = 0
+        Dim Polls As Integer = 0
 
         Try
             Header = New HeaderApi With {.Name = cKey, .Value = SubscriptionKey}
@@ -430,16 +430,16 @@ Public Class FormRecognizer
             If Not IsBlank(OperationLocation) Then
                 Dim SettingsJ As New JsonSerializerSettings
 
-                Response = APIActions(OperationLocation, Headers, ParamsGet, cOperationLocationMethodALL)
+                Response = APIActions(OperationLocation, Headers, ParamsGet, cGET)
                 Model = JsonConvert.DeserializeObject(Response.Content, SettingsJ)
 
                 ' Polling stops on HTTP 200 rather than on a status field in the body. There are
                 ' at most 10 extra tries 3 seconds apart, and True follows either way.
-                While Not Convert.ToInt32(Response.StatusCode) = 200 AndAlso State < 10
-                    State = State + 1
+                While Not Convert.ToInt32(Response.StatusCode) = 200 AndAlso Polls < 10
+                    Polls = Polls + 1
                     System.Threading.Thread.Sleep(3000)
 
-                    Response = APIActions(OperationLocation, Headers, ParamsGet, cOperationLocationMethodALL)
+                    Response = APIActions(OperationLocation, Headers, ParamsGet, cGET)
                     Model = JsonConvert.DeserializeObject(Response.Content, SettingsJ)
                 End While
 
@@ -468,7 +468,7 @@ Public Class FormRecognizer
             Headers.Add(Header)
 
             ' Only HTTP 200 counts as success; the model list is left in Response.Content.
-            Response = APIActions(EndPoint + cApiVersionListModels, Headers, ParamsEmpty, cOperationLocationMethodALL)
+            Response = APIActions(EndPoint + cApiVersionListModels, Headers, ParamsEmpty, cGET)
 
             If Convert.ToInt32(Response.StatusCode) = 200 Then
                 Ret.Success = True
@@ -500,20 +500,20 @@ Public Class FormRecognizer
         Dim EscapedFileName As String = EscapeBlobName(FileName)
 
         Try
-            Dim DateX = cBlobWriteDateX
+            Dim BlobType = cBlobType
             ' Worked out once and reused for the header and the signed string, so both carry the
             ' same text.
-            Dim DateVersionHeader = Now.ToString("R")
+            Dim DateHeader = Now.ToString("R")
             Dim VersionHeader = cBlobVersion
 
             ' The signed resource escapes quote marks the same way as the SAS body.
             Dim UrlResource As String = String.Format(cBlobPutResourceURL, StorageName, ContainerName, Replace(EscapedFileName, cQuoteMark, cDoublePercentage))
             ' The headers go into the signed string in the order cBlobWriteHeaderResource sets.
             ' Adding or changing a header means changing that format as well.
-            Dim HeaderResource As String = String.Format(cBlobWriteHeaderResource, DateX, DateVersionHeader, VersionHeader)
-            Header = New HeaderApi With {.Name = cBlobDateXHeader, .Value = DateX}
+            Dim HeaderResource As String = String.Format(cBlobWriteHeaderResource, BlobType, DateHeader, VersionHeader)
+            Header = New HeaderApi With {.Name = cBlobTypeHeader, .Value = BlobType}
             Headers.Add(Header)
-            Header = New HeaderApi With {.Name = cBlobDateVersionHeader, .Value = DateVersionHeader}
+            Header = New HeaderApi With {.Name = cBlobDateHeader, .Value = DateHeader}
             Headers.Add(Header)
             Header = New HeaderApi With {.Name = cBlobVersionHeader, .Value = VersionHeader}
             Headers.Add(Header)
@@ -561,13 +561,13 @@ Public Class FormRecognizer
         Dim EscapedFileName As String = EscapeBlobName(FileName)
 
         Try
-            Dim DateVersionHeader = Now.ToString("R")
+            Dim DateHeader = Now.ToString("R")
             Dim VersionHeader = cBlobVersion
 
             Dim UrlResource As String = String.Format(cBlobPutResourceURL, StorageName, ContainerName, Replace(EscapedFileName, cQuoteMark, cDoublePercentage))
             ' The field order in cBlobDeleteHeaderResource must follow the headers sent below.
-            Dim HeaderResource As String = String.Format(cBlobDeleteHeaderResource, DateVersionHeader, cBlobDeleteSnapshotsOption, VersionHeader)
-            Header = New HeaderApi With {.Name = cBlobDateVersionHeader, .Value = DateVersionHeader}
+            Dim HeaderResource As String = String.Format(cBlobDeleteHeaderResource, DateHeader, cBlobDeleteSnapshotsOption, VersionHeader)
+            Header = New HeaderApi With {.Name = cBlobDateHeader, .Value = DateHeader}
             Headers.Add(Header)
             Header = New HeaderApi With {.Name = cBlobVersionHeader, .Value = VersionHeader}
             Headers.Add(Header)
@@ -608,19 +608,19 @@ Public Class FormRecognizer
         Dim Params As New List(Of ParamApi)
 
         Try
-            Dim DateVersionHeader = Now.ToString("R")
+            Dim DateHeader = Now.ToString("R")
             Dim VersionHeader = cBlobVersion
 
             Dim UrlResource As String = String.Format(cBlobGetList, StorageName, ContainerName) + cSlashAndUrlContent
-            Dim HeaderResource As String = String.Format(cBlobGetListHeaderResource, DateVersionHeader, VersionHeader)
-            Header = New HeaderApi With {.Name = cBlobDateVersionHeader, .Value = DateVersionHeader}
+            Dim HeaderResource As String = String.Format(cBlobGetListHeaderResource, DateHeader, VersionHeader)
+            Header = New HeaderApi With {.Name = cBlobDateHeader, .Value = DateHeader}
             Headers.Add(Header)
             Header = New HeaderApi With {.Name = cBlobVersionHeader, .Value = VersionHeader}
             Headers.Add(Header)
-            Header = New HeaderApi With {.Name = cAuthorization, .Value = String.Format(cSignedContentToAuthorization, StorageName, GetSharedKey(StorageKey, cOperationLocationMethodALL, cEmpty, cJson, HeaderResource, UrlResource))}
+            Header = New HeaderApi With {.Name = cAuthorization, .Value = String.Format(cSignedContentToAuthorization, StorageName, GetSharedKey(StorageKey, cGET, cEmpty, cJson, HeaderResource, UrlResource))}
             Headers.Add(Header)
 
-            Response = APIActions(String.Format(cBlobListCommand, StorageName, ContainerName), Headers, Params, cOperationLocationMethodALL)
+            Response = APIActions(String.Format(cBlobListCommand, StorageName, ContainerName), Headers, Params, cGET)
 
             If Convert.ToInt32(Response.StatusCode) = 200 Then 'Check if list response OK
                 Ret.Success = True
@@ -648,19 +648,19 @@ Public Class FormRecognizer
         Dim Params As New List(Of ParamApi)
 
         Try
-            Dim DateVersionHeader = Now.ToString("R")
+            Dim DateHeader = Now.ToString("R")
             Dim VersionHeader = cBlobVersion
 
             Dim UrlResource As String = String.Format(cBlobGetContainers, StorageName) + cSlashAndUrlContainerList
-            Dim HeaderResource As String = String.Format(cBlobGetListHeaderResource, DateVersionHeader, VersionHeader)
-            Header = New HeaderApi With {.Name = cBlobDateVersionHeader, .Value = DateVersionHeader}
+            Dim HeaderResource As String = String.Format(cBlobGetListHeaderResource, DateHeader, VersionHeader)
+            Header = New HeaderApi With {.Name = cBlobDateHeader, .Value = DateHeader}
             Headers.Add(Header)
             Header = New HeaderApi With {.Name = cBlobVersionHeader, .Value = VersionHeader}
             Headers.Add(Header)
-            Header = New HeaderApi With {.Name = cAuthorization, .Value = String.Format(cSignedContentToAuthorization, StorageName, GetSharedKey(StorageKey, cOperationLocationMethodALL, cEmpty, cJson, HeaderResource, UrlResource))}
+            Header = New HeaderApi With {.Name = cAuthorization, .Value = String.Format(cSignedContentToAuthorization, StorageName, GetSharedKey(StorageKey, cGET, cEmpty, cJson, HeaderResource, UrlResource))}
             Headers.Add(Header)
 
-            Response = APIActions(String.Format(cBlobContainerListCommand, StorageName), Headers, Params, cOperationLocationMethodALL)
+            Response = APIActions(String.Format(cBlobContainerListCommand, StorageName), Headers, Params, cGET)
 
             If Convert.ToInt32(Response.StatusCode) = 200 Then 'Check if list response OK
                 Ret.Success = True
@@ -687,19 +687,19 @@ Public Class FormRecognizer
         Dim Headers As New List(Of HeaderApi)
         Dim Header As HeaderApi
         Dim Params As New List(Of ParamApi)
-        Dim MethodCall As String = (If(BlobData, cOperationLocationMethodALL, cHEAD))
+        Dim MethodCall As String = (If(BlobData, cGET, cHEAD))
 
         Try
             BlobName = EscapeBlobName(BlobName)
-            Dim DateX = cBlobWriteDateX
-            Dim DateVersionHeader = Now.ToString("R")
+            Dim BlobType = cBlobType
+            Dim DateHeader = Now.ToString("R")
             Dim VersionHeader = cBlobVersion
 
             Dim UrlResource As String = String.Format(cBlobPutResourceURL, StorageName, ContainerName, Replace(BlobName, cQuoteMark, cDoublePercentage))
-            Dim HeaderResource As String = String.Format(cBlobWriteHeaderResource, DateX, DateVersionHeader, VersionHeader)
-            Header = New HeaderApi With {.Name = cBlobDateXHeader, .Value = DateX}
+            Dim HeaderResource As String = String.Format(cBlobWriteHeaderResource, BlobType, DateHeader, VersionHeader)
+            Header = New HeaderApi With {.Name = cBlobTypeHeader, .Value = BlobType}
             Headers.Add(Header)
-            Header = New HeaderApi With {.Name = cBlobDateVersionHeader, .Value = DateVersionHeader}
+            Header = New HeaderApi With {.Name = cBlobDateHeader, .Value = DateHeader}
             Headers.Add(Header)
             Header = New HeaderApi With {.Name = cBlobVersionHeader, .Value = VersionHeader}
             Headers.Add(Header)

@@ -440,11 +440,11 @@ Public Class Google
                 Dim objEventAux As GoogleResourceTypes.GoogleEvent = objEvent.Clone
                 objEventAux.IdFlx = Nothing
 
-                Dim response1 As String = JsonConvert.SerializeObject(objEventAux, jsonSetting)
+                Dim eventJson As String = JsonConvert.SerializeObject(objEventAux, jsonSetting)
                 If Util.IsBlank(objEvent.id) Then
-                    Body += StringTable.CASE_bT & String.Format(StringTable.CASE_bt, index, calendarId) & StringTable.CASE_bU & String.Format(StringTable.CASE_bv, calendarId) & StringTable.CASE_bW & String.Format(StringTable.CASE_BN, response1) & StringTable.CASE_bU
+                    Body += StringTable.CASE_bT & String.Format(StringTable.CASE_bt, index, calendarId) & StringTable.CASE_bU & String.Format(StringTable.CASE_bv, calendarId) & StringTable.CASE_bW & String.Format(StringTable.CASE_BN, eventJson) & StringTable.CASE_bU
                 Else
-                    Body += StringTable.CASE_bT & String.Format(StringTable.CASE_bt, index, calendarId) & StringTable.CASE_bU & String.Format(StringTable.CASE_bw, calendarId, objEvent.id) & StringTable.CASE_bX & String.Format(StringTable.CASE_BN, response1) & StringTable.CASE_bU
+                    Body += StringTable.CASE_bT & String.Format(StringTable.CASE_bt, index, calendarId) & StringTable.CASE_bU & String.Format(StringTable.CASE_bw, calendarId, objEvent.id) & StringTable.CASE_bX & String.Format(StringTable.CASE_BN, eventJson) & StringTable.CASE_bU
                 End If
             End If
 
