@@ -435,7 +435,7 @@ Public Class FormRecognizer
 
                 ' Polling stops on HTTP 200 rather than on a status field in the body. There are
                 ' at most 10 extra tries 3 seconds apart, and True follows either way.
-                While Not Convert.ToInt32(Response.StatusCode) = 200 AndAlso Polls < 10
+                While Not Response.StatusCode = Net.HttpStatusCode.OK AndAlso Polls < 10
                     Polls = Polls + 1
                     System.Threading.Thread.Sleep(3000)
 
@@ -470,7 +470,7 @@ Public Class FormRecognizer
             ' Only HTTP 200 counts as success; the model list is left in Response.Content.
             Response = APIActions(EndPoint + cApiVersionListModels, Headers, ParamsEmpty, cGET)
 
-            If Convert.ToInt32(Response.StatusCode) = 200 Then
+            If Response.StatusCode = Net.HttpStatusCode.OK Then
                 Ret.Success = True
                 Return True
             Else
@@ -531,7 +531,7 @@ Public Class FormRecognizer
             Response = APIActions(String.Format(cBlobCreateCommand, StorageName, ContainerName, EscapedFileName), Headers, Params, cPUT)
 
             ' Success needs both the numeric code 201 and the matching status name.
-            If Convert.ToInt32(Response.StatusCode) = 201 Then
+            If Response.StatusCode = Net.HttpStatusCode.Created Then
                 If Response.StatusCode.ToString = cBlobUploadResponseCall Then
                     Ret.Success = True
                     Return True
@@ -579,7 +579,7 @@ Public Class FormRecognizer
             Response = APIActions(String.Format(cBlobCreateCommand, StorageName, ContainerName, EscapedFileName), Headers, Params, cDELETE)
 
             ' Success needs both the numeric code 202 and the matching status name.
-            If Convert.ToInt32(Response.StatusCode) = 202 Then
+            If Response.StatusCode = Net.HttpStatusCode.Accepted Then
                 If Response.StatusCode.ToString = cBlobDeleteResponseCall Then
                     Ret.Success = True
                     Return True
@@ -622,7 +622,7 @@ Public Class FormRecognizer
 
             Response = APIActions(String.Format(cBlobListCommand, StorageName, ContainerName), Headers, Params, cGET)
 
-            If Convert.ToInt32(Response.StatusCode) = 200 Then 'Check if list response OK
+            If Response.StatusCode = Net.HttpStatusCode.OK Then 'Check if list response OK
                 Ret.Success = True
                 Return True
             End If
@@ -662,7 +662,7 @@ Public Class FormRecognizer
 
             Response = APIActions(String.Format(cBlobContainerListCommand, StorageName), Headers, Params, cGET)
 
-            If Convert.ToInt32(Response.StatusCode) = 200 Then 'Check if list response OK
+            If Response.StatusCode = Net.HttpStatusCode.OK Then 'Check if list response OK
                 Ret.Success = True
                 Return True
             End If
@@ -709,7 +709,7 @@ Public Class FormRecognizer
 
             Response = APIActions(String.Format(cBlobCreateCommand, StorageName, ContainerName, BlobName), Headers, Params, MethodCall)
 
-            If Convert.ToInt32(Response.StatusCode) = 200 Then 'Check if file already exists
+            If Response.StatusCode = Net.HttpStatusCode.OK Then 'Check if file already exists
                 Ret.Success = True
                 Return True
             End If
