@@ -198,9 +198,7 @@ Public Class FormRecognizer
             Next
         End If
 
-        Dim Response As IRestResponse = Client.Execute(Request)
-
-        Return Response
+        Return Client.Execute(Request)
     End Function
 
     ''' <summary>
@@ -743,7 +741,7 @@ Public Class FormRecognizer
     Public Shared Function GetSignFormat(Method As String, ContentLength As Object, ContentType As Object, HeaderResource As String, UrlResource As String) As String
         ' A blank length or content type still leaves its line in place as an empty line, keeping
         ' the later fields in position.
-        Dim SignContent = Method + cSignFirstNewLines & If(IsBlank(ContentLength), cEmpty, ContentLength) & cNEWLINE _
+        Return Method + cSignFirstNewLines & If(IsBlank(ContentLength), cEmpty, ContentLength) & cNEWLINE _
                                       & cNEWLINE _
                                       & If(IsBlank(ContentType), cEmpty, ContentType) & cNEWLINE _
                                       & cNEWLINE _
@@ -754,7 +752,6 @@ Public Class FormRecognizer
                                       & cNEWLINE _
                                       & (If(IsBlank(HeaderResource), cEmpty, HeaderResource)) & cNEWLINE _
                                       & UrlResource
-        Return SignContent
     End Function
 
     ''' <summary>

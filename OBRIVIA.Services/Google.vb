@@ -73,7 +73,7 @@ Public Class Google
                 response = APIActions(consentUrl, headers, params, StringTable.CASE_BE)
 
                 If response.StatusCode = Net.HttpStatusCode.OK Then
-                    Ret.JSCode = StringTable.CASE_Be & consentUrl.ToString & StringTable.CASE_BF
+                    Ret.JSCode = StringTable.CASE_Be & consentUrl & StringTable.CASE_BF
                 Else
                     Ret.Success = False
                     Ret.LastException = New ArgumentException(response.ErrorMessage)
@@ -372,7 +372,6 @@ Public Class Google
 
             If ReadToken(StringTable.CASE_bK, userId, ErrorMsg, Token, Ret.ConfToken) Then
                 Dim CalendarId As String = StringTable.CASE_i
-                Dim responseApi As Object
 
                 ' The calendar id is resolved first because both the batch URL and every part of
                 ' the body embed it.
@@ -391,9 +390,8 @@ Public Class Google
                 Dim objParam As New ParamApi With {.Name = StringTable.CASE_bR, .Value = GetEventBody(Events, CalendarId, isdelete)}
                 params.Add(objParam)
 
-                responseApi = APIActions(String.Format(StringTable.CASE_bs, CalendarId), headers, params, StringTable.CASE_Bl)
                 ' This method returns only the raw response content string.
-                response = responseApi.Content
+                response = APIActions(String.Format(StringTable.CASE_bs, CalendarId), headers, params, StringTable.CASE_Bl).Content
             Else
                 Ret.Success = False
                 Ret.LastException = New LocalizedException(ErrorMsg)
